@@ -1,0 +1,31 @@
+' Starts one of the stand-in servers of stubs/, each on 127.0.0.1 at the address its arguments name:
+'   StubServers.exe update <port> <folder>
+Imports System.Net
+Imports System.Net.Sockets
+
+Public Module Main
+
+    Sub Main(ByVal args As String())
+        Select Case args(0)
+            Case "update"
+                UpdateServer.Run(CInt(args(1)), args(2))
+        End Select
+    End Sub
+
+    ' Accepts connections on 127.0.0.1:port and hands each to handler on its own thread.
+    Sub Listen(ByVal port As Integer, ByVal handler As Action(Of TcpClient))
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Console.WriteLine("listening on 127.0.0.1:" & port)
+        Do
+            Dim client As TcpClient = listener.AcceptTcpClient()
+            Dim t As New Threading.Thread(Sub()
+                                              Using client
+                                                  handler(client)
+                                              End Using
+                                          End Sub)
+            t.IsBackground = True
+            t.Start()
+        Loop
+    End Sub
+End Module
