@@ -744,7 +744,7 @@ Public Class ESDCFixture
             Dim s As String = Encoding.ASCII.GetString(res)
             IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/w.txt", "iz cert" & s & vbCrLf & vbCrLf)
             If res(0) = 99 Then Main.bExportCertificateAPDU = 1 : Exit Try
-            cert2.Import(res)
+            cert2 = New X509Certificate2(res)
 
             ' Counts whole days from now to NotAfter. A date 30 days ahead gives 30 and a warning;
             ' 61 or more shows nothing. Zero or less counts as expired and returns True without
@@ -808,7 +808,7 @@ Public Class ESDCFixture
 
                 End If
 
-                cert2.Import(res)
+                cert2 = New X509Certificate2(res)
             Catch ex As Exception
                 IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/w.txt", ex.Message & vbCrLf & "eee")
 
@@ -928,7 +928,7 @@ Public Class ESDCFixture
         Dim cspInfo = asymmetricKey.CspKeyContainerInfo
         If cspInfo Is Nothing Then Return
         If Not cspInfo.HardwareDevice OrElse Not cspInfo.Removable Then Return
-        Dim cspParams As New System.Security.Cryptography.CspParameters(cspInfo.ProviderType, cspInfo.ProviderName, cspInfo.KeyContainerName, New Security.AccessControl.CryptoKeySecurity(), securePassword)
+        Dim cspParams As New System.Security.Cryptography.CspParameters(cspInfo.ProviderType, cspInfo.ProviderName, cspInfo.KeyContainerName, New System.Security.AccessControl.CryptoKeySecurity(), securePassword)
 
         cspParams.Flags = CspProviderFlags.UseMachineKeyStore Or
             CspProviderFlags.UseUserProtectedKey Or

@@ -16,7 +16,6 @@ Partial Module Main
 
     Public RUNESDC As Boolean
 
-    Public Property BW As System.ComponentModel.BackgroundWorker
 
     Public APPNAME As String
     Public xAppContext As AppContext

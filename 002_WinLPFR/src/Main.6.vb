@@ -61,7 +61,7 @@ Partial Module Main
                             Dim sJSON As String = "{ 'root': " & line & "}"
                             Dim esdcDocument As New Xml.XmlDocument
                             esdcDocument.LoadXml(JsonConvert.DeserializeXmlNode(sJSON).OuterXml)
-                            sql.AddToWebSaobracaj(esdcDocument.OuterXml, result.fullXMLNResponse, result.invoiceNumber,, result.sdcDateTime)
+                            sql.AddToWebSaobracaj(esdcDocument.OuterXml, result.fullXMLNResponse, result.invoiceNumber, 0, result.sdcDateTime)
                         End If
 
                     Case 53
@@ -96,7 +96,7 @@ Partial Module Main
                                 art.dCena = storno
 
                             End If
-                            sql.AddToFiskalniRacun(52, Encoding.GetEncoding(1251).GetString(bytes), iCounter, kolicina * art.dCena, ArtToJSON(art,, kolicina))
+                            sql.AddToFiskalniRacun(52, Encoding.GetEncoding(1251).GetString(bytes), iCounter, kolicina * art.dCena, ArtToJSON(art, "", kolicina))
                         End If
 
                     Case 48
@@ -212,7 +212,7 @@ Partial Module Main
                         art.dCena = storno
 
                     End If
-                    sql.AddToFiskalniRacun(52, CommandB, iCounter, kolicina * art.dCena, ArtToJSON(art,, kolicina))
+                    sql.AddToFiskalniRacun(52, CommandB, iCounter, kolicina * art.dCena, ArtToJSON(art, "", kolicina))
 
                     Dim brrredovi() As Byte = System.Text.Encoding.GetEncoding(1251).GetBytes("P")
                     aChecksumCalc = MergeTwoArrays(brrredovi, StatusBytes)
@@ -278,7 +278,7 @@ Partial Module Main
                         Dim sJSON As String = "{ 'root': " & line & "}"
                         Dim esdcDocument As New Xml.XmlDocument
                         esdcDocument.LoadXml(JsonConvert.DeserializeXmlNode(sJSON).OuterXml)
-                        sql.AddToWebSaobracaj(esdcDocument.OuterXml, server.fullXMLNResponse, server.invoiceNumber,, server.sdcDateTime)
+                        sql.AddToWebSaobracaj(esdcDocument.OuterXml, server.fullXMLNResponse, server.invoiceNumber, 0, server.sdcDateTime)
 
                     Else
 

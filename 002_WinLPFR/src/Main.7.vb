@@ -99,7 +99,7 @@ Partial Module Main
         Dim newImage As Image
 
         'Create an array of bytes from the received string
-        Dim byteBuffer() As Byte = Convert.FromBase64String(sb64string)
+        Dim byteBuffer() As Byte = System.Convert.FromBase64String(sb64string)
 
         'Set up the memory stream
         Using memoryStream As New System.IO.MemoryStream(byteBuffer)
@@ -235,7 +235,6 @@ Partial Module Main
         ''' Renders receipt text and QR codes to the configured printer. iLen is the paper width
         ''' in characters, 36 unless the constructor sets it.
         ''' </summary>
-        Private WithEvents pdDoc As New Printing.PrintDocument
         Dim Journal As String
         Dim QR As String
         Dim iTip As Integer

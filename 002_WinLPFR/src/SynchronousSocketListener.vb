@@ -626,7 +626,7 @@ Public Class SynchronousSocketListener
                 End If
 
                 RUNESDC = True
-                Dim ESDCFixture As New HillDotMatrix.Alsavio.ESDC.ESDCFixture(1)
+                Dim ESDCFixture As New ESDCFixture(1)
                 Dim bSE_VERSION() As Byte = ESDCFixture.SecureElemntVersion
                 If bSE_VERSION.Length = 1 Then
                     'Return ErrorMessage
@@ -685,7 +685,7 @@ Public Class SynchronousSocketListener
 
                 Dim sListGSC = "'0000','0100','0210','0220','1100','1300','1400','1500','1999','2100','2110','2210','2220','2230','2310','2400','2800','2801','2802','2803','2804','2805','2806','2807','2808'"
 
-                Dim ESDCFixture1 As New HillDotMatrix.Alsavio.ESDC.ESDCFixture
+                Dim ESDCFixture1 As New ESDCFixture
 
                 Dim sSE_VERSION As String = ""
 
@@ -704,7 +704,7 @@ Public Class SynchronousSocketListener
                 RUNESDC = True
                 Dim sLimitAmount As String = ""
                 Try
-                    Dim ESDCFixturex1 As New HillDotMatrix.Alsavio.ESDC.ESDCFixture
+                    Dim ESDCFixturex1 As New ESDCFixture
                     Dim baAMS = ESDCFixturex1.AmountStatus
                     Dim sSumX = ""
 
@@ -747,7 +747,7 @@ Public Class SynchronousSocketListener
             If sRequest.Contains("/api/v3/attention") Then  ' Don't send via VSDC
                 Send(handler, "")
                 xAppContext.Tray.Icon = My.Resources.Resources.s_ok1
-                Dim ESDCFixture1 As New HillDotMatrix.Alsavio.ESDC.ESDCFixture
+                Dim ESDCFixture1 As New ESDCFixture
                 SE_VERSION = ESDCFixture1.SecureElemntVersionOnTimer.Replace("0", "")
                 ESDCFixture1.Dispose()
             End If
@@ -914,7 +914,7 @@ Public Class SynchronousSocketListener
             'invoices/6656-765-8745
             If sRequest.Contains("/api/v3/invoices/") Then
                 ' Get the last signed invoice block by RequestId
-                Dim ESDCFixture As New HillDotMatrix.Alsavio.ESDC.ESDCFixture(1)
+                Dim ESDCFixture As New ESDCFixture(1)
                 Dim bSE_VERSION() As Byte = ESDCFixture.SecureElemntVersion
                 If bSE_VERSION.Length = 1 Then
                     'Return ErrorMessage
@@ -931,7 +931,7 @@ Public Class SynchronousSocketListener
             If sRequest.Contains("/api/v3/invoices") Then
                 Logger.Log("0")
                 If V_E_SDC <> 1 Then
-                    Dim ESDCFixture As New HillDotMatrix.Alsavio.ESDC.ESDCFixture(1)
+                    Dim ESDCFixture As New ESDCFixture(1)
                     Dim bSE_VERSION() As Byte = ESDCFixture.SecureElemntVersion
                     Logger.Log("1")
                     If bSE_VERSION.Length = 1 Then

@@ -6,6 +6,7 @@ Friend Module X509Certificate2Extension
     ''' Gives the certificate's private key a PIN up front, so signing with this certificate does
     ''' not prompt for it.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Sub SetPinForPrivateKey(certificate As Security.Cryptography.X509Certificates.X509Certificate2, pin As String)
         If (certificate Is Nothing) Then
             Throw New ArgumentNullException("certificate")

@@ -1,0 +1,64 @@
+Imports System.Drawing.Text
+
+Partial Module Main
+
+    ''' <summary>
+    ''' The start of the tray program. Sub Main stands in a class of its own, since inside module
+    ''' Main a Sub Main would take the name Main.X from the module.
+    ''' </summary>
+    Class Program
+
+        <STAThread()>
+        Shared Sub Main()
+            AddHandler Application.ThreadException, AddressOf Form1_UIThreadException
+            Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
+            AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
+            IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/LOG")
+
+            APPNAME = "WinLPFR"
+            sDateFormat = "ddMMyyyyHHmm"
+            RUNTIMER = True
+            SE_VERSION = ""
+            _PIN = ""
+            sCurVersion = ""
+            tStartTime = Now
+
+            oAlerts = Queue.Synchronized(New Queue())
+            oUniqueAlert = New List(Of String)
+            aDailyCheckOverso = New List(Of String)
+            aDailyCheckMoreThan5Days = New List(Of String)
+            aHourlyCheckDemo = New List(Of String)
+            oTaxRatesPortal = New SortedList(Of String, Decimal)
+            oTaxRatesPortalElse = New SortedList(Of String, String)
+            oTaxCategoryCategoryId = New SortedList(Of String, Integer)
+            oTaxRates = New SortedList(Of String, String)
+            oNotifications = New SortedList(Of String, String)
+            oPaymentType = New SortedList(Of Integer, String)
+            oPaymentTypeSR = New SortedList(Of String, String)
+            oPaymentTyper = New SortedList(Of String, Integer)
+            oTransactionType = New SortedList(Of Integer, String)
+            oTransactionTypeR = New SortedList(Of String, Integer)
+            oTransactionTypeFull = New SortedList(Of Integer, String)
+            oTransactionTypeFullR = New SortedList(Of String, Integer)
+            oInvoiceType = New SortedList(Of Integer, String)
+            oInvoiceTypeR = New SortedList(Of String, Integer)
+            oTaxcategoryType = New SortedList(Of Integer, String)
+            oSEAlerts = New SortedList(Of Integer, String)
+            oErrorCodes = New SortedList(Of Integer, String)
+            oCustomErrors = New SortedList(Of Integer, String)
+            oZaglavljeRacuna = New SortedList(Of String, String)
+            oExtenzijaRacuna = New SortedList(Of String, String)
+            _privateFontCollection = New PrivateFontCollection()
+            expectedEchoLock = New Object()
+            expectedEchoReceived = New Threading.ManualResetEvent(False)
+
+            BW = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
+            AddHandler BW.DoWork, AddressOf BW_DoWork
+            AddHandler BW.RunWorkerCompleted, AddressOf BW_RunWorkerCompleted
+
+            xAppContext = New AppContext()
+            StartItAll()
+            Application.Run(xAppContext)
+        End Sub
+    End Class
+End Module
