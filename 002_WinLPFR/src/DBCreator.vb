@@ -18,7 +18,7 @@ Public Class DBCreator
 
                 ' Only a freshly copied database is emptied here. It starts with every row of
                 ' Registri.db, and the calls below clear the copied tables.
-                LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "\" & ESDC_UID & ".db"
+                LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "/" & ESDC_UID & ".db"
                 Dim oSQL As New SQLLManipulation
                 Call oSQL.DeleteTaxRates()
                 Call oSQL.DeleteAllFromWebSaobracaj()
@@ -29,7 +29,7 @@ Public Class DBCreator
 
             End If
             ' Set on both branches, since the existing-file branch does not set it.
-            LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "\" & ESDC_UID & ".db"
+            LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "/" & ESDC_UID & ".db"
             Dim iSQL As New SQLLManipulation
 
             oNotifications.Clear()
@@ -96,7 +96,7 @@ Public Class DBCreator
         If LigtPath.Contains("Registri.db") Then
             Exit Sub
         End If
-        LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "\Registri.db"
+        LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "/Registri.db"
         Dim oSQL As New SQLLManipulation
         Call oSQL.UpdatePredefinisano("V_E_SDC", CStr(V_E_SDC), "")
         Call oSQL.UpdatePredefinisano("Socket_or_Printer_or_Files", CStr(Socket_or_Printer_or_Files), "")
@@ -109,7 +109,7 @@ Public Class DBCreator
         Call oSQL.UpdatePredefinisano("SocketIP", SocketIP, "")
 
         ' Afterwards LigtPath always names the device database, whatever it named before.
-        LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "\" & ESDC_UID & ".db"
+        LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "/" & ESDC_UID & ".db"
 
     End Sub
 

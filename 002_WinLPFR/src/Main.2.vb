@@ -104,7 +104,7 @@ Partial Module Main
     End Function
 
     Public Sub LoadDefSettings()
-        Dim SettingsCNN As New SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "\settings.db")
+        Dim SettingsCNN As New SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "/settings.db")
         Dim ds As New DataSet()
         SettingsCNN.Open()
         If SettingsCNN.State = ConnectionState.Open Then

@@ -22,6 +22,7 @@ Partial Module Main
             _PIN = ""
             sCurVersion = ""
             tStartTime = Now
+            LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "/Registri.db"
 
             oAlerts = Queue.Synchronized(New Queue())
             oUniqueAlert = New List(Of String)

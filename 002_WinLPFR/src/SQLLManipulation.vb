@@ -203,7 +203,7 @@ Public Class SQLLManipulation
         Dim command As SQLiteCommand
         Dim sCon As String = ""
         If sESDC <> "" Then
-            sCon = "Data Source = " & My.Application.Info.DirectoryPath & "\" & sESDC & ".db"
+            sCon = "Data Source = " & My.Application.Info.DirectoryPath & "/" & sESDC & ".db"
             If File.Exists(My.Application.Info.DirectoryPath & "\" & sESDC & ".db") Then
             Else
                 Return ""

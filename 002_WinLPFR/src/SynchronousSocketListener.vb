@@ -85,6 +85,9 @@ Public Class SynchronousSocketListener
         Try
             ' Bind the socket to the local endpoint and 
             ' listen for incoming connections.
+            ' On Linux a port whose last connections wait in TIME_WAIT cannot be bound again without
+            ' this, so a restarted program would find its port taken for a minute.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then listener.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
             listener.Bind(localEndPoint)
             listener.Listen(20)
 

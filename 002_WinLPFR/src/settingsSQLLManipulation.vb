@@ -6,7 +6,7 @@ Public Class settingsSQLLManipulation
         Dim dt As New DataSet
 
         ' settings.db is looked up next to the executable, not in the working directory.
-        Dim SQLConn As New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "\settings.db")
+        Dim SQLConn As New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "/settings.db")
         Try
             SQLConn.Open()
 
@@ -35,7 +35,7 @@ Public Class settingsSQLLManipulation
         ' Only the exact old path, after trimming, is cleared. Any other value is kept, and only
         ' the flag is set.
         If dt.Tables(0).Rows(0).Item(1).ToString().Trim() = "C:\HCP\FROM_FP" Then
-            SQLConn = New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "\settings.db")
+            SQLConn = New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "/settings.db")
             Try
                 SQLConn.Open()
 
@@ -56,7 +56,7 @@ Public Class settingsSQLLManipulation
             Catch ex As Exception
             End Try
         Else
-            SQLConn = New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "\settings.db")
+            SQLConn = New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "/settings.db")
             Try
                 SQLConn.Open()
 
@@ -82,7 +82,7 @@ Public Class settingsSQLLManipulation
     Function GetPredefinisano() As DataTable
         Dim dt As New DataSet
 
-        Dim SQLConn As New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "\settings.db")
+        Dim SQLConn As New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "/settings.db")
         Try
             SQLConn.Open()
 
@@ -114,7 +114,7 @@ Public Class settingsSQLLManipulation
                 Exit Function
             End If
 
-            Dim SQLConn As New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "\settings.db")
+            Dim SQLConn As New SQLite.SQLiteConnection("Data Source = " & My.Application.Info.DirectoryPath & "/settings.db")
             SQLConn.Open()
             Dim dt As New DataSet
             If SQLConn.State = ConnectionState.Open Then

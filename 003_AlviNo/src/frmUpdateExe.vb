@@ -40,7 +40,7 @@ Public Class frmUpdateExe
 
             objChildProc.WaitForExit()
 
-            System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath + "\RALVIDEXGear.exe")
+            System.Diagnostics.Process.Start(IO.Path.Combine(My.Application.Info.DirectoryPath, "RALVIDEXGear.exe"))
             Me.Close()
             Application.Exit()
         Else
@@ -207,7 +207,7 @@ Public Class frmUpdateExe
 
             My.Computer.FileSystem.RenameFile(My.Application.Info.DirectoryPath + "\RALVIDEXGear.exe", "RALVIDEXGear." + sname) 'oldname
             My.Computer.FileSystem.RenameFile(My.Application.Info.DirectoryPath + "\" + sname, "RALVIDEXGear.exe") 'newname
-            System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath + "\RALVIDEXGear.exe")
+            System.Diagnostics.Process.Start(IO.Path.Combine(My.Application.Info.DirectoryPath, "RALVIDEXGear.exe"))
             Me.Close()
             Panel2.Visible = False
             ProgressBar1.Value = 0
