@@ -384,22 +384,7 @@ Partial Module Main
     End Function
 
     Sub ArtikalIzKase(iPLU As Integer)
-        Dim sCmd As String
-        sCmd = "107;R" & CStr(iPLU)
-        sCmd = Chr(1) & Chr(36 + Len(sCmd.Substring(sCmd.Split(";")(0).Length + 1))) & Chr(m_lSequence) & Chr(sCmd.Split(";")(0)) & sCmd.Substring(sCmd.Split(";")(0).Length + 1) & Chr(5)
-        Dim arr() As Byte = System.Text.Encoding.GetEncoding(1251).GetBytes(sCmd)
-        Dim sum As Long
-        For index As Integer = 1 To UBound(arr)
-            sum = sum + arr(index)
-        Next
-        sCmd = sCmd & Chr((sum \ &H1000 Mod &H10) + 48)
-        sCmd = sCmd & Chr((sum \ &H100 Mod &H10) + 48)
-        sCmd = sCmd & Chr((sum \ &H10 Mod &H10) + 48)
-        sCmd = sCmd & Chr((sum \ &H1 Mod &H10) + 48)
-        sCmd = sCmd & Chr(&H3)
-
-        Dim bCommand() As Byte = System.Text.Encoding.GetEncoding(1251).GetBytes(sCmd)
-        UserCommandFP600(FPCommandsEnum.ucsFpcInfoDateTime, bCommand)
+        UserCommandFP600(FPCommandsEnum.ucsFpcInfoDateTime, generateCommandFull("107;R" & CStr(iPLU)))
 
     End Sub
 

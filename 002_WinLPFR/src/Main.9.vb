@@ -135,7 +135,7 @@ Partial Module Main
 
     ''' <summary>
     ''' The FP600 frame of "CMD;DATA": 01, length, sequence, command, data, 05, the checksum as four
-    ''' nibbles from 0x30, 03; the same frame ArtikalIzKase builds.
+    ''' nibbles from 0x30, 03; ArtikalIzKase sends it for command 107.
     ''' </summary>
     Public Function generateCommandFull(ByVal sCmd As String) As Byte()
         Dim sCommand As String = sCmd.Split(";")(0)
