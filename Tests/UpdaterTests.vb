@@ -39,4 +39,59 @@ Public Class UpdaterTests
         Assert.NotEqual("", f.Label4.Text)
         Assert.DoesNotContain("Datum nove verzije", f.Label4.Text)
     End Sub
+
+    ' Reaches into the updater's domain: clicks Button1 of its dialog on the dialog's thread.
+    Public Class Dialog
+        Inherits MarshalByRefObject
+
+        ' Once the check has read the served file's length, as the user sees the new version.
+        Public Function ClickDownload(ByVal length As Integer) As Boolean
+            For i As Integer = 1 To 100
+                Dim f As AlviNo.frmUpdateExe = Windows.Forms.Application.OpenForms.OfType(Of AlviNo.frmUpdateExe)().FirstOrDefault()
+                If f IsNot Nothing AndAlso f.IsHandleCreated AndAlso f.ProgressBar1.Maximum = length Then
+                    f.Invoke(Sub() f.Button1.PerformClick())
+                    Return True
+                End If
+                Threading.Thread.Sleep(100)
+            Next
+            Return False
+        End Function
+    End Class
+
+    ' U2: Button1 downloads the served file, stops the running RALVIDEXGear, keeps the old exe
+    ' under its date and puts the download in its place.
+    <Fact>
+    Public Sub DownloadReplacesTheRunningProgram()
+        Dim served As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim programFolder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(served)
+        Directory.CreateDirectory(programFolder)
+        For Each f As String In {"RalviDexUpdater.exe", "RalviDexGear", "StubServers.exe"}
+            File.Copy(Path.Combine(ProgramHost.Folder, f), Path.Combine(programFolder, f))
+        Next
+        File.Copy(Path.Combine(ProgramHost.Folder, "StubServers.exe"), Path.Combine(programFolder, "RALVIDEXGear.exe"))
+        ' The progress bar counts to the file's length in bytes, a real program's size.
+        Dim newVersion As New String("x"c, 1000)
+        File.WriteAllText(Path.Combine(served, "RALVIDEXGear.exe"), newVersion)
+        File.SetLastWriteTime(Path.Combine(served, "RALVIDEXGear.exe"), New DateTime(2026, 3, 4, 5, 6, 7))
+        Dim port As Integer = FreePort()
+        ' The running program: a process named RalviDexGear that runs until it is stopped.
+        Dim running As Process = Process.Start(New ProcessStartInfo(Path.Combine(programFolder, "RalviDexGear"), "RALVIDEXGear.exe update " & port & " " & served) With {.WorkingDirectory = programFolder, .UseShellExecute = False})
+        Try
+            ProgramHost.Request("GET /RALVIDEXGear.exe HTTP/1.1" & vbCrLf & vbCrLf, port)
+            Dim updater As AppDomain = ProgramHost.Start(programFolder, "RalviDexUpdater.exe", "Test#http://127.0.0.1:" & port & "/RALVIDEXGear.exe")
+            Assert.True(ProgramHost.Reach(Of Dialog)(updater).ClickDownload(newVersion.Length))
+            Assert.True(running.WaitForExit(15000))
+            Dim kept As String = Path.Combine(programFolder, "RALVIDEXGear.04032026_050607")
+            For i As Integer = 1 To 50
+                If File.Exists(kept) Then Exit For
+                Threading.Thread.Sleep(200)
+            Next
+            Threading.Thread.Sleep(500)
+            Assert.True(File.Exists(kept))
+            Assert.Equal(newVersion, File.ReadAllText(Path.Combine(programFolder, "RALVIDEXGear.exe")))
+        Finally
+            If Not running.HasExited Then running.Kill()
+        End Try
+    End Sub
 End Class

@@ -37,7 +37,7 @@ Namespace HTTPParserConsole
                 Exit Sub
             End If
             Dim iLength As Integer = 0
-            For Each sLine As String In sRaw.Substring(iLineEnd + 2, iHeadEnd - iLineEnd - 2).Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+            For Each sLine As String In sRaw.Substring(iLineEnd, iHeadEnd - iLineEnd).Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
                 Dim i As Integer = sLine.IndexOf(":"c)
                 If i < 0 Then Continue For
                 Dim sName As String = sLine.Substring(0, i).Trim().ToLower()

@@ -1,0 +1,72 @@
+Imports System.IO
+Imports System.Net.Sockets
+Imports System.Text
+
+''' <summary>
+''' The tray program inside the test process: its own start, Program.Main, runs in an application
+''' domain whose base is the program folder (bin/Debug), as if started from there. A test reaches
+''' into that domain through Program().
+''' </summary>
+Public Class ProgramHost
+    Inherits MarshalByRefObject
+
+    Public Shared ReadOnly Folder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin", "Debug"))
+    Private Shared Domain As AppDomain
+
+    ' Starts the program once for the test run and answers the object that reaches into it.
+    Public Shared Function Program() As ProgramHost
+        If Domain Is Nothing Then
+            Domain = Start(Folder, "RALVIDEXGear.exe")
+            Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf)
+        End If
+        Return Reach(Of ProgramHost)(Domain)
+    End Function
+
+    ' Runs a program of the folder on its own STA thread, in a domain whose base is that folder.
+    Public Shared Function Start(ByVal programFolder As String, ByVal exe As String, ParamArray args() As String) As AppDomain
+        Dim d As AppDomain = AppDomain.CreateDomain(exe, Nothing, New AppDomainSetup With {.ApplicationBase = programFolder})
+        Dim t As New Threading.Thread(Sub() d.ExecuteAssembly(Path.Combine(programFolder, exe), args)) With {.IsBackground = True}
+        t.SetApartmentState(Threading.ApartmentState.STA)
+        t.Start()
+        Return d
+    End Function
+
+    ' An object of this test assembly made inside the domain, to call into it.
+    Public Shared Function Reach(Of T)(ByVal d As AppDomain) As T
+        Return CType(d.CreateInstanceFromAndUnwrap(GetType(T).Assembly.Location, GetType(T).FullName), T)
+    End Function
+
+    ' Sends one request to the listener on localhost:8888 and answers all that comes back.
+    Public Shared Function Request(ByVal text As String, Optional ByVal port As Integer = 8888) As String
+        For i As Integer = 1 To 60
+            Try
+                Using client As New TcpClient("127.0.0.1", port)
+                    Dim bytes() As Byte = Encoding.UTF8.GetBytes(text)
+                    client.GetStream().Write(bytes, 0, bytes.Length)
+                    Return New StreamReader(client.GetStream(), Encoding.UTF8).ReadToEnd()
+                End Using
+            Catch ex As SocketException
+                Threading.Thread.Sleep(500)
+            End Try
+        Next
+        Return ""
+    End Function
+
+    ' Copies the files of the program folder to a new folder and sets its listener's port.
+    Public Shared Function CopyOfProgram(ByVal port As Integer) As String
+        Dim copy As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Directory.CreateDirectory(copy)
+        For Each f As String In Directory.GetFiles(Folder)
+            File.Copy(f, Path.Combine(copy, Path.GetFileName(f)))
+        Next
+        Dim sql As New ProcessStartInfo("sqlite3", "settings.db ""UPDATE Predefinisano SET Value = 'localhost:" & port & "' WHERE Key = 'SocketIP'""") With {.WorkingDirectory = copy, .UseShellExecute = False}
+        Process.Start(sql).WaitForExit()
+        Return copy
+    End Function
+
+    ' The rest runs inside the program's domain.
+
+    Public Sub SetRegistered(ByVal registered As Boolean)
+        WinLPFR.Main.isAllReg = registered
+    End Sub
+End Class
