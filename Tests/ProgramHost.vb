@@ -69,4 +69,65 @@ Public Class ProgramHost
     Public Sub SetRegistered(ByVal registered As Boolean)
         WinLPFR.Main.isAllReg = registered
     End Sub
+
+    ' A field of module Main, as text.
+    Public Function Field(ByVal name As String) As String
+        Return CStr(GetType(WinLPFR.AppContext).Assembly.GetType("WinLPFR.Main").GetField(name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
+    End Function
+
+    Public Function Ibfm() As String
+        Return WinLPFR.My.MySettings.Default.IBFM
+    End Function
+
+    Public Function Tray() As Windows.Forms.NotifyIcon
+        Return WinLPFR.Main.xAppContext.Tray
+    End Function
+
+    ' The texts of the tray menu's items, with "-" for a disabled one, as the menu opens.
+    Public Function Menu() As String()
+        GetType(WinLPFR.AppContext).GetMethod("MainMenu_Opening", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(WinLPFR.Main.xAppContext, {Nothing, Nothing})
+        Return Tray().ContextMenuStrip.Items.Cast(Of Windows.Forms.ToolStripItem)().Select(Function(i) If(i.Enabled, "", "-") & i.Text).ToArray()
+    End Function
+
+    ' Clicks a tray item on a thread of its own, as a modal window it opens stays open.
+    Public Sub Click(ByVal item As String)
+        Dim t As New Threading.Thread(Sub() Tray().ContextMenuStrip.Items.Cast(Of Windows.Forms.ToolStripItem)().First(Function(i) i.Text = item).PerformClick())
+        t.SetApartmentState(Threading.ApartmentState.STA)
+        t.Start()
+        t.Join(2000)
+    End Sub
+
+    Public Sub DoubleClickTray()
+        GetType(WinLPFR.AppContext).GetMethod("Tray_DoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(WinLPFR.Main.xAppContext, {Nothing, Nothing})
+    End Sub
+
+    ' The windows shown as "name:text", waiting up to a few seconds for one whose text holds wanted.
+    Public Function Forms(Optional ByVal wanted As String = Nothing) As String()
+        For i As Integer = 1 To 50
+            Dim open As String() = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Visible).Select(Function(f) f.Name & ":" & f.Text).ToArray()
+            If wanted Is Nothing OrElse open.Any(Function(f) f.Contains(wanted)) Then Return open
+            Threading.Thread.Sleep(100)
+        Next
+        Return Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Visible).Select(Function(f) f.Name & ":" & f.Text).ToArray()
+    End Function
+
+    ' Closes the open windows of that name, waiting until they are gone.
+    Public Sub CloseForms(ByVal name As String)
+        For i As Integer = 1 To 50
+            Dim open As Windows.Forms.Form() = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Name = name AndAlso x.Visible).ToArray()
+            If open.Length = 0 Then Exit Sub
+            For Each f As Windows.Forms.Form In open.Where(Function(x) x.IsHandleCreated)
+                f.BeginInvoke(New Action(AddressOf f.Close))
+            Next
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
+
+    Public Function Setting(ByVal key As String) As String
+        Return New WinLPFR.settingsSQLLManipulation().GetPredefinisano().Select("Key = '" & key & "'")(0)("Value").ToString()
+    End Function
+
+    Public Sub Alert(ByVal title As String, ByVal text As String)
+        WinLPFR.Main.oAlerts.Enqueue(New WinLPFR.AlertBase(title, WinLPFR.frmAlert.enmType.eInfo, text, Drawing.Color.Blue))
+    End Sub
 End Class

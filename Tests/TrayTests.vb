@@ -1,10 +1,103 @@
+Imports System.IO
 Imports Xunit
 
+''' <summary>The tray program's start, its tray menu and its alerts (T1-T3).</summary>
 Public Class TrayTests
+
+    Private Shared ReadOnly Attention As String = "GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf
+
+    ' T1: the start shows the tray icon with its nine items, starts the timer and the listener.
     <Fact>
-    Public Sub Attention()
-        Dim p = ProgramHost.Program()
-        Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf))
-        p.SetRegistered(False)
+    Public Sub StartShowsTheTrayAndListens()
+        Dim program As ProgramHost = ProgramHost.Program()
+        Assert.True(program.Tray().Visible)
+        Assert.Equal("WinLPFR", program.Tray().Text)
+        Assert.Equal({"Unos PIN-a", "Podesi IP", "Otvori", "Status", "Preuzmi komande", "Notifikacije", "Standardne poruke", "", "Otkaži"}, program.Menu().Select(Function(i) i.TrimStart("-"c)))
+        Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request(Attention))
+    End Sub
+
+    ' T2: the items open their windows, toggle and store the two switches, and double click shows
+    ' the menu alert once.
+    <Fact>
+    Public Sub TrayItemsDoWhatTheirHandlersSay()
+        Dim program As ProgramHost = ProgramHost.Program()
+        program.Click("Status")
+        Assert.Contains("frmAlert:Status aplikacije", program.Forms("Status aplikacije"))
+
+        ' The timer's status check finds the card in; with no PIN held, the PIN item is enabled.
+        For i As Integer = 1 To 50
+            If program.Menu().Contains("Unos PIN-a") Then Exit For
+            Threading.Thread.Sleep(200)
+        Next
+        Assert.Contains("Unos PIN-a", program.Menu())
+        program.Click("Unos PIN-a")
+        Threading.Thread.Sleep(1500)
+        Assert.Contains("frmCertPWD:Unos PIN-a", program.Forms("Unos PIN-a"))
+        program.CloseForms("frmCertPWD")
+
+        program.Click("Otvori")
+        Assert.Contains("frmMain:WinLPFR", program.Forms("WinLPFR"))
+        program.CloseForms("frmMain")
+        Assert.DoesNotContain("frmMain:WinLPFR", program.Forms())
+
+        Dim before As String = program.Setting("msgboxes")
+        program.Click("Notifikacije")
+        Assert.NotEqual(before.Substring(0, 1), program.Setting("msgboxes").Substring(0, 1))
+        program.Click("Notifikacije")
+        Assert.Equal(before, program.Setting("msgboxes"))
+        ' Commands are fetched only with a PIN.
+        Assert.Equal(program.Menu().Contains("-Unos PIN-a"), program.Menu().Contains("Preuzmi komande"))
+
+        ' With pop-ups on, a double click shows only the menu alert, and that once.
+        program.Click("Standardne poruke")
+        Assert.Equal(before.Substring(0, 1) & "1", program.Setting("msgboxes"))
+        program.CloseForms("frmAlert")
+        program.DoubleClickTray()
+        Assert.Contains("frmAlert:Status aplikacije", program.Forms("Status aplikacije"))
+        program.CloseForms("frmAlert")
+        program.DoubleClickTray()
+        Threading.Thread.Sleep(1000)
+        Assert.DoesNotContain("frmAlert:Status aplikacije", program.Forms())
+        program.Click("Standardne poruke")
+        Assert.Equal(before.Substring(0, 1) & "0", program.Setting("msgboxes"))
+    End Sub
+
+    ' T3: a queued alert is shown by the timer and written to notif.txt and the day's log.
+    <Fact>
+    Public Sub TimerShowsAndLogsQueuedAlerts()
+        Dim program As ProgramHost = ProgramHost.Program()
+        Dim text As String = "Alert " & Guid.NewGuid().ToString()
+        program.Alert("Proba", text)
+        Assert.Contains("frmAlert:Proba", program.Forms("Proba"))
+        Assert.Contains(text, File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
+        Assert.Contains(Directory.GetFiles(Path.Combine(ProgramHost.Folder, "LOG"), "*.txt"), Function(f) File.ReadAllText(f).Contains(text))
+        program.CloseForms("frmAlert")
+    End Sub
+
+    ' T2 "Podesi IP": SocketIP set back to localhost:8888, the restart alert, and the updater run
+    ' with 1111, which stops the process RalviDexGear and starts the program again.
+    <Fact>
+    Public Sub SetIpStoresTheAddressAndRestartsThroughTheUpdater()
+        Dim program As ProgramHost = ProgramHost.Program()
+        Dim sql As New ProcessStartInfo("sqlite3", "settings.db ""UPDATE Predefinisano SET Value = 'localhost:8889' WHERE Key = 'SocketIP'""") With {.WorkingDirectory = ProgramHost.Folder, .UseShellExecute = False}
+        Process.Start(sql).WaitForExit()
+        Dim running As Process = Process.Start(New ProcessStartInfo(Path.Combine(ProgramHost.Folder, "RalviDexGear"), "StubServers.exe update 8095 " & Path.GetTempPath()) With {.WorkingDirectory = ProgramHost.Folder, .UseShellExecute = False})
+        Try
+            ProgramHost.Request("GET / HTTP/1.1" & vbCrLf & vbCrLf, 8095)
+            program.Click("Podesi IP")
+            Assert.Equal("localhost:8888", program.Setting("SocketIP"))
+            Assert.True(running.WaitForExit(20000))
+            Assert.Contains("Secket server zahteva restart!", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
+        Finally
+            If Not running.HasExited Then running.Kill()
+            ' The program the updater started, beside the one the tests run.
+            Threading.Thread.Sleep(2000)
+            For Each p As Process In Process.GetProcesses()
+                Try
+                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("RALVIDEXGear.exe") Then p.Kill()
+                Catch ex As Exception
+                End Try
+            Next
+        End Try
     End Sub
 End Class

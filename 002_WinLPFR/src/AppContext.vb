@@ -186,6 +186,6 @@ Public Class AppContext
         oAlerts.Enqueue(New AlertBase("Restart", frmAlert.enmType.eInfo, "Secket server zahteva restart!", Color.HotPink, "", frmAlert.enmTipSlike.eExplain, frmAlert.enmActionAfther.eShort))
         ' The updater is started with the argument "1111" while the status check thread may still
         ' be running.
-        Process.Start(My.Application.Info.DirectoryPath & "\RalviDexUpdater.exe", "1111")
+        Process.Start(IO.Path.Combine(My.Application.Info.DirectoryPath, "RalviDexUpdater.exe"), "1111")
     End Sub
 End Class

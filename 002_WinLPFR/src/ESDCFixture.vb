@@ -1378,7 +1378,7 @@ Public Class ESDCFixture
             If disposing Then
                 comp.Dispose()
             End If
-            CloseHandle(handle)
+            If handle <> IntPtr.Zero Then CloseHandle(handle)
             handle = IntPtr.Zero
         End If
         disposed = True

@@ -22,6 +22,10 @@ Partial Module Main
             _PIN = ""
             sCurVersion = ""
             tStartTime = Now
+            ' The timer's schedule, as a PIN sets it.
+            dLastTime_ExecuteCommandNotifyOnlineStatus = Now
+            IDUCI_AUDIT = Now.AddMinutes(10)
+            IDUCI_POA = Now.AddMinutes(20)
             LigtPath = "Data Source = " & My.Application.Info.DirectoryPath & "/Registri.db"
 
             oAlerts = Queue.Synchronized(New Queue())

@@ -38,6 +38,7 @@ Public Class frmAlert
     Private WithEvents tmrClose As New System.Windows.Forms.Timer
 
     Public Sub New()
+        Name = "frmAlert"
         FormBorderStyle = FormBorderStyle.None
         ShowInTaskbar = False
         TopMost = True

@@ -15,11 +15,11 @@ Namespace My
         End Property
 
         ''' <summary>
-        ''' "0", "1" or "2" picks the timer's branch; "0" drives the tray icon from the card, the
-        ''' PIN and the tax rates.
+        ''' "0", "1" or "2" picks the timer's branch; "1" runs the status check every three seconds, which
+        ''' follows the card, asks for the PIN and keeps the tray menu in step.
         ''' </summary>
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),
-         Global.System.Configuration.DefaultSettingValueAttribute("0")>
+         Global.System.Configuration.DefaultSettingValueAttribute("1")>
         Public ReadOnly Property IBFM() As String
             Get
                 Return CType(Me("IBFM"), String)
