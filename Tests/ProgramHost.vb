@@ -36,6 +36,18 @@ Public Class ProgramHost
         Return CType(d.CreateInstanceFromAndUnwrap(GetType(T).Assembly.Location, GetType(T).FullName), T)
     End Function
 
+    ' Puts the stand-in card in the reader or takes it out, through its settings file.
+    Public Shared Sub Card(ByVal inserted As Boolean)
+        Dim file As String = Path.Combine(Folder, "card.txt")
+        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("Inserted=" & If(inserted, 0, 1), "Inserted=" & If(inserted, 1, 0)))
+    End Sub
+
+    ' Posts the PIN as the point of sale does and answers the body of the reply.
+    Public Shared Function Pin(ByVal code As String) As String
+        Dim answer As String = Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: " & code.Length & vbCrLf & vbCrLf & code)
+        Return answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
+    End Function
+
     ' Sends one request to the listener on localhost:8888 and answers all that comes back.
     Public Shared Function Request(ByVal text As String, Optional ByVal port As Integer = 8888) As String
         For i As Integer = 1 To 60
@@ -101,26 +113,45 @@ Public Class ProgramHost
         GetType(WinLPFR.AppContext).GetMethod("Tray_DoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(WinLPFR.Main.xAppContext, {Nothing, Nothing})
     End Sub
 
+    ' The windows shown, taken while other threads open and close theirs.
+    Private Function Shown() As Windows.Forms.Form()
+        Do
+            Try
+                Return Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Visible).ToArray()
+            Catch ex As InvalidOperationException
+            End Try
+        Loop
+    End Function
+
     ' The windows shown as "name:text", waiting up to a few seconds for one whose text holds wanted.
     Public Function Forms(Optional ByVal wanted As String = Nothing) As String()
         For i As Integer = 1 To 50
-            Dim open As String() = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Visible).Select(Function(f) f.Name & ":" & f.Text).ToArray()
+            Dim open As String() = Shown().Select(Function(f) f.Name & ":" & f.Text).ToArray()
             If wanted Is Nothing OrElse open.Any(Function(f) f.Contains(wanted)) Then Return open
             Threading.Thread.Sleep(100)
         Next
-        Return Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(f) f.Visible).Select(Function(f) f.Name & ":" & f.Text).ToArray()
+        Return Shown().Select(Function(f) f.Name & ":" & f.Text).ToArray()
     End Function
 
     ' Closes the open windows of that name, waiting until they are gone.
     Public Sub CloseForms(ByVal name As String)
         For i As Integer = 1 To 50
-            Dim open As Windows.Forms.Form() = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().Where(Function(x) x.Name = name AndAlso x.Visible).ToArray()
+            Dim open As Windows.Forms.Form() = Shown().Where(Function(x) x.Name = name).ToArray()
             If open.Length = 0 Then Exit Sub
             For Each f As Windows.Forms.Form In open.Where(Function(x) x.IsHandleCreated)
                 f.BeginInvoke(New Action(AddressOf f.Close))
             Next
             Threading.Thread.Sleep(100)
         Next
+    End Sub
+
+    ' Types the PIN into the shown PIN window and presses OK, on the window's thread.
+    Public Sub EnterPin(ByVal pin As String)
+        Dim f As Windows.Forms.Form = Shown().First(Function(x) x.Name = "frmCertPWD")
+        f.Invoke(Sub()
+                     f.Controls("txtPIN").Text = pin
+                     CType(f.Controls("btnOK"), Windows.Forms.Button).PerformClick()
+                 End Sub)
     End Sub
 
     Public Function Setting(ByVal key As String) As String

@@ -16,7 +16,7 @@ Public Class TrayTests
         Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request(Attention))
     End Sub
 
-    ' T2: the items open their windows, toggle and store the two switches, and double click shows
+    ' T2 ("Unos PIN-a" in CardTests): the items open their windows, toggle and store the two switches, and double click shows
     ' the menu alert once.
     <Fact>
     Public Sub TrayItemsDoWhatTheirHandlersSay()
@@ -24,17 +24,10 @@ Public Class TrayTests
         program.Click("Status")
         Assert.Contains("frmAlert:Status aplikacije", program.Forms("Status aplikacije"))
 
-        ' The timer's status check finds the card in; with no PIN held, the PIN item is enabled.
-        For i As Integer = 1 To 50
-            If program.Menu().Contains("Unos PIN-a") Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
-        Assert.Contains("Unos PIN-a", program.Menu())
-        program.Click("Unos PIN-a")
-        Threading.Thread.Sleep(1500)
-        Assert.Contains("frmCertPWD:Unos PIN-a", program.Forms("Unos PIN-a"))
+        ' The PIN window that the status check opens at start goes first: on Mono only the last
+        ' modal window closes.
+        Threading.Thread.Sleep(2000)
         program.CloseForms("frmCertPWD")
-
         program.Click("Otvori")
         Assert.Contains("frmMain:WinLPFR", program.Forms("WinLPFR"))
         program.CloseForms("frmMain")
@@ -91,12 +84,13 @@ Public Class TrayTests
         Finally
             If Not running.HasExited Then running.Kill()
             ' The program the updater started, beside the one the tests run.
-            Threading.Thread.Sleep(2000)
-            For Each p As Process In Process.GetProcesses()
-                Try
-                    If File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("RALVIDEXGear.exe") Then p.Kill()
-                Catch ex As Exception
-                End Try
+            For i As Integer = 1 To 50
+                Dim started As Process = Process.GetProcesses().FirstOrDefault(Function(p) File.Exists("/proc/" & p.Id & "/cmdline") AndAlso File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("RALVIDEXGear.exe"))
+                If started IsNot Nothing Then
+                    started.Kill()
+                    Exit For
+                End If
+                Threading.Thread.Sleep(200)
             Next
         End Try
     End Sub
