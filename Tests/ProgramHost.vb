@@ -18,6 +18,12 @@ Public Class ProgramHost
         If Domain Is Nothing Then
             Domain = Start(Folder, "RALVIDEXGear.exe")
             Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf)
+            ' Up, as a user finds it: the timer's first status check has seen the card and the
+            ' connection.
+            For i As Integer = 1 To 50
+                If Reach(Of ProgramHost)(Domain).Field("_INTERNET") = "X" Then Exit For
+                Threading.Thread.Sleep(200)
+            Next
         End If
         Return Reach(Of ProgramHost)(Domain)
     End Function
@@ -46,6 +52,30 @@ Public Class ProgramHost
     Public Shared Function Pin(ByVal code As String) As String
         Dim answer As String = Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: " & code.Length & vbCrLf & vbCrLf & code)
         Return answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
+    End Function
+
+    ' Starts the tax authority's stand-in on 127.0.0.1:8885, the card's tax-authority URL, once,
+    ' with its pending commands read afresh. Its tokens live 15 seconds, so that tests see them
+    ' expire.
+    Public Shared Sub TaxAuthority()
+        If Not TaxAuthorityStarted Then
+            TaxAuthorityStarted = True
+            Dim t As New Threading.Thread(Sub() Servers.TaxCoreServer.Run(8885, Path.Combine(Folder, "taxcore.json"), 15)) With {.IsBackground = True}
+            t.Start()
+            Threading.Thread.Sleep(500)
+        End If
+        Servers.TaxCoreServer.Load(Path.Combine(Folder, "taxcore.json"))
+    End Sub
+    Private Shared TaxAuthorityStarted As Boolean
+
+    ' The rows sqlite3 gives for the query on a database of the program folder, one a line.
+    Public Shared Function Query(ByVal database As String, ByVal sql As String) As String
+        Dim info As New ProcessStartInfo("sqlite3", database & " """ & sql & """") With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
+        Using p As Process = Process.Start(info)
+            Dim rows As String = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return rows
+        End Using
     End Function
 
     ' Sends one request to the listener on localhost:8888 and answers all that comes back.

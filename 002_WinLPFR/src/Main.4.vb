@@ -432,7 +432,7 @@ Partial Module Main
             Dim startInfo As New ProcessStartInfo()
 
             ' The arguments are PIN, URL and "8885" joined by "#".
-            Dim MyProcess As Process = Process.Start(My.Application.Info.DirectoryPath & "\tk.exe", _PIN & "#" & E_SDC_TaxCoreURL & "#" & "8885")
+            Dim MyProcess As Process = Process.Start(IO.Path.Combine(My.Application.Info.DirectoryPath, "tk.exe"), _PIN & "#" & E_SDC_TaxCoreURL & "#" & "8885")
             Console.WriteLine(Now.Second)
             MyProcess.WaitForInputIdle()
             ' Waits up to 8 seconds. A tool still running after that is asked to close if it
