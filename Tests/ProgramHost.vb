@@ -16,6 +16,10 @@ Public Class ProgramHost
     ' Starts the program once for the test run and answers the object that reaches into it.
     Public Shared Function Program() As ProgramHost
         If Domain Is Nothing Then
+            ' The stand-ins of the outside servers, at the addresses the program's settings name.
+            Dim licence As New Threading.Thread(Sub() Servers.LicenceServer.Run(8887)) With {.IsBackground = True}
+            licence.Start()
+            TaxAuthority()
             Domain = Start(Folder, "RALVIDEXGear.exe")
             Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf)
             ' Up, as a user finds it: the timer's first status check has seen the card and the
@@ -30,7 +34,7 @@ Public Class ProgramHost
 
     ' Runs a program of the folder on its own STA thread, in a domain whose base is that folder.
     Public Shared Function Start(ByVal programFolder As String, ByVal exe As String, ParamArray args() As String) As AppDomain
-        Dim d As AppDomain = AppDomain.CreateDomain(exe, Nothing, New AppDomainSetup With {.ApplicationBase = programFolder})
+        Dim d As AppDomain = AppDomain.CreateDomain(exe, Nothing, New AppDomainSetup With {.ApplicationBase = programFolder, .ConfigurationFile = Path.Combine(programFolder, exe & ".config")})
         Dim t As New Threading.Thread(Sub() d.ExecuteAssembly(Path.Combine(programFolder, exe), args)) With {.IsBackground = True}
         t.SetApartmentState(Threading.ApartmentState.STA)
         t.Start()
@@ -68,6 +72,33 @@ Public Class ProgramHost
     End Sub
     Private Shared TaxAuthorityStarted As Boolean
 
+    ' The program with the PIN given and the tax authority's commands (tax rates, verification URL,
+    ' environment) carried out, as after a point of sale's first PIN.
+    Public Shared Function Ready() As ProgramHost
+        Dim started As ProgramHost = Program()
+        TaxAuthority()
+        If Pin("1234") <> """0100""" Then Throw New InvalidOperationException("PIN")
+        If Not WaitFor(Function() PendingCommands() = "[]", 20) Then Throw New InvalidOperationException("commands")
+        Return started
+    End Function
+
+    ' What the tax authority's stand-in still holds for the device, asked with a token of its own.
+    Public Shared Function PendingCommands() As String
+        Using client As New Net.WebClient()
+            Dim token As String = Newtonsoft.Json.Linq.JObject.Parse(client.DownloadString("http://127.0.0.1:8885/api/v3/sdc/token"))("token").ToString()
+            client.Headers.Add("TaxCoreAuthenticationToken", token)
+            Return client.DownloadString("http://127.0.0.1:8885/api/v3/sdc/commands")
+        End Using
+    End Function
+
+    Public Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
+        For i As Integer = 1 To seconds * 5
+            If condition() Then Return True
+            Threading.Thread.Sleep(200)
+        Next
+        Return condition()
+    End Function
+
     ' The rows sqlite3 gives for the query on a database of the program folder, one a line.
     Public Shared Function Query(ByVal database As String, ByVal sql As String) As String
         Dim info As New ProcessStartInfo("sqlite3", database & " """ & sql & """") With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
@@ -94,7 +125,8 @@ Public Class ProgramHost
         Return ""
     End Function
 
-    ' Copies the files of the program folder to a new folder and sets its listener's port.
+    ' Copies the files of the program folder to a new folder and sets its listener's port; its
+    ' registration service is out of reach.
     Public Shared Function CopyOfProgram(ByVal port As Integer) As String
         Dim copy As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(copy)
@@ -103,6 +135,11 @@ Public Class ProgramHost
         Next
         Dim sql As New ProcessStartInfo("sqlite3", "settings.db ""UPDATE Predefinisano SET Value = 'localhost:" & port & "' WHERE Key = 'SocketIP'""") With {.WorkingDirectory = copy, .UseShellExecute = False}
         Process.Start(sql).WaitForExit()
+        Dim config As String = Path.Combine(copy, "RALVIDEXGear.exe.config")
+        File.WriteAllText(config, File.ReadAllText(config).Replace("127.0.0.1:8887", "127.0.0.1:1"))
+        For Each old As String In Directory.GetFiles(copy, "ecnn*.txt")
+            File.Delete(old)
+        Next
         Return copy
     End Function
 
@@ -131,8 +168,10 @@ Public Class ProgramHost
         Return Tray().ContextMenuStrip.Items.Cast(Of Windows.Forms.ToolStripItem)().Select(Function(i) If(i.Enabled, "", "-") & i.Text).ToArray()
     End Function
 
-    ' Clicks a tray item on a thread of its own, as a modal window it opens stays open.
+    ' Opens the tray menu and clicks an item on a thread of its own, as a modal window it opens
+    ' stays open.
     Public Sub Click(ByVal item As String)
+        Menu()
         Dim t As New Threading.Thread(Sub() Tray().ContextMenuStrip.Items.Cast(Of Windows.Forms.ToolStripItem)().First(Function(i) i.Text = item).PerformClick())
         t.SetApartmentState(Threading.ApartmentState.STA)
         t.Start()
@@ -163,10 +202,11 @@ Public Class ProgramHost
         Return Shown().Select(Function(f) f.Name & ":" & f.Text).ToArray()
     End Function
 
-    ' Closes the open windows of that name, waiting until they are gone.
-    Public Sub CloseForms(ByVal name As String)
+    ' Closes the open windows of that name (all shown windows for Nothing), waiting until they
+    ' are gone.
+    Public Sub CloseForms(Optional ByVal name As String = Nothing)
         For i As Integer = 1 To 50
-            Dim open As Windows.Forms.Form() = Shown().Where(Function(x) x.Name = name).ToArray()
+            Dim open As Windows.Forms.Form() = Shown().Where(Function(x) name Is Nothing OrElse x.Name = name).ToArray()
             If open.Length = 0 Then Exit Sub
             For Each f As Windows.Forms.Form In open.Where(Function(x) x.IsHandleCreated)
                 f.BeginInvoke(New Action(AddressOf f.Close))

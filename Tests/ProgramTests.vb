@@ -31,10 +31,17 @@ Public Class ProgramTests
         Try
             Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf, 8890))
             Assert.False(Directory.GetFiles(Path.Combine(Folder, "LOG"), "owner_*").Any(Function(f) File.GetLastWriteTime(f) > program.StartTime))
+            ' R1 with the registration service out of reach: the error lands in ecnn1.txt.
+            Assert.EndsWith("""0100""", ProgramHost.Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "1234", 8890))
+            For i As Integer = 1 To 50
+                If File.Exists(Path.Combine(Folder, "ecnn1.txt")) Then Exit For
+                Threading.Thread.Sleep(200)
+            Next
+            Assert.True(File.Exists(Path.Combine(Folder, "ecnn1.txt")), "ecnn1.txt")
 
             Dim updater As Process = Start("RalviDexUpdater.exe", "1111")
-            Assert.True(updater.WaitForExit(30000))
-            Assert.True(program.WaitForExit(10000))
+            Assert.True(updater.WaitForExit(30000), "updater")
+            Assert.True(program.WaitForExit(10000), "program")
             Dim restarted = Running().Where(Function(p) p.Id <> program.Id AndAlso p.Id <> updater.Id).ToList()
             Assert.Single(restarted)
             ' The restarted program listens on the port again.

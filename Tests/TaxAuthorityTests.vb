@@ -1,37 +1,16 @@
 Imports System.IO
-Imports System.Net
 Imports Xunit
 
 ''' <summary>The program against the tax authority's stand-in: token, commands and audit.</summary>
 Public Class TaxAuthorityTests
-
-    ' What the stand-in still holds for the device, asked with a token of its own.
-    Private Shared Function PendingCommands() As String
-        Using client As New WebClient()
-            Dim token As String = Newtonsoft.Json.Linq.JObject.Parse(client.DownloadString("http://127.0.0.1:8885/api/v3/sdc/token"))("token").ToString()
-            client.Headers.Add("TaxCoreAuthenticationToken", token)
-            Return client.DownloadString("http://127.0.0.1:8885/api/v3/sdc/commands")
-        End Using
-    End Function
-
-    Private Shared Function WaitFor(ByVal condition As Func(Of Boolean), ByVal seconds As Integer) As Boolean
-        For i As Integer = 1 To seconds * 5
-            If condition() Then Return True
-            Threading.Thread.Sleep(200)
-        Next
-        Return condition()
-    End Function
 
     ' A3 and A2: a call that needs a token runs tk.exe; "Preuzmi komande" fetches the commands and
     ' carries them out, each acknowledged; an expired token is fetched again; the online-status
     ' notice runs the commands that PUT status returns.
     <Fact>
     Public Sub CommandsAreFetchedExecutedAndAcknowledged()
-        Dim program As ProgramHost = ProgramHost.Program()
-        ProgramHost.TaxAuthority()
-        Assert.Equal("""0100""", ProgramHost.Pin("1234"))
         ' The PIN has the program fetch the commands at once.
-        Assert.True(WaitFor(Function() PendingCommands() = "[]", 20))
+        Dim program As ProgramHost = ProgramHost.Ready()
         Dim token As String = program.Field("E_SDC_TaxCoreAuthenticationToken")
 
         Assert.True(CDate(token.Split("#"c)(1)) > Now)
@@ -39,7 +18,7 @@ Public Class TaxAuthorityTests
         ProgramHost.Query("SE7A2K9Q.db", "DELETE FROM TaxRatesEng; DELETE FROM Predefinisano WHERE Key IN ('UpdateVerificationURL', 'EnvironmentParameters')")
         ProgramHost.TaxAuthority()
         program.Click("Preuzmi komande")
-        Assert.True(WaitFor(Function() PendingCommands() = "[]", 20))
+        Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]", 20))
         Assert.Equal("Ђ|20|ECAL" & vbLf & "Е|10|ECAL" & vbLf & "А|0|N-TAX" & vbLf, ProgramHost.Query("SE7A2K9Q.db", "SELECT Eng, Pcnt, Name FROM TaxRatesEng ORDER BY Name, Pcnt DESC"))
         Assert.Equal("http://127.0.0.1:8885/v/?vl=", program.Field("UpdateVerificationURL"))
         Assert.Contains("Stand-in Tax Authority", ProgramHost.Request("GET /api/v3/environment-parameters HTTP/1.1" & vbCrLf & vbCrLf))
@@ -51,10 +30,10 @@ Public Class TaxAuthorityTests
         ProgramHost.TaxAuthority()
         Threading.Thread.Sleep(16000)
         program.Click("Preuzmi komande")
-        Assert.True(WaitFor(Function() PendingCommands() = "[]", 20))
+        Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]", 20))
         Assert.NotEqual(token, program.Field("E_SDC_TaxCoreAuthenticationToken"))
         ProgramHost.TaxAuthority()
-        Assert.True(WaitFor(Function() PendingCommands() = "[]", 20))
+        Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]", 20))
         Assert.Contains("LPFR NotifyOnlineStatus", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
     End Sub
 End Class

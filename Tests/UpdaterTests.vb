@@ -56,21 +56,6 @@ Public Class UpdaterTests
             Next
             Return False
         End Function
-        Public Function Texts() As String
-            Dim r As String = ""
-            For Each f As Object In Windows.Forms.Application.OpenForms
-                For Each fi In f.GetType().GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                    If fi.FieldType Is GetType(String) Then r &= fi.Name & "=" & CStr(fi.GetValue(f)) & vbLf
-                Next
-                For Each c As Windows.Forms.Control In CType(f, Windows.Forms.Form).Controls
-                    r &= c.Name & "=" & c.Text & ";"
-                    For Each c2 As Windows.Forms.Control In c.Controls
-                        r &= c2.Name & "=" & c2.Text & ";"
-                    Next
-                Next
-            Next
-            Return r
-        End Function
     End Class
 
     ' U2: Button1 downloads the served file, stops the running RALVIDEXGear, keeps the old exe
@@ -90,13 +75,14 @@ Public Class UpdaterTests
         File.WriteAllText(Path.Combine(served, "RALVIDEXGear.exe"), newVersion)
         File.SetLastWriteTime(Path.Combine(served, "RALVIDEXGear.exe"), New DateTime(2026, 3, 4, 5, 6, 7))
         Dim port As Integer = FreePort()
+        Dim server As New Threading.Thread(Sub() Servers.UpdateServer.Run(port, served)) With {.IsBackground = True}
+        server.Start()
         ' The running program: a process named RalviDexGear that runs until it is stopped.
-        Dim running As Process = Process.Start(New ProcessStartInfo(Path.Combine(programFolder, "RalviDexGear"), "RALVIDEXGear.exe update " & port & " " & served) With {.WorkingDirectory = programFolder, .UseShellExecute = False})
+        Dim running As Process = Process.Start(New ProcessStartInfo(Path.Combine(programFolder, "RalviDexGear"), "RALVIDEXGear.exe update " & FreePort() & " " & served) With {.WorkingDirectory = programFolder, .UseShellExecute = False})
         Try
             ProgramHost.Request("GET /RALVIDEXGear.exe HTTP/1.1" & vbCrLf & vbCrLf, port)
             Dim updater As AppDomain = ProgramHost.Start(programFolder, "RalviDexUpdater.exe", "Test#http://127.0.0.1:" & port & "/RALVIDEXGear.exe")
             Assert.True(ProgramHost.Reach(Of Dialog)(updater).ClickDownload(newVersion.Length))
-            If Not running.WaitForExit(15000) Then Console.Error.WriteLine("DBG " & ProgramHost.Reach(Of Dialog)(updater).Texts() & String.Join(" | ", Process.GetProcessesByName("RalviDexGear").Select(Function(x) x.Id & " " & File.ReadAllText("/proc/" & x.Id & "/cmdline"))) & " running " & running.Id)
             Assert.True(running.WaitForExit(15000))
             Dim kept As String = Path.Combine(programFolder, "RALVIDEXGear.04032026_050607")
             For i As Integer = 1 To 50

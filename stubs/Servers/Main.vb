@@ -1,6 +1,7 @@
 ' Starts one of the stand-in servers of stubs/, each on 127.0.0.1 at the address its arguments name:
 '   StubServers.exe update <port> <folder>
 '   StubServers.exe taxcore <port> <commands file> [token lifetime in seconds]
+'   StubServers.exe licence <port>
 Imports System.Net
 Imports System.Net.Sockets
 
@@ -10,6 +11,8 @@ Public Module Main
         Select Case args(0)
             Case "update"
                 UpdateServer.Run(CInt(args(1)), args(2))
+            Case "licence"
+                LicenceServer.Run(CInt(args(1)))
             Case "taxcore"
                 TaxCoreServer.Run(CInt(args(1)), args(2), If(args.Length > 3, CInt(args(3)), 3600))
         End Select
