@@ -14,6 +14,8 @@ Partial Module Main
             Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
             AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
             IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/LOG")
+            ' The JSON the program writes takes its numbers from the culture: "." as the separator.
+            SetDefaultCulture(Globalization.CultureInfo.InvariantCulture)
 
             APPNAME = "WinLPFR"
             sDateFormat = "ddMMyyyyHHmm"
@@ -62,6 +64,7 @@ Partial Module Main
             AddHandler BW.RunWorkerCompleted, AddressOf BW_RunWorkerCompleted
 
             xAppContext = New AppContext()
+            frmAlert.UiThread = New WindowsFormsSynchronizationContext()
             StartItAll()
             Application.Run(xAppContext)
         End Sub

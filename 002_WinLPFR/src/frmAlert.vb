@@ -2,7 +2,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' A small notification window at the bottom right of the screen. showAlert returns at once: the
-''' window runs on a thread of its own, so worker threads may call it too, and it closes itself
+''' window is shown on the tray's thread, so worker threads may call it too, and it closes itself
 ''' after a short, medium or long time.
 ''' </summary>
 Public Class frmAlert
@@ -37,6 +37,9 @@ Public Class frmAlert
     Private lblExplain As New Label
     Private WithEvents tmrClose As New System.Windows.Forms.Timer
 
+    ' The tray's own thread, which shows every alert whichever thread asks (Sub Main sets it).
+    Public Shared UiThread As SynchronizationContext
+
     Public Sub New()
         Name = "frmAlert"
         FormBorderStyle = FormBorderStyle.None
@@ -69,13 +72,10 @@ Public Class frmAlert
         End Select
         Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
         Location = New Point(area.Right - Width - 10, area.Bottom - Height - 10)
-        Dim t As New Thread(Sub()
-                                tmrClose.Start()
-                                Application.Run(Me)
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.IsBackground = True
-        t.Start()
+        UiThread.Post(Sub(state)
+                          tmrClose.Start()
+                          Show()
+                      End Sub, Nothing)
     End Sub
 
     Private Sub tmrClose_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmrClose.Tick

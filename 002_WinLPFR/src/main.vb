@@ -91,7 +91,7 @@ Partial Module Main
     End Sub
 
     Public Function SetNumebrFormatSR(d As Decimal)
-        Dim nfi = New CultureInfo("sr-Cyrl-CS", False).NumberFormat
+        Dim nfi = New CultureInfo("sr-Cyrl-RS", False).NumberFormat
         nfi.CurrencyDecimalDigits = 3
         nfi.CurrencySymbol = "" 'din
         Dim snum = d.ToString("c", nfi).Trim()
