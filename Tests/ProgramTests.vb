@@ -46,6 +46,12 @@ Public Class ProgramTests
             Assert.Single(restarted)
             ' The restarted program listens on the port again.
             Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf, 8890))
+
+            ' H11: /restart keeps the PIN for the updater's restart, whose start-up verifies it.
+            Assert.EndsWith("""0100""", ProgramHost.Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "1234", 8890))
+            ProgramHost.Request("POST /api/v3/restart HTTP/1.1" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf, 8890)
+            Assert.True(ProgramHost.WaitFor(Function() Not Directory.Exists("/proc/" & restarted(0).Id), 20), "restarted")
+            Assert.True(ProgramHost.WaitFor(Function() ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf, 8890).Contains("""isPinRequired"":false"), 30))
         Finally
             For Each p As Process In Running()
                 If p.Id <> Process.GetCurrentProcess().Id Then p.Kill()

@@ -77,23 +77,22 @@ Public Class UpdaterTests
         Dim port As Integer = FreePort()
         Dim server As New Threading.Thread(Sub() Servers.UpdateServer.Run(port, served)) With {.IsBackground = True}
         server.Start()
-        ' The running program: a process named RalviDexGear that runs until it is stopped.
-        Dim running As Process = Process.Start(New ProcessStartInfo(Path.Combine(programFolder, "RalviDexGear"), "RALVIDEXGear.exe update " & FreePort() & " " & served) With {.WorkingDirectory = programFolder, .UseShellExecute = False})
+        ' The running program: a process named RalviDexGear that runs until it is stopped, started
+        ' apart from this process (through sh), as the updater finds it on a user's machine.
+        Dim sh As New ProcessStartInfo("sh", "-c ""./RalviDexGear RALVIDEXGear.exe update " & FreePort() & " " & served & " >/dev/null 2>&1 & echo $!""") With {.WorkingDirectory = programFolder, .UseShellExecute = False, .RedirectStandardOutput = True}
+        Dim pid As String = Process.Start(sh).StandardOutput.ReadLine().Trim()
         Try
             ProgramHost.Request("GET /RALVIDEXGear.exe HTTP/1.1" & vbCrLf & vbCrLf, port)
             Dim updater As AppDomain = ProgramHost.Start(programFolder, "RalviDexUpdater.exe", "Test#http://127.0.0.1:" & port & "/RALVIDEXGear.exe")
-            Assert.True(ProgramHost.Reach(Of Dialog)(updater).ClickDownload(newVersion.Length))
-            Assert.True(running.WaitForExit(15000))
-            Dim kept As String = Path.Combine(programFolder, "RALVIDEXGear.04032026_050607")
-            For i As Integer = 1 To 50
-                If File.Exists(kept) Then Exit For
-                Threading.Thread.Sleep(200)
-            Next
+            Assert.True(ProgramHost.Reach(Of Dialog)(updater).ClickDownload(newVersion.Length), "click")
+            Assert.True(ProgramHost.WaitFor(Function() Not Directory.Exists("/proc/" & pid), 15), "stopped")
+            ' The old exe is kept under the served file's date (its day and month in the culture's order).
+            Dim kept As Func(Of String()) = Function() Directory.GetFiles(programFolder, "RALVIDEXGear.*").Where(Function(f) Text.RegularExpressions.Regex.IsMatch(Path.GetFileName(f), "^RALVIDEXGear\.(04|03)(03|04)2026_050607$")).ToArray()
+            Assert.True(ProgramHost.WaitFor(Function() kept().Length = 1, 10), "kept")
             Threading.Thread.Sleep(500)
-            Assert.True(File.Exists(kept))
             Assert.Equal(newVersion, File.ReadAllText(Path.Combine(programFolder, "RALVIDEXGear.exe")))
         Finally
-            If Not running.HasExited Then running.Kill()
+            Process.Start("kill", pid).WaitForExit()
         End Try
     End Sub
 End Class

@@ -1119,12 +1119,12 @@ Public Class ESDCFixture
                     ' .Result wraps failures in AggregateException, so InnerException carries the
                     ' actual cause, such as the TaskCanceledException that a timeout produces.
                     responseString = client.PostAsync(Main.E_SDC_TaxCoreURL & "/api/v3/sdc/audit", json).Result.Content.ReadAsStringAsync().Result
-                    IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/log/w3.txt", vbCrLf & Now.ToString("dd.MM.yyyy HH:mm:ss") & " " & (responseString))
+                    IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/w3.txt", vbCrLf & Now.ToString("dd.MM.yyyy HH:mm:ss") & " " & (responseString))
 
                     If responseString = "" Then responseString = "#No response from server"
 
                 Catch ex As Exception
-                    IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/log/w3.txt", vbCrLf & Now.ToString("dd.MM.yyyy HH:mm:ss") & " " & ex.InnerException.Message)
+                    IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/w3.txt", vbCrLf & Now.ToString("dd.MM.yyyy HH:mm:ss") & " " & ex.InnerException.Message)
 
                     Return "#" & ex.InnerException.ToString
                 End Try

@@ -33,12 +33,15 @@ Partial Module Main
     Public bExportCertificateAPDU As Integer
 
     ''' <summary>
-    ''' Asks for the PIN with the PIN window, unless it is already open.
+    ''' Asks for the PIN with the PIN window, unless it is already open. The window, like every
+    ''' message here, is shown on the tray's thread (frmAlert.UiThread).
     ''' </summary>
     Public Sub CheckPINMain()
-        If Application.OpenForms.OfType(Of frmCertPWD).Any Then Exit Sub
-        Dim frm As New frmCertPWD
-        frm.ShowDialog()
+        frmAlert.UiThread.Post(Sub(state)
+                                   If Application.OpenForms.OfType(Of frmCertPWD).Any Then Exit Sub
+                                   Dim frm As New frmCertPWD
+                                   frm.ShowDialog()
+                               End Sub, Nothing)
     End Sub
 
     ''' <summary>
@@ -155,15 +158,15 @@ Partial Module Main
     End Function
 
     ''' <summary>
-    ''' The names of the audit packages in the card's folder, oldest first; with bLast only the
-    ''' newest.
+    ''' The names of the audit packages in the card's folder, newest first (the audit after an
+    ''' invoice sends the first); with bLast only the newest.
     ''' </summary>
     Public Function GetFiles(ByVal bLast As Boolean) As List(Of String)
         Dim sFolder As String = _ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\"
         Dim oFiles As New List(Of String)
         If Not Directory.Exists(sFolder) Then Return oFiles
-        oFiles = New DirectoryInfo(sFolder).GetFiles().OrderBy(Function(f) f.CreationTime).Select(Function(f) f.Name).ToList()
-        If bLast And oFiles.Count > 0 Then oFiles = New List(Of String) From {oFiles.Last()}
+        oFiles = New DirectoryInfo(sFolder).GetFiles().OrderByDescending(Function(f) f.CreationTime).Select(Function(f) f.Name).ToList()
+        If bLast And oFiles.Count > 0 Then oFiles = New List(Of String) From {oFiles.First()}
         Return oFiles
     End Function
 
@@ -188,10 +191,10 @@ Partial Module Main
     End Function
 
     Public Sub MsgbShow(ByVal sHours As String)
-        MsgBox("Postoje neposlati audit paketi stari " & sHours & " sati." & vbCrLf & "Proverite internet konekciju i pošaljite audit.", MsgBoxStyle.Exclamation, APPNAME)
+        frmAlert.UiThread.Post(Sub(state) MsgBox("Postoje neposlati audit paketi stari " & sHours & " sati." & vbCrLf & "Proverite internet konekciju i pošaljite audit.", MsgBoxStyle.Exclamation, APPNAME), Nothing)
     End Sub
 
     Public Sub MsgbShowReg(ByVal sText As String)
-        MsgBox("Aplikacija nije registrovana." & IIf(sText = "", "", vbCrLf & sText), MsgBoxStyle.Critical, APPNAME)
+        frmAlert.UiThread.Post(Sub(state) MsgBox("Aplikacija nije registrovana." & IIf(sText = "", "", vbCrLf & sText), MsgBoxStyle.Critical, APPNAME), Nothing)
     End Sub
 End Module

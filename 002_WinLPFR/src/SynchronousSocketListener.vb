@@ -851,8 +851,8 @@ Public Class SynchronousSocketListener
 
             If sRequest.Contains("/api/v3/restart") Then
                 Send(handler, "")
-                File.WriteAllText(My.Application.Info.DirectoryPath & "\HillTSUpdater.txt", (New HillSimpleEncrypter(sDateFormat)).EncryptData(_PIN))
-                System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath & "\HillTSUpdater.exe", "1111")
+                File.WriteAllText(My.Application.Info.DirectoryPath & "\RalviDexUpdater.txt", (New HillSimpleEncrypter(sDateFormat)).EncryptData(_PIN))
+                System.Diagnostics.Process.Start(IO.Path.Combine(My.Application.Info.DirectoryPath, "RalviDexUpdater.exe"), "1111")
             End If
 
             If sRequest.Contains("/api/v3/nonfiscal") Then
@@ -1074,6 +1074,7 @@ Public Class SynchronousSocketListener
 
                             Else
                                 sRespFromPOS = ", 1999 Undefined#Warning"
+                                Send(handler, ObradiErrorMessage(sRespFromPOS), , True, bHeader)
                             End If
                         Else
                             Send(handler, ObradiErrorMessage(sRespFromPOS), , True, bHeader)

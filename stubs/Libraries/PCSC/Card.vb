@@ -12,7 +12,13 @@ Namespace PCSC
     Public Class Card
         Private Shared ReadOnly AID As Byte() = {&HA0, &H0, &H0, &H7, &H48, &H46, &H4A, &H49, &H2D, &H54, &H61, &H78, &H43, &H6F, &H72, &H65}
         Private Shared ReadOnly StateLock As New Object()
-        Private bPinVerified As Boolean
+        ' The PIN, once verified, holds while the card stays powered: across connections that
+        ' leave it, until it is powered down, reset or taken out.
+        Private Shared bPinVerified As Boolean
+
+        Public Shared Sub PowerDown()
+            bPinVerified = False
+        End Sub
 
         Public Shared Function Folder() As String
             Return AppDomain.CurrentDomain.BaseDirectory

@@ -109,7 +109,10 @@ Namespace PCSC.Iso7816
 
         Public Sub Connect(ByVal name As String, ByVal mode As SCardShareMode, ByVal protocol As SCardProtocol)
             If name <> Card.ReaderName() Then Throw New PCSCException(SCardError.UnknownReader)
-            If Not Card.IsInserted() Then Throw New PCSCException(SCardError.NoSmartcard)
+            If Not Card.IsInserted() Then
+                Card.PowerDown()
+                Throw New PCSCException(SCardError.NoSmartcard)
+            End If
             ReaderName = name
             ActiveProtocol = SCardProtocol.T1
             card = New Card()
@@ -121,6 +124,7 @@ Namespace PCSC.Iso7816
         End Function
 
         Public Sub Disconnect(ByVal disposition As SCardReaderDisposition)
+            If disposition <> SCardReaderDisposition.Leave Then Card.PowerDown()
             card = Nothing
         End Sub
 
