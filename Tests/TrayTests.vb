@@ -80,7 +80,7 @@ Public Class TrayTests
             program.Click("Podesi IP")
             Assert.Equal("localhost:8888", program.Setting("SocketIP"))
             Assert.True(running.WaitForExit(20000))
-            Assert.Contains("Secket server zahteva restart!", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
+            Assert.True(ProgramHost.WaitFor(Function() File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Secket server zahteva restart!"), 10))
         Finally
             If Not running.HasExited Then running.Kill()
             ' The program the updater started, beside the one the tests run.

@@ -534,6 +534,7 @@ Partial Module Main
             Else
                 ssub = sNonFiscal.Substring(0, sNonFiscal.Length - 1)
             End If
+            sDeo1 = ssub
 
             If iPrintLaser = 0 Then
                 If _MODE = enumPrintMode.eESCPOS Then

@@ -56,6 +56,11 @@ Partial Module Main
             oZaglavljeRacuna = New SortedList(Of String, String)
             oExtenzijaRacuna = New SortedList(Of String, String)
             _privateFontCollection = New PrivateFontCollection()
+            ' The receipt font: a monospaced face with Cyrillic and its bold (DejaVu Sans Mono, from
+            ' Debian's fonts-dejavu-core), which the build puts beside the program.
+            For Each sFace As String In {"DejaVuSansMono.ttf", "DejaVuSansMono-Bold.ttf"}
+                AddFont(IO.File.ReadAllBytes(IO.Path.Combine(My.Application.Info.DirectoryPath, sFace)))
+            Next
             expectedEchoLock = New Object()
             expectedEchoReceived = New Threading.ManualResetEvent(False)
 

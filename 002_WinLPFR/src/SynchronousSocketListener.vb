@@ -863,7 +863,7 @@ Public Class SynchronousSocketListener
                 dataFromClient = dataFromClient.Replace(vbCrLf, "")
                 doc2.LoadXml(JsonConvert.DeserializeXmlNode("{ 'root': " & dataFromClient & "}").OuterXml)
                 xAppContext.Tray.Icon = My.Resources.Resources.s_ok1
-                Dim mmt = New MyPrint(CStr(0), CStr(iPrintLineLength), -1, CBool(doc2.InnerText), "")
+                Dim mmt = New MyPrint(CStr(0), "", iPrintLineLength, -1, doc2.InnerText)
             End If
 
             If sRequest.Contains("/api/v3/freetext") Then
