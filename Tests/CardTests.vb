@@ -47,10 +47,7 @@ Public Class CardTests
         program.CloseForms("frmCertPWD")
         ProgramHost.Card(False)
         Try
-            For i As Integer = 1 To 50
-                If program.Field("_PIN") = "" Then Exit For
-                Threading.Thread.Sleep(200)
-            Next
+            ProgramHost.WaitFor(Function() program.Field("_PIN") = "", 10)
             Assert.Equal("", program.Field("_PIN"))
             Threading.Thread.Sleep(1500)
             Assert.Contains("Card removed!", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))

@@ -11,11 +11,8 @@ Public Class FileDropTests
         Dim drop As String = Path.Combine(folder, "files")
         Directory.CreateDirectory(drop)
         File.Delete(Path.Combine(folder, "notif.txt"))
-        Dim sql As New ProcessStartInfo("sqlite3", "settings.db ""UPDATE Predefinisano SET Value = '2' WHERE Key = 'Socket_or_Printer_or_Files'; UPDATE Predefinisano SET Value = '" & drop & "' WHERE Key = 'Files_FilePath'""") With {.WorkingDirectory = folder, .UseShellExecute = False}
-        Process.Start(sql).WaitForExit()
-        Dim info As New ProcessStartInfo(Path.Combine(folder, "RalviDexGear"), "RALVIDEXGear.exe") With {.WorkingDirectory = folder, .UseShellExecute = False}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Dim program As Process = Process.Start(info)
+        ProgramHost.Query("settings.db", "UPDATE Predefinisano SET Value = '2' WHERE Key = 'Socket_or_Printer_or_Files'; UPDATE Predefinisano SET Value = '" & drop & "' WHERE Key = 'Files_FilePath'", folder)
+        Dim program As Process = ProgramHost.Run(folder, "RALVIDEXGear.exe")
         Try
             Assert.True(ProgramHost.WaitFor(Function() File.Exists(Path.Combine(folder, "notif.txt")) AndAlso File.ReadAllText(Path.Combine(folder, "notif.txt")).Contains("File watcher je startovan!"), 30))
             File.WriteAllText(Path.Combine(drop, "p1.json"), "POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "1234")

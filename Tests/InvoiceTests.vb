@@ -7,14 +7,6 @@ Public Class InvoiceTests
 
     Public Const Sale As String = "{""invoiceType"":""Normal"",""transactionType"":""Sale"",""cashier"":""Pera"",""payment"":[{""amount"":350,""paymentType"":""Cash""}],""items"":[{""name"":""Hleb"",""quantity"":2,""unitPrice"":100,""labels"":[""Ђ""],""totalAmount"":200},{""name"":""Mleko"",""quantity"":1,""unitPrice"":150,""labels"":[""Е""],""totalAmount"":150}]}"
 
-    Public Shared Function Post(ByVal path As String, ByVal body As String, Optional ByVal requestId As String = "r1") As String
-        Return ProgramHost.Request("POST " & path & " HTTP/1.1" & vbCrLf & "PAC: ABCDEF" & vbCrLf & "RequestId: " & requestId & vbCrLf & "Content-Length: " & Text.Encoding.UTF8.GetByteCount(body) & vbCrLf & vbCrLf & body)
-    End Function
-
-    Public Shared Function Body(ByVal answer As String) As String
-        Return answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
-    End Function
-
     ' H4 and H5: the card signs the invoice; the reply carries its number, taxes, verification URL,
     ' QR code and journal; the audit package and the stored reply follow, and the audit worker
     ' (BWWAUTO) sends the package.
@@ -24,9 +16,9 @@ Public Class InvoiceTests
         program.SetRegistered(True)
         Try
             Dim requestId As String = Guid.NewGuid().ToString()
-            Dim answer As String = Post("/api/v3/invoices", Sale, requestId)
+            Dim answer As String = ProgramHost.Post("/api/v3/invoices", Sale, requestId)
             Assert.StartsWith("HTTP/1.1 200 OK", answer)
-            Dim invoice As JObject = JObject.Parse(Body(answer))
+            Dim invoice As JObject = JObject.Parse(ProgramHost.Body(answer))
             Dim number As String = invoice("invoiceNumber").ToString()
             Assert.Matches("^SE7A2K9Q-SE7A2K9Q-\d+$", number)
             Assert.Equal(350D, CDec(invoice("totalAmount")))
@@ -51,20 +43,20 @@ Public Class InvoiceTests
         Dim program As ProgramHost = ProgramHost.Ready()
         program.SetRegistered(True)
         Try
-            Assert.Contains("""errors"":[""2805""]", Post("/api/v3/invoices", Sale.Replace("""name"":""Hleb"",", "")))
-            Assert.Contains("""errors"":[""2310""]", Post("/api/v3/invoices", Sale.Replace("""Е""", """Ж""")))
-            Assert.Contains("""errors"":[""2801""]", Post("/api/v3/invoices", Sale.Replace("""unitPrice"":150", """unitPrice"":150.1234")))
+            Assert.Contains("""errors"":[""2805""]", ProgramHost.Post("/api/v3/invoices", Sale.Replace("""name"":""Hleb"",", "")))
+            Assert.Contains("""errors"":[""2310""]", ProgramHost.Post("/api/v3/invoices", Sale.Replace("""Е""", """Ж""")))
+            Assert.Contains("""errors"":[""2801""]", ProgramHost.Post("/api/v3/invoices", Sale.Replace("""unitPrice"":150", """unitPrice"":150.1234")))
             ProgramHost.Card(False)
             Try
                 Assert.True(ProgramHost.WaitFor(Function() program.Field("_PIN") = "", 10))
                 ' The card's SELECT finds no card: the request ends in the listener's own 400.
-                Assert.StartsWith("HTTP/1.1 400 Bad Request", Post("/api/v3/invoices", Sale))
+                Assert.StartsWith("HTTP/1.1 400 Bad Request", ProgramHost.Post("/api/v3/invoices", Sale))
             Finally
                 ProgramHost.Card(True)
             End Try
             Threading.Thread.Sleep(4000)
             program.CloseForms()
-            Dim answer As String = Post("/api/v3/invoices", Sale)
+            Dim answer As String = ProgramHost.Post("/api/v3/invoices", Sale)
             Assert.StartsWith("HTTP/1.1 401", answer)
             Assert.Contains("""errors"":[""1500""]", answer)
             Assert.StartsWith("HTTP/1.1 401", ProgramHost.Request("GET /api/v3/environment-parameters HTTP/1.1" & vbCrLf & vbCrLf))
@@ -82,7 +74,7 @@ Public Class InvoiceTests
         program.SetRegistered(True)
         Dim number As String
         Try
-            number = JObject.Parse(Body(Post("/api/v3/invoices", Sale)))("invoiceNumber").ToString()
+            number = JObject.Parse(ProgramHost.Body(ProgramHost.Post("/api/v3/invoices", Sale)))("invoiceNumber").ToString()
         Finally
             program.SetRegistered(False)
         End Try
@@ -92,18 +84,18 @@ Public Class InvoiceTests
 
         Dim arp As String = Path.Combine("/tmp/LPFR/SE7A2K9Q", "SE7A2K9Q.arp")
         File.Delete(arp)
-        Assert.Equal("""0100""", Body(Post("/api/v3/startaudit", "")))
-        Assert.Equal("""2200""", Body(Post("/api/v3/startaudit", "")))
+        Assert.Equal("""0100""", ProgramHost.Body(ProgramHost.Post("/api/v3/startaudit", "")))
+        Assert.Equal("""2200""", ProgramHost.Body(ProgramHost.Post("/api/v3/startaudit", "")))
         Assert.True(ProgramHost.WaitFor(Function() ProgramHost.Query("SE7A2K9Q.db", "SELECT count(*) FROM Neposlato").Trim() = "0", 20))
         Assert.True(ProgramHost.WaitFor(Function() File.Exists(arp), 70))
         Assert.Contains("""auditRequestPayload""", File.ReadAllText(arp))
         program.Click("Preuzmi komande")
         Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]" AndAlso File.ReadAllText(Path.Combine(ProgramHost.Folder, "card.state")).Contains("Sum=0"), 20))
 
-        Dim state As JObject = JObject.Parse(Body(ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf)))
+        Dim state As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf)))
         Assert.False(CBool(state("isPinRequired")))
         Assert.False(CBool(state("isRegistered")))
-        Dim recap As JObject = JObject.Parse(Body(Post("/api/v3/recap", "{""fromDate"":""" & Now.ToString("yyyyMMdd") & """,""toDate"":""" & Now.ToString("yyyyMMdd") & """}")))
+        Dim recap As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Post("/api/v3/recap", "{""fromDate"":""" & Now.ToString("yyyyMMdd") & """,""toDate"":""" & Now.ToString("yyyyMMdd") & """}")))
         Assert.Contains(recap("recap")(0)("Items"), Function(i) i("name").ToString() = "Mleko")
         Assert.NotEmpty(recap("journal").ToString())
     End Sub

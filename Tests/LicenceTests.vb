@@ -11,15 +11,11 @@ Public Class LicenceTests
     <Fact>
     Public Sub RefusalKeepsTheProgramUnregistered()
         Dim program As ProgramHost = ProgramHost.Ready()
-        For i As Integer = 1 To 50
-            If File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Uređaj SE7A2K9Q (PIB 100000001) nije registrovan." & vbTab & "Server") Then Exit For
-            Threading.Thread.Sleep(200)
-        Next
+        ProgramHost.WaitFor(Function() File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Uređaj SE7A2K9Q (PIB 100000001) nije registrovan." & vbTab & "Server"), 10)
         Assert.Contains("Uređaj SE7A2K9Q (PIB 100000001) nije registrovan." & vbTab & "Server", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
         Assert.Equal("False", program.Field("isAllReg"))
         Assert.Contains("""isRegistered"":false", ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf))
-        Dim bytes As Integer = Text.Encoding.UTF8.GetByteCount(Invoice)
-        Dim answer As String = ProgramHost.Request("POST /api/v3/invoices HTTP/1.1" & vbCrLf & "PAC: ABCDEF" & vbCrLf & "RequestId: r1" & vbCrLf & "Content-Length: " & bytes & vbCrLf & vbCrLf & Invoice)
+        Dim answer As String = ProgramHost.Post("/api/v3/invoices", Invoice)
         Assert.StartsWith("HTTP/1.1 400", answer)
         Assert.Contains("""errors"":[""9931""]", answer)
         Assert.Contains(vbTab & "DEMO MODE" & vbTab, File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))

@@ -24,10 +24,7 @@ Public Class ProgramHost
             Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf)
             ' Up, as a user finds it: the timer's first status check has seen the card and the
             ' connection.
-            For i As Integer = 1 To 50
-                If Reach(Of ProgramHost)(Domain).Field("_INTERNET") = "X" Then Exit For
-                Threading.Thread.Sleep(200)
-            Next
+            WaitFor(Function() Reach(Of ProgramHost)(Domain).Field("_INTERNET") = "X", 10)
         End If
         Return Reach(Of ProgramHost)(Domain)
     End Function
@@ -53,8 +50,17 @@ Public Class ProgramHost
     End Sub
 
     ' Posts the PIN as the point of sale does and answers the body of the reply.
-    Public Shared Function Pin(ByVal code As String) As String
-        Dim answer As String = Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: " & code.Length & vbCrLf & vbCrLf & code)
+    Public Shared Function Pin(ByVal code As String, Optional ByVal port As Integer = 8888) As String
+        Return Body(Post("/api/v3/pin", code, port:=port))
+    End Function
+
+    ' Posts a body as the point of sale does, with its PAC and RequestId headers.
+    Public Shared Function Post(ByVal path As String, ByVal body As String, Optional ByVal requestId As String = "r1", Optional ByVal port As Integer = 8888) As String
+        Return Request("POST " & path & " HTTP/1.1" & vbCrLf & "PAC: ABCDEF" & vbCrLf & "RequestId: " & requestId & vbCrLf & "Content-Length: " & Encoding.UTF8.GetByteCount(body) & vbCrLf & vbCrLf & body, port)
+    End Function
+
+    ' The body of an answer, after its headers.
+    Public Shared Function Body(ByVal answer As String) As String
         Return answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
     End Function
 
@@ -99,9 +105,10 @@ Public Class ProgramHost
         Return condition()
     End Function
 
-    ' The rows sqlite3 gives for the query on a database of the program folder, one a line.
-    Public Shared Function Query(ByVal database As String, ByVal sql As String) As String
-        Dim info As New ProcessStartInfo("sqlite3", database & " """ & sql & """") With {.WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
+    ' The rows sqlite3 gives for the query on a database of the program folder (or of another
+    ' folder), one a line.
+    Public Shared Function Query(ByVal database As String, ByVal sql As String, Optional ByVal inFolder As String = Nothing) As String
+        Dim info As New ProcessStartInfo("sqlite3", database & " """ & sql & """") With {.WorkingDirectory = If(inFolder, Folder), .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
         Using p As Process = Process.Start(info)
             Dim rows As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
@@ -133,14 +140,21 @@ Public Class ProgramHost
         For Each f As String In Directory.GetFiles(Folder)
             File.Copy(f, Path.Combine(copy, Path.GetFileName(f)))
         Next
-        Dim sql As New ProcessStartInfo("sqlite3", "settings.db ""UPDATE Predefinisano SET Value = 'localhost:" & port & "' WHERE Key = 'SocketIP'""") With {.WorkingDirectory = copy, .UseShellExecute = False}
-        Process.Start(sql).WaitForExit()
+        Query("settings.db", "UPDATE Predefinisano SET Value = 'localhost:" & port & "' WHERE Key = 'SocketIP'", copy)
         Dim config As String = Path.Combine(copy, "RALVIDEXGear.exe.config")
         File.WriteAllText(config, File.ReadAllText(config).Replace("127.0.0.1:8887", "127.0.0.1:1"))
         For Each old As String In Directory.GetFiles(copy, "ecnn*.txt")
             File.Delete(old)
         Next
         Return copy
+    End Function
+
+    ' Starts a program of the folder as its own process through the runtime copy named
+    ' RalviDexGear, as the README says.
+    Public Shared Function Run(ByVal programFolder As String, ByVal exe As String, Optional ByVal args As String = "") As Process
+        Dim info As New ProcessStartInfo(Path.Combine(programFolder, "RalviDexGear"), exe & " " & args) With {.WorkingDirectory = programFolder, .UseShellExecute = False}
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Return Process.Start(info)
     End Function
 
     ' The rest runs inside the program's domain.
@@ -152,10 +166,6 @@ Public Class ProgramHost
     ' A field of module Main, as text.
     Public Function Field(ByVal name As String) As String
         Return CStr(GetType(WinLPFR.AppContext).Assembly.GetType("WinLPFR.Main").GetField(name, Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing))
-    End Function
-
-    Public Function Ibfm() As String
-        Return WinLPFR.My.MySettings.Default.IBFM
     End Function
 
     Public Function Tray() As Windows.Forms.NotifyIcon
@@ -194,12 +204,9 @@ Public Class ProgramHost
 
     ' The windows shown as "name:text", waiting up to a few seconds for one whose text holds wanted.
     Public Function Forms(Optional ByVal wanted As String = Nothing) As String()
-        For i As Integer = 1 To 50
-            Dim open As String() = Shown().Select(Function(f) f.Name & ":" & f.Text).ToArray()
-            If wanted Is Nothing OrElse open.Any(Function(f) f.Contains(wanted)) Then Return open
-            Threading.Thread.Sleep(100)
-        Next
-        Return Shown().Select(Function(f) f.Name & ":" & f.Text).ToArray()
+        Dim open As Func(Of String()) = Function() Shown().Select(Function(f) f.Name & ":" & f.Text).ToArray()
+        If wanted IsNot Nothing Then WaitFor(Function() open().Any(Function(f) f.Contains(wanted)), 5)
+        Return open()
     End Function
 
     ' Closes the open windows of that name (all shown windows for Nothing), waiting until they

@@ -12,13 +12,6 @@ Public Class ProgramTests
     ' that other tests run on 8888.
     Private Shared ReadOnly Folder As String = ProgramHost.CopyOfProgram(8890)
 
-    ' Starts a program through the runtime copy named RalviDexGear, as the README says.
-    Private Shared Function Start(ByVal exe As String, Optional ByVal args As String = "") As Process
-        Dim info As New ProcessStartInfo(Path.Combine(Folder, "RalviDexGear"), exe & " " & args) With {.WorkingDirectory = Folder, .UseShellExecute = False}
-        info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Return Process.Start(info)
-    End Function
-
     Private Shared Function Running() As Process()
         Return Process.GetProcessesByName("RalviDexGear")
     End Function
@@ -27,19 +20,15 @@ Public Class ProgramTests
     ' U3: the updater with "1111" stops it and starts it again.
     <Fact>
     Public Sub StartsListensAndRestartsThroughTheUpdater()
-        Dim program As Process = Start("RALVIDEXGear.exe")
+        Dim program As Process = ProgramHost.Run(Folder, "RALVIDEXGear.exe")
         Try
             Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf, 8890))
             Assert.False(Directory.GetFiles(Path.Combine(Folder, "LOG"), "owner_*").Any(Function(f) File.GetLastWriteTime(f) > program.StartTime))
             ' R1 with the registration service out of reach: the error lands in ecnn1.txt.
-            Assert.EndsWith("""0100""", ProgramHost.Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "1234", 8890))
-            For i As Integer = 1 To 50
-                If File.Exists(Path.Combine(Folder, "ecnn1.txt")) Then Exit For
-                Threading.Thread.Sleep(200)
-            Next
-            Assert.True(File.Exists(Path.Combine(Folder, "ecnn1.txt")), "ecnn1.txt")
+            Assert.Equal("""0100""", ProgramHost.Pin("1234", 8890))
+            Assert.True(ProgramHost.WaitFor(Function() File.Exists(Path.Combine(Folder, "ecnn1.txt")), 10), "ecnn1.txt")
 
-            Dim updater As Process = Start("RalviDexUpdater.exe", "1111")
+            Dim updater As Process = ProgramHost.Run(Folder, "RalviDexUpdater.exe", "1111")
             Assert.True(updater.WaitForExit(30000), "updater")
             Assert.True(program.WaitForExit(10000), "program")
             Dim restarted = Running().Where(Function(p) p.Id <> program.Id AndAlso p.Id <> updater.Id).ToList()
@@ -48,8 +37,8 @@ Public Class ProgramTests
             Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf, 8890))
 
             ' H11: /restart keeps the PIN for the updater's restart, whose start-up verifies it.
-            Assert.EndsWith("""0100""", ProgramHost.Request("POST /api/v3/pin HTTP/1.1" & vbCrLf & "Content-Length: 4" & vbCrLf & vbCrLf & "1234", 8890))
-            ProgramHost.Request("POST /api/v3/restart HTTP/1.1" & vbCrLf & "Content-Length: 0" & vbCrLf & vbCrLf, 8890)
+            Assert.Equal("""0100""", ProgramHost.Pin("1234", 8890))
+            ProgramHost.Post("/api/v3/restart", "", port:=8890)
             Assert.True(ProgramHost.WaitFor(Function() Not Directory.Exists("/proc/" & restarted(0).Id), 20), "restarted")
             Assert.True(ProgramHost.WaitFor(Function() ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf, 8890).Contains("""isPinRequired"":false"), 30))
         Finally

@@ -72,9 +72,8 @@ Public Class TrayTests
     <Fact>
     Public Sub SetIpStoresTheAddressAndRestartsThroughTheUpdater()
         Dim program As ProgramHost = ProgramHost.Program()
-        Dim sql As New ProcessStartInfo("sqlite3", "settings.db ""UPDATE Predefinisano SET Value = 'localhost:8889' WHERE Key = 'SocketIP'""") With {.WorkingDirectory = ProgramHost.Folder, .UseShellExecute = False}
-        Process.Start(sql).WaitForExit()
-        Dim running As Process = Process.Start(New ProcessStartInfo(Path.Combine(ProgramHost.Folder, "RalviDexGear"), "StubServers.exe update 8095 " & Path.GetTempPath()) With {.WorkingDirectory = ProgramHost.Folder, .UseShellExecute = False})
+        ProgramHost.Query("settings.db", "UPDATE Predefinisano SET Value = 'localhost:8889' WHERE Key = 'SocketIP'")
+        Dim running As Process = ProgramHost.Run(ProgramHost.Folder, "StubServers.exe", "update 8095 " & Path.GetTempPath())
         Try
             ProgramHost.Request("GET / HTTP/1.1" & vbCrLf & vbCrLf, 8095)
             program.Click("Podesi IP")
