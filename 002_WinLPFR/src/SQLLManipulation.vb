@@ -665,12 +665,12 @@ Public Class SQLLManipulation
                 dSuma += rowx("SumOfKolicina")
 
                 If dictPorez.ContainsKey(rowx("invoiceCounterExtension")) Then
-                    dictPorez.Item(rowx("invoiceCounterExtension")) = dictPorez.Item(rowx("invoiceCounterExtension")) & ",{'label':'" & rowx("Naziv") & "', 'Amount':" & FormatNumber(rowx("SumOfKolicina"), 2) & "}"
+                    dictPorez.Item(rowx("invoiceCounterExtension")) = dictPorez.Item(rowx("invoiceCounterExtension")) & ",{'label':'" & rowx("Naziv") & "', 'Amount':" & FormatNumber(rowx("SumOfKolicina"), 2, , , TriState.False) & "}"
                     dictPorezPrint.Item(rowx("invoiceCounterExtension")) = dictPorezPrint.Item(rowx("invoiceCounterExtension")) & sNazivArtikla
 
                     dicdIznosPorez.Item(rowx("invoiceCounterExtension")) += rowx("SumOfKolicina")
                 Else
-                    dictPorez.Add(rowx("invoiceCounterExtension"), ",{'label':'" & rowx("Naziv") & "', 'Amount':" & FormatNumber(rowx("SumOfKolicina"), 2) & "}")
+                    dictPorez.Add(rowx("invoiceCounterExtension"), ",{'label':'" & rowx("Naziv") & "', 'Amount':" & FormatNumber(rowx("SumOfKolicina"), 2, , , TriState.False) & "}")
                     dictPorezPrint.Add(rowx("invoiceCounterExtension"), sNazivArtikla)
                     dicdIznosPorez.Add(rowx("invoiceCounterExtension"), rowx("SumOfKolicina"))
                 End If
