@@ -10,6 +10,8 @@ Imports System.Text
 Public Class ProgramHost
     Inherits MarshalByRefObject
 
+    ' Where the receipt printer's stand-in keeps the jobs that the CUPS queue XPOS sends it.
+    Public Shared ReadOnly Printed As String = "/tmp/LPFR/printer"
     Public Shared ReadOnly Folder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "bin", "Debug"))
     Private Shared Domain As AppDomain
 
@@ -19,6 +21,8 @@ Public Class ProgramHost
             ' The stand-ins of the outside servers, at the addresses the program's settings name.
             Dim licence As New Threading.Thread(Sub() Servers.LicenceServer.Run(8887)) With {.IsBackground = True}
             licence.Start()
+            Dim printer As New Threading.Thread(Sub() Servers.PrinterServer.Run(9100, Printed)) With {.IsBackground = True}
+            printer.Start()
             TaxAuthority()
             Domain = Start(Folder, "RALVIDEXGear.exe")
             Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf)
@@ -62,6 +66,12 @@ Public Class ProgramHost
     ' The body of an answer, after its headers.
     Public Shared Function Body(ByVal answer As String) As String
         Return answer.Substring(answer.IndexOf(vbCrLf & vbCrLf) + 4)
+    End Function
+
+    ' The jobs the printer received since a moment, oldest first, each as text of its bytes
+    ' (Latin-1, one character a byte).
+    Public Shared Function PrintJobs(ByVal since As Date) As String()
+        Return New DirectoryInfo(Printed).GetFiles("*.prn").Where(Function(f) f.LastWriteTime >= since).OrderBy(Function(f) f.LastWriteTime).Select(Function(f) Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(f.FullName))).ToArray()
     End Function
 
     ' Starts the tax authority's stand-in on 127.0.0.1:8885, the card's tax-authority URL, once,
@@ -161,6 +171,18 @@ Public Class ProgramHost
 
     Public Sub SetRegistered(ByVal registered As Boolean)
         WinLPFR.Main.isAllReg = registered
+    End Sub
+
+    Public Sub SetField(ByVal name As String, ByVal value As Object)
+        GetType(WinLPFR.AppContext).Assembly.GetType("WinLPFR.Main").GetField(name).SetValue(Nothing, value)
+    End Sub
+
+    ' The program taking its requests from a folder, joined as its start does it when the
+    ' setting Socket_or_Printer_or_Files is 2.
+    Public Sub WatchFolder(ByVal extension As String, ByVal path As String)
+        WinLPFR.Main.Files_FileExtension = extension
+        WinLPFR.Main.Files_FilePath = path
+        Dim startme As New WinLPFR.SynchronousSocketListener()
     End Sub
 
     ' A field of module Main, as text.

@@ -6,7 +6,8 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Module EscPOS
 
-    Public PrinterName As String = ""
+    ' The setting XPOS, read at start; MainPrint sets it again before its receipt.
+    Public PrinterName As String = _XPOS
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Private Class DOCINFO

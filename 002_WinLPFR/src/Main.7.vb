@@ -476,6 +476,9 @@ Partial Module Main
 
             Next
 
+            ' Done drawing: on Mono, a bitmap's Graphics left to the finalizer after the bitmap was
+            ' printed crashes libgdiplus.
+            G.Dispose()
             bm1 = B
             PrintToXPOSFreeText()
         End Sub

@@ -199,7 +199,7 @@ Partial Module Main
             e.Graphics.DrawImage(bm1, marg1, marg2)
         End Sub
         Private Sub pdDoc_PrintPage(sender As Object, e As PrintPageEventArgs)
-            Dim fontFamily As FontFamily = _privateFontCollection.Families(0)
+            Dim fontFamily As FontFamily = ReceiptFontFamily()
             Dim printFont As New Font(fontFamily, 8)
             Dim fontBold As New Font(fontFamily, 8, FontStyle.Bold)
 
@@ -326,7 +326,7 @@ Partial Module Main
 
             End If
 
-            Dim fontFamily As FontFamily = _privateFontCollection.Families(0)
+            Dim fontFamily As FontFamily = ReceiptFontFamily()
 
             Dim prinFont As New Font(fontFamily, 12 + 5, FontStyle.Bold)
             Dim prinFont1 As New Font(fontFamily, 10 + 2, FontStyle.Bold)
@@ -416,7 +416,7 @@ Partial Module Main
             writer.Close()
             EscPOS.PrintBytes(stream.ToArray())
 
-            Dim fontFamily As FontFamily = _privateFontCollection.Families(0)
+            Dim fontFamily As FontFamily = ReceiptFontFamily()
             Dim prinFont As New Font(fontFamily, 17)
             Dim prinFont1 As New Font(fontFamily, 17, FontStyle.Bold)
 

@@ -605,7 +605,7 @@ Partial Module Main
 
                         Dim NewFontFamily As Drawing.FontFamily
 
-                        NewFontFamily = _privateFontCollection.Families(0)
+                        NewFontFamily = ReceiptFontFamily()
                         Dim iPomY = 30
                         If iLen = 32 Then iPomY = 29
 

@@ -68,6 +68,13 @@ Partial Module Main
         End Try
     End Sub
 
+    ' The receipt font's family. Mono's libgdiplus draws the faces of a private collection as empty
+    ' boxes, so there the installed face of the same name is taken.
+    Public Function ReceiptFontFamily() As FontFamily
+        If Environment.OSVersion.Platform = PlatformID.Unix Then Return New FontFamily(_privateFontCollection.Families(0).Name)
+        Return _privateFontCollection.Families(0)
+    End Function
+
 
     Private Sub Form1_UIThreadException(sender As Object, t As Threading.ThreadExceptionEventArgs)
         Try

@@ -2,6 +2,7 @@
 '   StubServers.exe update <port> <folder>
 '   StubServers.exe taxcore <port> <commands file> [token lifetime in seconds]
 '   StubServers.exe licence <port>
+'   StubServers.exe printer <port> <folder>
 Imports System.Net
 Imports System.Net.Sockets
 
@@ -13,6 +14,8 @@ Public Module Main
                 UpdateServer.Run(CInt(args(1)), args(2))
             Case "licence"
                 LicenceServer.Run(CInt(args(1)))
+            Case "printer"
+                PrinterServer.Run(CInt(args(1)), args(2))
             Case "taxcore"
                 TaxCoreServer.Run(CInt(args(1)), args(2), If(args.Length > 3, CInt(args(3)), 3600))
         End Select
