@@ -128,11 +128,16 @@ Public Class SerialPair
         reader.Start()
     End Sub
 
+    ' What the far end received.
+    Public Function Bytes() As Byte()
+        SyncLock Received
+            Return Received.ToArray()
+        End SyncLock
+    End Function
+
     ' What the far end received, as code page 1251 text.
     Public Function Text() As String
-        SyncLock Received
-            Return Encoding.GetEncoding(1251).GetString(Received.ToArray())
-        End SyncLock
+        Return Encoding.GetEncoding(1251).GetString(Bytes())
     End Function
 
     ' The FP600 frames received (01 LEN SEQ CMD DATA 05 BCC 03), each as "command;data".

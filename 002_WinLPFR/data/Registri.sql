@@ -9,6 +9,7 @@ INSERT INTO Predefinisano (Key, Value, Opis) VALUES
 CREATE TABLE Notifications (Naslov TEXT PRIMARY KEY, Flags TEXT);
 -- The FP600 tax group and its label.
 CREATE TABLE TaxRates (Stopa TEXT PRIMARY KEY, Eng TEXT);
+INSERT INTO TaxRates (Stopa, Eng) VALUES ('Ђ', 'Ђ'), ('Е', 'Е'), ('А', 'А');
 CREATE TABLE TaxRatesEng (Eng TEXT PRIMARY KEY, Pcnt NUMERIC, Name TEXT, Type INTEGER, RateID INTEGER, CategoryID INTEGER, groupID INTEGER);
 CREATE TABLE RequestsWeb (Number INTEGER PRIMARY KEY AUTOINCREMENT, Request TEXT, Response TEXT, ESDCNumber TEXT, Tip INTEGER, ESDCDate TEXT, PosRequestID TEXT);
 CREATE TABLE LSI (RequestID TEXT PRIMARY KEY, JSOn TEXT);

@@ -152,6 +152,19 @@ Partial Module Main
 
         End If
     End Sub
+    ' Mono's SerialPort never raises DataReceived: there this thread, started with the program,
+    ' hands what waits on the open FP600 ports to their handlers.
+    Public Sub WatchSerialPorts()
+        Do
+            Try
+                If spFP600Status IsNot Nothing AndAlso spFP600Status.IsOpen AndAlso spFP600Status.BytesToRead > 0 Then sp600x_DataReceived(spFP600Status, Nothing)
+                If spFP600Printer IsNot Nothing AndAlso spFP600Printer.IsOpen AndAlso spFP600Printer.BytesToRead > 0 Then sp600_DataReceived(spFP600Printer, Nothing)
+            Catch ex As Exception
+            End Try
+            Thread.Sleep(20)
+        Loop
+    End Sub
+
     Public Function addByteToArray(bArray As Byte(), newByte As Byte, bStart As Boolean) As Byte()
         Dim newArray(bArray.Length) As Byte
         If bStart Then
@@ -188,7 +201,7 @@ Partial Module Main
         Dim lTotal As Long
         Select Case iCommand
             Case 48
-                sql.AddToFiskalniRacun("48", "", iCounter, sresponseData.Split(";")(0), params)
+                sql.AddToFiskalniRacun("48", "", iCounter, 0, sresponseData.Split(";")(0))
                 Dim brrredovi() As Byte = System.Text.Encoding.GetEncoding(1251).GetBytes("0001,0000001")
                 aChecksumCalc = MergeTwoArrays(brrredovi, StatusBytes)
                 _ISRECEIPTOPEN = True

@@ -63,6 +63,10 @@ Partial Module Main
             Next
             expectedEchoLock = New Object()
             expectedEchoReceived = New Threading.ManualResetEvent(False)
+            If Environment.OSVersion.Platform = PlatformID.Unix Then
+                Dim serialWatch As New Threading.Thread(AddressOf WatchSerialPorts) With {.IsBackground = True}
+                serialWatch.Start()
+            End If
 
             BW = New System.ComponentModel.BackgroundWorker With {.WorkerSupportsCancellation = True}
             AddHandler BW.DoWork, AddressOf BW_DoWork
