@@ -76,7 +76,7 @@ Public Class SerialTests
 
     ' With _MODE 0 the frames pass on to the printer on Port2 and are recorded (Saobracaj,
     ' FiskalniRacun); 56 closes the receipt into an invoice, sent to the V-SDC server (none set) and
-    ' recorded.
+    ' recorded, and the next receipt starts empty.
     <Fact>
     Public Sub FramesPassOnToThePrinter()
         Dim program As ProgramHost = ProgramHost.Ready()
@@ -95,11 +95,12 @@ Public Class SerialTests
                 Next
                 Assert.Equal(frames, printer.Bytes())
                 Assert.True(ProgramHost.WaitFor(Function() ProgramHost.Query("SE7A2K9Q.db", "SELECT group_concat(FriendlyName, '|') FROM (SELECT FriendlyName FROM Saobracaj ORDER BY ID DESC LIMIT 4)").Trim() = "56|53|52|48", 10))
-                Assert.Equal("48|52|53", ProgramHost.Query("SE7A2K9Q.db", "SELECT group_concat(Command, '|') FROM FiskalniRacun").Trim())
                 Assert.True(ProgramHost.WaitFor(Function() invoices <> ProgramHost.Query("SE7A2K9Q.db", "SELECT count(*) FROM RequestsWeb"), 10))
                 Dim invoice As String = ProgramHost.Query("SE7A2K9Q.db", "SELECT Request FROM RequestsWeb ORDER BY Number DESC LIMIT 1")
                 Assert.Contains("<cashier>Pera</cashier>", invoice)
-                Assert.Contains("<name>Sok</name>", invoice)
+                Assert.Contains("<name>Sok</name><quantity>2</quantity>", invoice)
+                ' The receipt's rows (FiskalniRacun) go with its close.
+                Assert.Equal("0", ProgramHost.Query("SE7A2K9Q.db", "SELECT count(*) FROM FiskalniRacun").Trim())
             Finally
                 program.SetField("_MODE", 1)
                 program.SetRegistered(False)

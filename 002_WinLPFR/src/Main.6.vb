@@ -62,6 +62,9 @@ Partial Module Main
                             Dim esdcDocument As New Xml.XmlDocument
                             esdcDocument.LoadXml(JsonConvert.DeserializeXmlNode(sJSON).OuterXml)
                             sql.AddToWebSaobracaj(esdcDocument.OuterXml, result.fullXMLNResponse, result.invoiceNumber, 0, result.sdcDateTime)
+                            ' Closed, as in the simulated printer: the next receipt starts empty.
+                            _ISRECEIPTOPEN = False
+                            sql.DeleteFromFiskalni()
                         End If
 
                     Case 53
