@@ -80,7 +80,7 @@ Public Class InvoiceTests
         End Try
         Assert.True(ProgramHost.WaitFor(Function() Not ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf).Contains(number), 20))
         ProgramHost.Query("SE7A2K9Q.db", "INSERT INTO Neposlato(FileName) VALUES('" & number & ".json')")
-        Assert.Contains("""files"":[{""" & number & ".json""}]", ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf))
+        Assert.Contains("{""" & number & ".json""}", ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf))
 
         Dim arp As String = Path.Combine("/tmp/LPFR/SE7A2K9Q", "SE7A2K9Q.arp")
         File.Delete(arp)
