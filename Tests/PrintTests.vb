@@ -10,7 +10,10 @@ Public Class PrintTests
 
     ' Waits for the printer to receive jobs since a moment that together hold each of the parts.
     Private Shared Function Printed(ByVal since As Date, ParamArray parts() As String) As Boolean
-        Return ProgramHost.WaitFor(Function() parts.All(Function(p) ProgramHost.PrintJobs(since).Any(Function(j) j.Contains(p))), 30)
+        Return ProgramHost.WaitFor(Function()
+                                       Dim jobs As String() = ProgramHost.PrintJobs(since)
+                                       Return parts.All(Function(p) jobs.Any(Function(j) j.Contains(p)))
+                                   End Function, 30)
     End Function
 
     ' P1: a signed invoice's receipt goes out through PrintDocument (PostScript, its text in the

@@ -185,14 +185,14 @@ Public Class ProgramHost
         Dim startme As New WinLPFR.SynchronousSocketListener()
     End Sub
 
+    Public Sub CloseSerial()
+        WinLPFR.Main.spFP600Status.Close()
+        WinLPFR.Main.spFP600Printer.Close()
+    End Sub
+
     ' The FP600 lines toward the point of sale (Port1) and the printer (Port2), opened as the start
-    ' opens them when Socket_or_Printer_or_Files is 1; Nothing closes them.
+    ' opens them when Socket_or_Printer_or_Files is 1.
     Public Sub OpenSerial(ByVal port1 As String, ByVal port2 As String)
-        If port1 Is Nothing Then
-            WinLPFR.Main.spFP600Status.Close()
-            WinLPFR.Main.spFP600Printer.Close()
-            Exit Sub
-        End If
         WinLPFR.Main.spFP600Status = New IO.Ports.SerialPort(port1, WinLPFR.Main._BaudRate1, IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)
         WinLPFR.Main.spFP600Status.Open()
         WinLPFR.Main.spFP600Printer = New IO.Ports.SerialPort(port2, WinLPFR.Main._BaudRate2, IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)

@@ -69,7 +69,7 @@ Public Class SerialTests
                 Assert.Equal("FP-600 1.0", Ask(pos, 90, ""))
             Finally
                 program.SetRegistered(False)
-                program.OpenSerial(Nothing, Nothing)
+                program.CloseSerial()
             End Try
         End Using
     End Sub
@@ -104,7 +104,7 @@ Public Class SerialTests
             Finally
                 program.SetField("_MODE", 1)
                 program.SetRegistered(False)
-                program.OpenSerial(Nothing, Nothing)
+                program.CloseSerial()
             End Try
         End Using
     End Sub
