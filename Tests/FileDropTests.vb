@@ -126,6 +126,6 @@ Public Class FileDropTests
         Dim notif As String = Path.Combine(ProgramHost.Folder, "notif.txt")
         Dim known As Integer = If(File.Exists(notif), File.ReadAllText(notif).Length, 0)
         program.WatchFolder("json", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
-        Assert.True(ProgramHost.WaitFor(Function() File.ReadAllText(notif).Substring(known).Contains("Ne postoji folder za razmenu podataka!"), 10))
+        Assert.True(ProgramHost.WaitFor(Function() File.Exists(notif) AndAlso File.ReadAllText(notif).Substring(known).Contains("Ne postoji folder za razmenu podataka!"), 10))
     End Sub
 End Class

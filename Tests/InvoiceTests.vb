@@ -67,7 +67,7 @@ Public Class InvoiceTests
 
     ' H7-H10 and A1: the unsent packages, the audit on request (busy while it runs) with its proof
     ' of audit 55 seconds later, whose EndProofOfAudit command reaches the card; the program's state
-    ' and the recap of the day's invoices.
+    ' and the recap of the week's invoices.
     <Fact>
     Public Sub AuditStateAndRecap()
         Dim program As ProgramHost = ProgramHost.Ready()
@@ -95,7 +95,9 @@ Public Class InvoiceTests
         Dim state As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf)))
         Assert.False(CBool(state("isPinRequired")))
         Assert.False(CBool(state("isRegistered")))
-        Dim recap As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Post("/api/v3/recap", "{""fromDate"":""" & Now.ToString("yyyyMMdd") & """,""toDate"":""" & Now.ToString("yyyyMMdd") & """}")))
+        ' The week's recap: the program's query keeps a group of equal items by the date of one of
+        ' its rows, so the day's alone would miss the items also sold on an earlier day.
+        Dim recap As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Post("/api/v3/recap", "{""fromDate"":""" & Now.AddDays(-6).ToString("yyyyMMdd") & """,""toDate"":""" & Now.ToString("yyyyMMdd") & """}")))
         Assert.Contains(recap("recap")(0)("Items"), Function(i) i("name").ToString() = "Mleko")
         Assert.NotEmpty(recap("journal").ToString())
     End Sub

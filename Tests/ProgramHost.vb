@@ -47,10 +47,16 @@ Public Class ProgramHost
         Return CType(d.CreateInstanceFromAndUnwrap(GetType(T).Assembly.Location, GetType(T).FullName), T)
     End Function
 
-    ' Puts the stand-in card in the reader or takes it out, through its settings file.
+    ' Puts the stand-in card in the reader or takes it out, through its settings file. Put back,
+    ' it waits until a status check (every three seconds) begun after has seen it, as a user waits
+    ' for the tray before giving the PIN: one begun before would drop that PIN.
     Public Shared Sub Card(ByVal inserted As Boolean)
         Dim file As String = Path.Combine(Folder, "card.txt")
         IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("Inserted=" & If(inserted, 0, 1), "Inserted=" & If(inserted, 1, 0)))
+        If inserted Then
+            Threading.Thread.Sleep(3500)
+            WaitFor(Function() Not Program().Field("bPreviousState").StartsWith("-"), 10)
+        End If
     End Sub
 
     ' Posts the PIN as the point of sale does and answers the body of the reply.
@@ -93,7 +99,8 @@ Public Class ProgramHost
     Public Shared Function Ready() As ProgramHost
         Dim started As ProgramHost = Program()
         TaxAuthority()
-        If Pin("1234") <> """0100""" Then Throw New InvalidOperationException("PIN")
+        Dim answer As String = Pin("1234")
+        If answer <> """0100""" Then Throw New InvalidOperationException("PIN: " & answer)
         If Not WaitFor(Function() PendingCommands() = "[]", 20) Then Throw New InvalidOperationException("commands")
         Return started
     End Function
@@ -116,9 +123,9 @@ Public Class ProgramHost
     End Function
 
     ' The rows sqlite3 gives for the query on a database of the program folder (or of another
-    ' folder), one a line.
+    ' folder), one a line; it waits up to ten seconds while the program holds the database.
     Public Shared Function Query(ByVal database As String, ByVal sql As String, Optional ByVal inFolder As String = Nothing) As String
-        Dim info As New ProcessStartInfo("sqlite3", database & " """ & sql & """") With {.WorkingDirectory = If(inFolder, Folder), .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
+        Dim info As New ProcessStartInfo("sqlite3", "-cmd "".timeout 10000"" " & database & " """ & sql & """") With {.WorkingDirectory = If(inFolder, Folder), .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
         Using p As Process = Process.Start(info)
             Dim rows As String = p.StandardOutput.ReadToEnd()
             p.WaitForExit()

@@ -306,16 +306,18 @@ Partial Module Main
                 ' On removal, closes the password and main forms so neither stays open for a card
                 ' that is gone.
                 If xeca_se.StartsWith("-") And Not bPreviousState.ToString.StartsWith("-") Then
-                    If Application.OpenForms.OfType(Of frmCertPWD).Any Then
-                        Application.OpenForms("frmCertPWD").Close()
-                    Else
+                    frmAlert.UiThread.Send(Sub(state)
+                                               If Application.OpenForms.OfType(Of frmCertPWD).Any Then
+                                                   Application.OpenForms("frmCertPWD").Close()
+                                               Else
 
-                    End If
-                    If Application.OpenForms.OfType(Of frmMain).Any Then
-                        Application.OpenForms("frmMain").Close()
-                    Else
+                                               End If
+                                               If Application.OpenForms.OfType(Of frmMain).Any Then
+                                                   Application.OpenForms("frmMain").Close()
+                                               Else
 
-                    End If
+                                               End If
+                                           End Sub, Nothing)
                 End If
 
 

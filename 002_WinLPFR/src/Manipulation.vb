@@ -30,9 +30,12 @@ Module Manipulation
                 Environment.Exit(1)
             End If
 
-            If Application.OpenForms.OfType(Of frmCertPWD)().Any Then
-                Application.OpenForms("frmCertPWD").Close()
-            End If
+            ' On the tray's thread, which opens and closes the windows that OpenForms lists.
+            frmAlert.UiThread.Send(Sub(state)
+                                       If Application.OpenForms.OfType(Of frmCertPWD)().Any Then
+                                           Application.OpenForms("frmCertPWD").Close()
+                                       End If
+                                   End Sub, Nothing)
 
             _ReaderMonitor = Nothing
             _CardsMonitor = Nothing
