@@ -23,6 +23,8 @@ Public Class ProgramHost
             licence.Start()
             Dim printer As New Threading.Thread(Sub() Servers.PrinterServer.Run(9100, Printed)) With {.IsBackground = True}
             printer.Start()
+            Dim vsdc As New Threading.Thread(Sub() Servers.VsdcServer.Run(8886)) With {.IsBackground = True}
+            vsdc.Start()
             TaxAuthority()
             Domain = Start(Folder, "RALVIDEXGear.exe")
             Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & vbCrLf)

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Text
 Imports Xunit
 
@@ -45,12 +46,27 @@ Public Class SerialTests
         Return Cp1251.GetString(reply, 4, status - 4)
     End Function
 
+    ' The program with the V-SDC stand-in's address (the setting VSDC_Server) and, in the card's
+    ' database, its client certificate's name and PAC, read with the PIN.
+    Private Shared Function Signing() As ProgramHost
+        Dim program As ProgramHost = ProgramHost.Ready()
+        program.SetField("VSDC_Server", "http://127.0.0.1:8886/api/v3/")
+        ProgramHost.Query("SE7A2K9Q.db", "UPDATE Predefinisano SET Value = 'VSDC7K2M' WHERE Key = 'CertificateCN'; UPDATE Predefinisano SET Value = '" & Servers.VsdcServer.Pac & "' WHERE Key = 'CertificatePAC'")
+        Assert.Equal("""0100""", ProgramHost.Pin("1234"))
+        Return program
+    End Function
+
+    ' The newest invoice recorded (RequestsWeb): its number and the service's reply.
+    Private Shared Function Recorded() As String
+        Return ProgramHost.Query("SE7A2K9Q.db", "SELECT ESDCNumber || '|' || Response FROM RequestsWeb ORDER BY Number DESC LIMIT 1")
+    End Function
+
     ' With _MODE 1 the program answers the point of sale itself: articles (107), the receipt
-    ' opened (48), an item (52), the subtotal (51), payment (53), status (76), the close (56), and
-    ' for other commands the ResponseFPs table's answer.
+    ' opened (48), an item (52), the subtotal (51), payment (53), status (76), the close (56),
+    ' signed by the V-SDC service, and for other commands the ResponseFPs table's answer.
     <Fact>
     Public Sub ProgramAnswersAsThePrinter()
-        Dim program As ProgramHost = ProgramHost.Ready()
+        Dim program As ProgramHost = Signing()
         ProgramHost.Query("SE7A2K9Q.db", "DELETE FROM FiskalniRacun; INSERT OR REPLACE INTO ResponseFPs VALUES ('90', 'FP-600 1.0')")
         Using pos As New SerialPair(), printer As New SerialPair()
             program.OpenSerial(pos.Near, printer.Near)
@@ -63,9 +79,11 @@ Public Class SerialTests
                 Assert.Equal("0000024000,+000000000,+000000240,+000000000", Ask(pos, 51, ""))
                 Assert.Equal("R0000000000", Ask(pos, 53, "P"))
                 Assert.Equal("1,0000,+000000000,+000000000", Ask(pos, 76, ""))
-                ' The close sends the invoice to the V-SDC server of the setting VSDC_Server, which
-                ' is empty: the error answer.
-                Assert.Equal("", Ask(pos, 56, "", 160))
+                Assert.Equal("0002,0000002,000", Ask(pos, 56, ""))
+                Dim invoice As String = Recorded()
+                Assert.Matches("^VSDC7K2M-VSDC7K2M-\d+\|<root><requestedBy>VSDC7K2M</requestedBy>", invoice)
+                Assert.Contains("<totalAmount>240", invoice)
+                Assert.Contains("<taxItems><label>Ђ</label><categoryName>ECAL</categoryName><rate>20</rate><amount>40", invoice)
                 Assert.Equal("FP-600 1.0", Ask(pos, 90, ""))
             Finally
                 program.SetRegistered(False)
@@ -75,11 +93,11 @@ Public Class SerialTests
     End Sub
 
     ' With _MODE 0 the frames pass on to the printer on Port2 and are recorded (Saobracaj,
-    ' FiskalniRacun); 56 closes the receipt into an invoice, sent to the V-SDC server (none set) and
-    ' recorded, and the next receipt starts empty.
+    ' FiskalniRacun); 56 closes the receipt into an invoice, signed by the V-SDC service and
+    ' recorded, and the next receipt starts empty; with a wrong PAC the service refuses it.
     <Fact>
     Public Sub FramesPassOnToThePrinter()
-        Dim program As ProgramHost = ProgramHost.Ready()
+        Dim program As ProgramHost = Signing()
         ProgramHost.Query("SE7A2K9Q.db", "DELETE FROM FiskalniRacun; INSERT OR REPLACE INTO Artikli VALUES (903, 'Sok', 'Ђ', '120.00')")
         Dim invoices As String = ProgramHost.Query("SE7A2K9Q.db", "SELECT count(*) FROM RequestsWeb")
         Using pos As New SerialPair(), printer As New SerialPair()
@@ -88,21 +106,33 @@ Public Class SerialTests
             program.SetRegistered(True)
             Try
                 Dim frames As New List(Of Byte)
-                For Each sent In {Frame(48, "Pera;1"), Frame(52, "903*2"), Frame(53, "P"), Frame(56, "")}
-                    frames.AddRange(sent)
-                    pos.Write(sent)
-                    Assert.True(ProgramHost.WaitFor(Function() printer.Bytes().Length = frames.Count, 10))
-                Next
+                ' A receipt of one item: each frame once the one before has reached the printer.
+                Dim receipt = Sub(item As String)
+                                  For Each sent In {Frame(48, "Pera;1"), Frame(52, item), Frame(53, "P"), Frame(56, "")}
+                                      frames.AddRange(sent)
+                                      pos.Write(sent)
+                                      Assert.True(ProgramHost.WaitFor(Function() printer.Bytes().Length = frames.Count, 10))
+                                  Next
+                              End Sub
+                receipt("903*2")
                 Assert.Equal(frames, printer.Bytes())
                 Assert.True(ProgramHost.WaitFor(Function() ProgramHost.Query("SE7A2K9Q.db", "SELECT group_concat(FriendlyName, '|') FROM (SELECT FriendlyName FROM Saobracaj ORDER BY ID DESC LIMIT 4)").Trim() = "56|53|52|48", 10))
                 Assert.True(ProgramHost.WaitFor(Function() invoices <> ProgramHost.Query("SE7A2K9Q.db", "SELECT count(*) FROM RequestsWeb"), 10))
                 Dim invoice As String = ProgramHost.Query("SE7A2K9Q.db", "SELECT Request FROM RequestsWeb ORDER BY Number DESC LIMIT 1")
                 Assert.Contains("<cashier>Pera</cashier>", invoice)
                 Assert.Contains("<name>Sok</name><quantity>2</quantity>", invoice)
+                Assert.Matches("^VSDC7K2M-VSDC7K2M-\d+\|<root><requestedBy>VSDC7K2M</requestedBy>.*<signature>", Recorded())
                 ' The receipt's rows (FiskalniRacun) go with its close.
                 Assert.Equal("0", ProgramHost.Query("SE7A2K9Q.db", "SELECT count(*) FROM FiskalniRacun").Trim())
+
+                program.SetField("_CertificatePAC", "WRONG1")
+                Dim notif As String = Path.Combine(ProgramHost.Folder, "notif.txt")
+                Dim known As Integer = File.ReadAllText(notif).Length
+                receipt("903*1")
+                Assert.True(ProgramHost.WaitFor(Function() File.ReadAllText(notif).Substring(known).Contains("12" & vbTab & "Slanje dokumenata"), 10))
             Finally
                 program.SetField("_MODE", 1)
+                program.SetField("_CertificatePAC", Servers.VsdcServer.Pac)
                 program.SetRegistered(False)
                 program.CloseSerial()
             End Try

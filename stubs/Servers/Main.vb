@@ -3,6 +3,7 @@
 '   StubServers.exe taxcore <port> <commands file> [token lifetime in seconds]
 '   StubServers.exe licence <port>
 '   StubServers.exe printer <port> <folder>
+'   StubServers.exe vsdc <port>
 Imports System.Net
 Imports System.Net.Sockets
 
@@ -16,9 +17,21 @@ Public Module Main
                 LicenceServer.Run(CInt(args(1)))
             Case "printer"
                 PrinterServer.Run(CInt(args(1)), args(2))
+            Case "vsdc"
+                VsdcServer.Run(CInt(args(1)))
             Case "taxcore"
                 TaxCoreServer.Run(CInt(args(1)), args(2), If(args.Length > 3, CInt(args(3)), 3600))
         End Select
+    End Sub
+
+    ' Answers an HTTP request with a status and a JSON text.
+    Sub Answer(ByVal context As HttpListenerContext, ByVal status As Integer, ByVal text As String)
+        Dim bytes As Byte() = Global.System.Text.Encoding.UTF8.GetBytes(text)
+        context.Response.StatusCode = status
+        context.Response.ContentType = "application/json; charset=utf-8"
+        context.Response.ContentLength64 = bytes.Length
+        context.Response.OutputStream.Write(bytes, 0, bytes.Length)
+        context.Response.Close()
     End Sub
 
     ' Accepts connections on 127.0.0.1:port and hands each to handler on its own thread.

@@ -91,13 +91,4 @@ Public Module TaxCoreServer
             End Select
         End SyncLock
     End Sub
-
-    Private Sub Answer(ByVal context As HttpListenerContext, ByVal status As Integer, ByVal text As String)
-        Dim bytes As Byte() = Encoding.UTF8.GetBytes(text)
-        context.Response.StatusCode = status
-        context.Response.ContentType = "application/json; charset=utf-8"
-        context.Response.ContentLength64 = bytes.Length
-        context.Response.OutputStream.Write(bytes, 0, bytes.Length)
-        context.Response.Close()
-    End Sub
 End Module
