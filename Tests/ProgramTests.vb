@@ -20,6 +20,7 @@ Public Class ProgramTests
     ' U3: the updater with "1111" stops it and starts it again.
     <Fact>
     Public Sub StartsListensAndRestartsThroughTheUpdater()
+        File.Delete(Path.Combine(Folder, "SE7A2K9Q.db"))
         Dim program As Process = ProgramHost.Run(Folder, "RALVIDEXGear.exe")
         Try
             Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Request("GET /api/v3/attention HTTP/1.1" & vbCrLf & "Host: localhost" & vbCrLf & vbCrLf, 8890))
@@ -27,6 +28,10 @@ Public Class ProgramTests
             ' R1 with the registration service out of reach: the error lands in ecnn1.txt.
             Assert.Equal("""0100""", ProgramHost.Pin("1234", 8890))
             Assert.True(ProgramHost.WaitFor(Function() File.Exists(Path.Combine(Folder, "ecnn1.txt")), 10), "ecnn1.txt")
+            ' H7 on the fresh card database: nothing unsent.
+            Dim unsent As String = ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf, 8890)
+            Assert.StartsWith("HTTP/1.1 200 OK", unsent)
+            Assert.Equal("{""unsent"":0,""files"":[]}", ProgramHost.Body(unsent))
 
             Dim updater As Process = ProgramHost.Run(Folder, "RalviDexUpdater.exe", "1111")
             Assert.True(updater.WaitForExit(30000), "updater")

@@ -764,7 +764,7 @@ Public Class SynchronousSocketListener
                     For Each r As DataRow In dt.Rows
                         sValueForSign &= ",{'" & r(0) & "'}"
                     Next
-                    sValueForSign = "{'unsent':" & dt.Rows.Count & ",'files':[" & sValueForSign.Substring(1) & "]}"
+                    sValueForSign = "{'unsent':" & dt.Rows.Count & ",'files':[" & Mid(sValueForSign, 2) & "]}"
                     Send(handler, sValueForSign.Replace("'", """"))
                 Else
                     Send(handler, ObradiErrorMessage(",1500 Pin#Code#Required"), , True, bHeader)
