@@ -86,6 +86,8 @@ Public Class FileDropTests
         Assert.Equal("<pin>""0100""</pin>", Answer(drop, "response_pin.xml", "0100"))
         PutFile(drop, "s.xml", "<status/>")
         Assert.Contains("<isPinRequired>false</isPinRequired>", Answer(drop, "response_s.xml", "status"))
+        ' The status leaves the card free: a point of sale's PIN next is not answered CardBusy.
+        Assert.Equal("""0100""", ProgramHost.Pin("1234"))
         PutFile(drop, "e.xml", "<environment-parameters/>")
         Assert.StartsWith("<environment-parameters>", Answer(drop, "response_e.xml", "organizationName"))
         PutFile(drop, "x.xml", "<other/>")

@@ -728,6 +728,7 @@ Public Class SynchronousSocketListener
                 Catch ex As Exception
 
                 End Try
+                RUNESDC = False
 
                 Dim sValueForSign = "{'isPinRequired':" & IIf(boolPin = True, "true", "false") &
                               ",'auditRequired':" & IIf(iRez > 75, "true", "false") &
