@@ -54,7 +54,10 @@ Public Class ProgramHost
     ' for the tray before giving the PIN: one begun before would drop that PIN.
     Public Shared Sub Card(ByVal inserted As Boolean)
         Dim file As String = Path.Combine(Folder, "card.txt")
-        IO.File.WriteAllText(file, IO.File.ReadAllText(file).Replace("Inserted=" & If(inserted, 0, 1), "Inserted=" & If(inserted, 1, 0)))
+        ' Written whole beside it and put in its place at once: the card reads it meanwhile, and
+        ' Mono refuses a writer while a reader has it open.
+        IO.File.WriteAllText(file & ".new", IO.File.ReadAllText(file).Replace("Inserted=" & If(inserted, 0, 1), "Inserted=" & If(inserted, 1, 0)))
+        IO.File.Replace(file & ".new", file, Nothing)
         If inserted Then
             Threading.Thread.Sleep(3500)
             WaitFor(Function() Not Program().Field("bPreviousState").StartsWith("-"), 10)
