@@ -89,8 +89,9 @@ Partial Module Main
     Public Function ArtToJSON(ByVal oArtikal As Artikal, ByVal sArtikal As String, dKolicina As Decimal) As String
         ' The tax label comes from oTaxRates keyed by sStopa, and a rate with no entry throws
         ' KeyNotFoundException. totalAmount is dCena times dKolicina; for example, 120 × 2
-        ' gives 240, formatted with FormatNumber's regional digit settings.
-        Return "{""name"": """ & oArtikal.sNaziv & """, ""quantity"": " & CStr(dKolicina) & ",""unitPrice"":" & CStr(oArtikal.dCena) & ", ""labels"":[""" & oTaxRates(oArtikal.sStopa.ToString) & """], ""totalAmount"": " & FormatNumber(oArtikal.dCena * dKolicina, -1, TriState.UseDefault, TriState.UseDefault) & " }"
+        ' gives 240, formatted with FormatNumber's regional digit settings but without digit
+        ' grouping, which would break the JSON number from 1000 on.
+        Return "{""name"": """ & oArtikal.sNaziv & """, ""quantity"": " & CStr(dKolicina) & ",""unitPrice"":" & CStr(oArtikal.dCena) & ", ""labels"":[""" & oTaxRates(oArtikal.sStopa.ToString) & """], ""totalAmount"": " & FormatNumber(oArtikal.dCena * dKolicina, -1, TriState.UseDefault, TriState.UseDefault, TriState.False) & " }"
     End Function
     Public Function LoadImage(ByVal sb64string As String) As Image
         'The basic conversion from data string to image object
