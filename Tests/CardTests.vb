@@ -34,7 +34,10 @@ Public Class CardTests
         Dim status = Newtonsoft.Json.Linq.JObject.Parse(answer.Substring(answer.IndexOf("{")))
         Assert.Equal("SE7A2K9Q", status("uid").ToString())
         Assert.Equal(1000000000000D, CDec(status("limitAmount")))
-        Assert.StartsWith("SE7A2K9Q-SE7A2K9Q-", status("lastInvoiceNumber").ToString())
+        ' The newest invoice recorded, whether the card or the V-SDC service signed it, or the
+        ' card's with counter 0 when that has no number.
+        Dim last As String = ProgramHost.Query("SE7A2K9Q.db", "SELECT ESDCNumber FROM RequestsWeb WHERE Tip = 0 ORDER BY Number DESC LIMIT 1").Trim()
+        Assert.Equal(If(last = "", "SE7A2K9Q-SE7A2K9Q-0", last), status("lastInvoiceNumber").ToString())
         Assert.False(CBool(status("isPinRequired")))
     End Sub
 

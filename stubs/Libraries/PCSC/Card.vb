@@ -48,8 +48,12 @@ Namespace PCSC
             Return d
         End Function
 
+        ' Written whole beside it and put in its place at once, so that one who reads it meanwhile
+        ' (the amount status, the tests) sees it whole and is not refused by Mono.
         Private Shared Sub WriteState(ByVal state As Dictionary(Of String, String))
-            IO.File.WriteAllLines(Path.Combine(Folder(), "card.state"), state.Select(Function(p) p.Key & "=" & p.Value).ToArray())
+            Dim file As String = Path.Combine(Folder(), "card.state")
+            IO.File.WriteAllLines(file & ".new", state.Select(Function(p) p.Key & "=" & p.Value).ToArray())
+            If IO.File.Exists(file) Then IO.File.Replace(file & ".new", file, Nothing) Else IO.File.Move(file & ".new", file)
         End Sub
 
         Private Shared Function Certificate() As X509Certificate2
