@@ -53,7 +53,7 @@ Public Class CardTests
             ProgramHost.WaitFor(Function() program.Field("_PIN") = "", 10)
             Assert.Equal("", program.Field("_PIN"))
             Threading.Thread.Sleep(1500)
-            Assert.Contains("Card removed!", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
+            Assert.Contains("Card removed!", ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")))
         Finally
             ProgramHost.Card(True)
         End Try

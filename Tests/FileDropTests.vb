@@ -42,8 +42,8 @@ Public Class FileDropTests
     ' The text of a file of the folder once it is there and holds the wanted text.
     Private Shared Function Answer(ByVal folder As String, ByVal name As String, ByVal wanted As String) As String
         Dim file As String = Path.Combine(folder, name)
-        ProgramHost.WaitFor(Function() IO.File.Exists(file) AndAlso IO.File.ReadAllText(file).Contains(wanted), 20)
-        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+        ProgramHost.WaitFor(Function() IO.File.Exists(file) AndAlso ProgramHost.ReadShared(file).Contains(wanted), 20)
+        Return If(IO.File.Exists(file), ProgramHost.ReadShared(file), "")
     End Function
 
     ' F1 with txt: PP and PC lines add an article and change its price, PD deletes it (out.txt
@@ -126,8 +126,8 @@ Public Class FileDropTests
     Public Sub MissingFolderIsReported()
         Dim program As ProgramHost = ProgramHost.Program()
         Dim notif As String = Path.Combine(ProgramHost.Folder, "notif.txt")
-        Dim known As Integer = If(File.Exists(notif), File.ReadAllText(notif).Length, 0)
+        Dim known As Integer = If(File.Exists(notif), ProgramHost.ReadShared(notif).Length, 0)
         program.WatchFolder("json", Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()))
-        Assert.True(ProgramHost.WaitFor(Function() File.Exists(notif) AndAlso File.ReadAllText(notif).Substring(known).Contains("Ne postoji folder za razmenu podataka!"), 10))
+        Assert.True(ProgramHost.WaitFor(Function() File.Exists(notif) AndAlso ProgramHost.ReadShared(notif).Substring(known).Contains("Ne postoji folder za razmenu podataka!"), 10))
     End Sub
 End Class

@@ -90,7 +90,7 @@ Public Class InvoiceTests
         Assert.True(ProgramHost.WaitFor(Function() File.Exists(arp), 70))
         Assert.Contains("""auditRequestPayload""", File.ReadAllText(arp))
         program.Click("Preuzmi komande")
-        Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]" AndAlso File.ReadAllText(Path.Combine(ProgramHost.Folder, "card.state")).Contains("Sum=0"), 20))
+        Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]" AndAlso ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "card.state")).Contains("Sum=0"), 20))
 
         Dim state As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf)))
         Assert.False(CBool(state("isPinRequired")))

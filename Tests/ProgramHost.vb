@@ -127,6 +127,15 @@ Public Class ProgramHost
         Return condition()
     End Function
 
+    ' The text of a file that the program in this process writes, read leaving it free to write:
+    ' Mono refuses a writer while a reader holds the file, and the refused write of notif.txt in
+    ' the timer's tick ends the program's message loop.
+    Public Shared Function ReadShared(ByVal file As String) As String
+        Using reader As New StreamReader(New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
+            Return reader.ReadToEnd()
+        End Using
+    End Function
+
     ' The rows sqlite3 gives for the query on a database of the program folder (or of another
     ' folder), one a line; it waits up to ten seconds while the program holds the database.
     Public Shared Function Query(ByVal database As String, ByVal sql As String, Optional ByVal inFolder As String = Nothing) As String

@@ -127,9 +127,9 @@ Public Class SerialTests
 
                 program.SetField("_CertificatePAC", "WRONG1")
                 Dim notif As String = Path.Combine(ProgramHost.Folder, "notif.txt")
-                Dim known As Integer = File.ReadAllText(notif).Length
+                Dim known As Integer = ProgramHost.ReadShared(notif).Length
                 receipt("903*1")
-                Assert.True(ProgramHost.WaitFor(Function() File.ReadAllText(notif).Substring(known).Contains("12" & vbTab & "Slanje dokumenata"), 10))
+                Assert.True(ProgramHost.WaitFor(Function() ProgramHost.ReadShared(notif).Substring(known).Contains("12" & vbTab & "Slanje dokumenata"), 10))
             Finally
                 program.SetField("_MODE", 1)
                 program.SetField("_CertificatePAC", Servers.VsdcServer.Pac)

@@ -34,6 +34,6 @@ Public Class TaxAuthorityTests
         Assert.NotEqual(token, program.Field("E_SDC_TaxCoreAuthenticationToken"))
         ProgramHost.TaxAuthority()
         Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]", 20))
-        Assert.Contains("LPFR NotifyOnlineStatus", File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
+        Assert.Contains("LPFR NotifyOnlineStatus", ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")))
     End Sub
 End Class

@@ -62,8 +62,8 @@ Public Class TrayTests
         Dim text As String = "Alert " & Guid.NewGuid().ToString()
         program.Alert("Proba", text)
         Assert.Contains("frmAlert:Proba", program.Forms("Proba"))
-        Assert.Contains(text, File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")))
-        Assert.Contains(Directory.GetFiles(Path.Combine(ProgramHost.Folder, "LOG"), "*.txt"), Function(f) File.ReadAllText(f).Contains(text))
+        Assert.Contains(text, ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")))
+        Assert.Contains(Directory.GetFiles(Path.Combine(ProgramHost.Folder, "LOG"), "*.txt"), Function(f) ProgramHost.ReadShared(f).Contains(text))
         program.CloseForms("frmAlert")
     End Sub
 
@@ -79,7 +79,7 @@ Public Class TrayTests
             program.Click("Podesi IP")
             Assert.Equal("localhost:8888", program.Setting("SocketIP"))
             Assert.True(running.WaitForExit(20000))
-            Assert.True(ProgramHost.WaitFor(Function() File.ReadAllText(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Secket server zahteva restart!"), 10))
+            Assert.True(ProgramHost.WaitFor(Function() ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Secket server zahteva restart!"), 10))
         Finally
             If Not running.HasExited Then running.Kill()
             ' The program the updater started, beside the one the tests run.
