@@ -28,7 +28,7 @@ Public Class ESDCCommand
             Command = Main.VSDC_Server & Command
         End If
 
-        xAppContext.Tray.Icon = My.Resources.icons8_globe_1
+        SetTrayIcon(My.Resources.icons8_globe_1)
 
     End Sub
 

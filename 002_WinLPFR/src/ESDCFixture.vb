@@ -1356,11 +1356,11 @@ Public Class ESDCFixture
     ''' </summary>
     Public Sub New(ByVal iWhat As Integer)
         Main.IsESDCOn = True
-        If iWhat = 1 Then Main.xAppContext.Tray.Icon = My.Resources.card
-        If iWhat = 2 Then Main.xAppContext.Tray.Icon = My.Resources.token
-        If iWhat = 3 Then Main.xAppContext.Tray.Icon = My.Resources.upload
+        If iWhat = 1 Then Main.SetTrayIcon(My.Resources.card)
+        If iWhat = 2 Then Main.SetTrayIcon(My.Resources.token)
+        If iWhat = 3 Then Main.SetTrayIcon(My.Resources.upload)
 
-        If iWhat = 4 Then Main.xAppContext.Tray.Icon = My.Resources.notifycommand
+        If iWhat = 4 Then Main.SetTrayIcon(My.Resources.notifycommand)
 
     End Sub
     ''' <summary>

@@ -219,7 +219,7 @@ Partial Module Main
                             If fInfo.Extension = ".json" Then
                                 Dim drn As String = Files_toAudit(i).Replace(".json", "")
                                 Dim bo As Boolean = True
-                                xAppContext.Tray.Icon = My.Resources.icons8_globe_1
+                                SetTrayIcon(My.Resources.icons8_globe_1)
                                 Dim sresponse As String = mESDCF.SendReceipt(System.IO.File.ReadAllText(fInfo.FullName))
 
                                 ' A reply starting with "#" or an authorization refusal ends the

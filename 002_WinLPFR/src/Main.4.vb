@@ -117,7 +117,7 @@ Partial Module Main
                 ' Any online state shows the OK icon. The card-removed handling below is reached
                 ' only for offline states.
                 If xeca_se.StartsWith("Tr") Then
-                    xAppContext.Tray.Icon = My.Resources.ringOK
+                    SetTrayIcon(My.Resources.ringOK)
                 Else
                     If xeca_se.EndsWith("-") Then
                         _PIN = ""
@@ -125,15 +125,15 @@ Partial Module Main
                         setMainParamsToNothing()
 
                         IsVardInserted = False
-                        xAppContext.Tray.Icon = My.Resources.ringBad
+                        SetTrayIcon(My.Resources.ringBad)
 
 
                     Else
 
                         If System.IO.Directory.Exists(Path) Then
-                            xAppContext.Tray.Icon = My.Resources.ringOK
+                            SetTrayIcon(My.Resources.ringOK)
                         Else
-                            xAppContext.Tray.Icon = My.Resources.ringBad
+                            SetTrayIcon(My.Resources.ringBad)
                         End If
 
                     End If
@@ -209,9 +209,9 @@ Partial Module Main
             Else
                 ' The icon is refreshed only on polls that are not AlwaysToShow.
                 If bPreviousState = "False" Then
-                    xAppContext.Tray.Icon = My.Resources.ringBad
+                    SetTrayIcon(My.Resources.ringBad)
                 Else
-                    xAppContext.Tray.Icon = My.Resources.ringOK
+                    SetTrayIcon(My.Resources.ringOK)
                 End If
             End If
         End If
@@ -256,7 +256,7 @@ Partial Module Main
                     PKI11 = Nothing
                     IsVardInserted = False
                     ESDC_UID = ""
-                    xAppContext.Tray.Icon = My.Resources.ringBad
+                    SetTrayIcon(My.Resources.ringBad)
 
                     ' Runs only on the inserted-to-removed transition. Tax rates are wiped from
                     ' the database and from memory unless OpisPolja.txt exists in the application
@@ -276,9 +276,9 @@ Partial Module Main
                     ' The OK icon needs a PIN, at least one tax rate, an existing audit folder and
                     ' a non-empty ESDC_UID.
                     If _PIN <> "" And oTaxRatesPortal.Count > 0 And System.IO.Directory.Exists(Path) And ESDC_UID <> "" Then
-                        xAppContext.Tray.Icon = My.Resources.ringOK
+                        SetTrayIcon(My.Resources.ringOK)
                     Else
-                        xAppContext.Tray.Icon = My.Resources.ringBad
+                        SetTrayIcon(My.Resources.ringBad)
                     End If
                 End If
 

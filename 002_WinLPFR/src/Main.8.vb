@@ -37,7 +37,7 @@ Partial Module Main
         ''' iLen sets the receipt width in characters and picks the column headers.
         ''' </summary>
         Public Sub New(iLen1 As Bitmap, iLen As Integer, sJournal As String, sQR As String, Optional _iTip As Integer = 0)
-            xAppContext.Tray.Icon = My.Resources.Myprint
+            SetTrayIcon(My.Resources.Myprint)
 
             Journal = sJournal
             QR = sQR

@@ -45,6 +45,15 @@ Partial Module Main
     End Sub
 
     ''' <summary>
+    ''' Shows an icon in the tray from any thread, on the tray's thread (frmAlert.UiThread): Mono's
+    ''' NotifyIcon frees the icon before on the thread that sets it, while the tray's thread may
+    ''' draw it or another thread free it too, and the drawing then crashed.
+    ''' </summary>
+    Public Sub SetTrayIcon(ByVal oIcon As Icon)
+        frmAlert.UiThread.Post(Sub(state) xAppContext.Tray.Icon = oIcon, Nothing)
+    End Sub
+
+    ''' <summary>
     ''' Turns ",code Word#Word[,code field...]" into the JSON error body that Send answers with:
     ''' {"message":...,"modelState":[{"property":...,"errors":["code"]}]}, '#' read as a space.
     ''' </summary>

@@ -7,7 +7,7 @@ Public Class NISTVreme
 	Public Offset As Integer
 
     Public Sub New()
-        Main.xAppContext.Tray.Icon = My.Resources.clock
+        Main.SetTrayIcon(My.Resources.clock)
 
         GetNetworkTime()
     End Sub

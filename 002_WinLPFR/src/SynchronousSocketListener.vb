@@ -750,7 +750,7 @@ Public Class SynchronousSocketListener
 
             If sRequest.Contains("/api/v3/attention") Then  ' Don't send via VSDC
                 Send(handler, "")
-                xAppContext.Tray.Icon = My.Resources.Resources.s_ok1
+                SetTrayIcon(My.Resources.Resources.s_ok1)
                 Dim ESDCFixture1 As New ESDCFixture
                 SE_VERSION = ESDCFixture1.SecureElemntVersionOnTimer.Replace("0", "")
                 ESDCFixture1.Dispose()
@@ -808,7 +808,7 @@ Public Class SynchronousSocketListener
                     Exit Function
                 End If
                 Try
-                    xAppContext.Tray.Icon = My.Resources.Resources.filter
+                    SetTrayIcon(My.Resources.Resources.filter)
                     Dim uplataObject = CType(JsonConvert.DeserializeObject(dataFromClient), JObject)
                     Dim sDatume1 = ""
                     Dim sDatume2 = ""
@@ -840,7 +840,7 @@ Public Class SynchronousSocketListener
             'Environment parameters
             If sRequest.Contains("/api/v3/environment-parameters") Then ' Don't send via VSDC
                 Dim sqlEnv = New SQLLManipulation
-                xAppContext.Tray.Icon = My.Resources.Resources.s_ok1
+                SetTrayIcon(My.Resources.Resources.s_ok1)
                 If _PIN = "" Then
 
                     Send(handler, ObradiErrorMessage(",1500 Pin#Code#Required"), , True)
@@ -863,7 +863,7 @@ Public Class SynchronousSocketListener
 
                 dataFromClient = dataFromClient.Replace(vbCrLf, "")
                 doc2.LoadXml(JsonConvert.DeserializeXmlNode("{ 'root': " & dataFromClient & "}").OuterXml)
-                xAppContext.Tray.Icon = My.Resources.Resources.s_ok1
+                SetTrayIcon(My.Resources.Resources.s_ok1)
                 Dim mmt = New MyPrint(CStr(0), "", iPrintLineLength, -1, doc2.InnerText)
             End If
 
@@ -874,7 +874,7 @@ Public Class SynchronousSocketListener
 
                 dataFromClient = dataFromClient.Replace(vbCrLf, "")
                 doc2.LoadXml(JsonConvert.DeserializeXmlNode("{ 'root': " & dataFromClient & "}").OuterXml)
-                xAppContext.Tray.Icon = My.Resources.Resources.s_ok1
+                SetTrayIcon(My.Resources.Resources.s_ok1)
                 Dim oo = New MyPrint
                 oo.iLen = iPrintLineLength
                 oo.FreeText(doc2.InnerText)
@@ -1220,7 +1220,7 @@ Public Class SynchronousSocketListener
     Public Sub OnChangedOK(sender As Object, e As FileSystemEventArgs)
 
         Dim watcher As HillFileWatcher = CType(sender, HillFileWatcher)
-        xAppContext.Tray.Icon = My.Resources.Resources.folder
+        SetTrayIcon(My.Resources.Resources.folder)
         Try
             Select Case Files_FileExtension
                 Case "txt"
