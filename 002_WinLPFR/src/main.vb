@@ -285,7 +285,8 @@ Partial Module Main
                     oAlerts.Enqueue(New AlertBase("Server", frmAlert.enmType.eError, doc.GetElementsByTagName("Poruka").Item(0).InnerText, Color.Red, "", frmAlert.enmTipSlike.eExplain, frmAlert.enmActionAfther.eMedium))
                     Dim frmOk As New frmMsgBox
                     frmOk.sMsg = doc.GetElementsByTagName("Poruka").Item(0).InnerText
-                    frmOk.ShowDialog()
+                    ' On the tray's thread, as every window: drawn from this thread beside it, Mono crashed.
+                    frmAlert.UiThread.Send(Sub(state) frmOk.ShowDialog(), Nothing)
 
                 End If
                 Try
