@@ -22,4 +22,20 @@ Public Class HillConversionTests
         Dim conversion As New HillConversion()
         Assert.Equal("лј", conversion.Convert("lj", HillConversion.CharType.ctpUNICODECYRILIC))
     End Sub
+
+    ' YU-ASCII writes ž as ` and č as ~, as the table's own YU-ASCII codes do.
+    <Fact>
+    Public Sub YuAsciiEscapesReadAsTheirLetters()
+        Dim conversion As New HillConversion()
+        Assert.Equal("žč", conversion.Convert("`~", HillConversion.CharType.ctpUNICODELATIN))
+        Assert.Equal("`~", conversion.Convert("žč", HillConversion.CharType.ctpYUASCI))
+    End Sub
+
+    ' DOS 855 gives every Cyrillic capital its own code, those that look Latin too.
+    <Fact>
+    Public Sub Dos855CapitalsAreCyrillic()
+        Dim conversion As New HillConversion()
+        Assert.Equal(Chr(&HA1) & Chr(&HA9) & Chr(&H8F) & Chr(&HC7) & Chr(&HD3) & Chr(&HD7) & Chr(&HA3),
+                     conversion.Convert("АЕЈКМОБ", HillConversion.CharType.ctpMSDOS855))
+    End Sub
 End Class

@@ -334,9 +334,9 @@ Public Class HillConversion
         HT.Add("y", 33)
 
         'LatinUnicode acute escape for Č, dž, đ, š...
-        HT.Add("`", 27) 'č
+        HT.Add("`", 7) 'ž
         HT.Add("^", 61) 'Č
-        HT.Add("~", 7) 'ž
+        HT.Add("~", 27) 'č
         HT.Add("@", 41) 'Ž
         HT.Add("}", 22) 'ć
         HT.Add("]", 56) 'Ć
@@ -415,24 +415,24 @@ Public Class HillConversion
             .SetValue(InitializeCharArray(120, 120, 120, 120, 120), 32)
             .SetValue(InitializeCharArray(121, 121, 121, 121, 121), 33)
 
-            .SetValue(InitializeCharArray(65, 65, &H410, 65, 65), UpperOffset)
+            .SetValue(InitializeCharArray(65, 65, &H410, 65, &HA1), UpperOffset)
             .SetValue(InitializeCharArray(66, 66, &H411, 66, &HA3), 35)
             .SetValue(InitializeCharArray(86, 86, &H412, 86, &HEC), 36)
             .SetValue(InitializeCharArray(71, 71, &H413, 71, &HAD), 37)
             .SetValue(InitializeCharArray(68, 68, &H414, 68, &HA7), 38)
             .SetValue(InitializeCharArray(92, 272, &H402, &HD1, &H81), 39)
-            .SetValue(InitializeCharArray(69, 69, &H415, 69, 69), 40)
+            .SetValue(InitializeCharArray(69, 69, &H415, 69, &HA9), 40)
             .SetValue(InitializeCharArray(64, 381, &H416, &HA6, &HEA), 41)
             .SetValue(InitializeCharArray(90, 90, &H417, 90, &HF4), 42)
             .SetValue(InitializeCharArray(73, 73, &H418, 73, &HB8), 43)
-            .SetValue(InitializeCharArray(74, 74, &H408, 74, 74), 44)
-            .SetValue(InitializeCharArray(75, 75, &H41A, 75, 75), 45)
+            .SetValue(InitializeCharArray(74, 74, &H408, 74, &H8F), 44)
+            .SetValue(InitializeCharArray(75, 75, &H41A, 75, &HC7), 45)
             .SetValue(InitializeCharArray(76, 76, &H41B, 76, &HD1), 46)
             .SetValue(InitializeCharArray(76, 76, &H409, 76, &H91), 47)
-            .SetValue(InitializeCharArray(77, 77, &H41C, 77, 77), 48)
+            .SetValue(InitializeCharArray(77, 77, &H41C, 77, &HD3), 48)
             .SetValue(InitializeCharArray(78, 78, &H41D, 78, &HD5), 49)
             .SetValue(InitializeCharArray(78, 78, &H40A, 78, &H93), 50)
-            .SetValue(InitializeCharArray(79, 79, &H41E, 79, 79), 51)
+            .SetValue(InitializeCharArray(79, 79, &H41E, 79, &HD7), 51)
             .SetValue(InitializeCharArray(80, 80, &H41F, 80, &HDD), 52)
             .SetValue(InitializeCharArray(82, 82, &H420, 82, &HE2), 53)
             .SetValue(InitializeCharArray(83, 83, &H421, 83, &HE4), 54)
