@@ -44,12 +44,14 @@ Public Class UpdaterTests
     Public Class Dialog
         Inherits MarshalByRefObject
 
-        ' Once the check has read the served file's length, as the user sees the new version.
+        ' Once the check has read the served file's length, as the user sees the new version. The
+        ' dialog and its controls are found by name: Mono may bind this assembly's reference to the
+        ' updater loaded from another program folder before.
         Public Function ClickDownload(ByVal length As Integer) As Boolean
             For i As Integer = 1 To 100
-                Dim f As AlviNo.frmUpdateExe = Windows.Forms.Application.OpenForms.OfType(Of AlviNo.frmUpdateExe)().FirstOrDefault()
-                If f IsNot Nothing AndAlso f.IsHandleCreated AndAlso f.ProgressBar1.Maximum = length Then
-                    f.Invoke(Sub() f.Button1.PerformClick())
+                Dim f As Windows.Forms.Form = Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().FirstOrDefault(Function(d) d.GetType().FullName = "AlviNo.frmUpdateExe")
+                If f IsNot Nothing AndAlso f.IsHandleCreated AndAlso CType(f.Controls.Find("ProgressBar1", True)(0), Windows.Forms.ProgressBar).Maximum = length Then
+                    f.Invoke(Sub() CType(f.Controls.Find("Button1", True)(0), Windows.Forms.Button).PerformClick())
                     Return True
                 End If
                 Threading.Thread.Sleep(100)
@@ -58,10 +60,12 @@ Public Class UpdaterTests
         End Function
     End Class
 
-    ' U2: Button1 downloads the served file, stops the running RALVIDEXGear, keeps the old exe
+    ' U2: Button1 downloads the served file, stops RALVIDEXGear if it runs, keeps the old exe
     ' under its date and puts the download in its place.
-    <Fact>
-    Public Sub DownloadReplacesTheRunningProgram()
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub DownloadReplacesTheRunningProgram(ByVal running As Boolean)
         Dim served As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Dim programFolder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(served)
@@ -80,7 +84,7 @@ Public Class UpdaterTests
         ' The running program: a process named RalviDexGear that runs until it is stopped, started
         ' apart from this process (through sh), as the updater finds it on a user's machine.
         Dim sh As New ProcessStartInfo("sh", "-c ""./RalviDexGear RALVIDEXGear.exe update " & FreePort() & " " & served & " >/dev/null 2>&1 & echo $!""") With {.WorkingDirectory = programFolder, .UseShellExecute = False, .RedirectStandardOutput = True}
-        Dim pid As String = Process.Start(sh).StandardOutput.ReadLine().Trim()
+        Dim pid As String = If(running, Process.Start(sh).StandardOutput.ReadLine().Trim(), "0")
         Try
             ProgramHost.Request("GET /RALVIDEXGear.exe HTTP/1.1" & vbCrLf & vbCrLf, port)
             Dim updater As AppDomain = ProgramHost.Start(programFolder, "RalviDexUpdater.exe", "Test#http://127.0.0.1:" & port & "/RALVIDEXGear.exe")
@@ -92,7 +96,7 @@ Public Class UpdaterTests
             Threading.Thread.Sleep(500)
             Assert.Equal(newVersion, File.ReadAllText(Path.Combine(programFolder, "RALVIDEXGear.exe")))
         Finally
-            Process.Start("kill", pid).WaitForExit()
+            If running Then Process.Start("kill", pid).WaitForExit()
         End Try
     End Sub
 End Class

@@ -35,10 +35,12 @@ Public Class frmUpdateExe
             Me.Visible = False
             Me.Size = New Size(5, 5)
             Dim objProc As Process() = Process.GetProcessesByName("RalviDexGear")
-            Dim objChildProc As Process = objProc(0)
-            objChildProc.Kill()
+            If objProc.Length > 0 Then
+                Dim objChildProc As Process = objProc(0)
+                objChildProc.Kill()
 
-            objChildProc.WaitForExit()
+                objChildProc.WaitForExit()
+            End If
 
             System.Diagnostics.Process.Start(IO.Path.Combine(My.Application.Info.DirectoryPath, "RALVIDEXGear.exe"))
             Me.Close()
@@ -145,7 +147,7 @@ Public Class frmUpdateExe
     Private Sub SizeAndDate()
         Dim client As New WebClient
         client.OpenRead("http://updates.example/Velridor.dwn")
-        sDate = CDate(client.ResponseHeaders(5)).ToString("dd.MM.yyyy HH:mm:ss")
+        sDate = CDate(client.ResponseHeaders("Last-Modified")).ToString("dd.MM.yyyy HH:mm:ss")
         sLenght = client.ResponseHeaders("Content-Length")
         Dim sSERDate As String = sDate
         sname = sSERDate.ToString.Replace(".", "").Replace(":", "").Replace(" ", "_")
@@ -199,10 +201,12 @@ Public Class frmUpdateExe
 
         Else
             Dim objProc As Process() = Process.GetProcessesByName("RALVIDEXGear")
-            Dim objChildProc As Process = objProc(0)
-            objChildProc.Kill()
+            If objProc.Length > 0 Then
+                Dim objChildProc As Process = objProc(0)
+                objChildProc.Kill()
 
-            objChildProc.WaitForExit()
+                objChildProc.WaitForExit()
+            End If
 
 
             My.Computer.FileSystem.RenameFile(My.Application.Info.DirectoryPath + "\RALVIDEXGear.exe", "RALVIDEXGear." + sname) 'oldname
@@ -221,7 +225,7 @@ Public Class frmUpdateExe
         Panel2.Visible = True
         Label3.Text = "Kontaktiram server..."
         Panel2.Refresh()
-        Dim sLocation As String
+        Dim sLocation As String = sLenght + "#" + sDate
         sname = sLocation.Split("#")(1).ToString.Replace(".", "_").Replace(":", "-").Replace(" ", "x")
         Dim sSerLenght As String = sLocation.Split("#")(0)
         ProgressBar1.Maximum = sSerLenght
@@ -230,7 +234,7 @@ Public Class frmUpdateExe
         AddHandler client.DownloadProgressChanged, AddressOf ShowDownloadProgress
 
         AddHandler client.DownloadFileCompleted, AddressOf OnDownloadComplete
-        client.DownloadFileAsync(New Uri("http://updates.example/Velridor.exe"), My.Application.Info.DirectoryPath + "\" + sname + ".exe")
+        client.DownloadFileAsync(New Uri("http://updates.example/Velridor.exe"), My.Application.Info.DirectoryPath + "\" + sname)
 
     End Sub
     Function PingPumps() As Boolean
@@ -261,8 +265,8 @@ Public Class frmUpdateExe
             client.OpenRead(sWEBLocation.Split("#")(1))
             Label5.Text = "root.exe"
             Label5.Refresh()
-            Dim check = CDate(client.ResponseHeaders(5))
-            sDate = CDate(client.ResponseHeaders(5)).ToString("dd.MM.yyyy HH:mm:ss")
+            Dim check = CDate(client.ResponseHeaders("Last-Modified"))
+            sDate = CDate(client.ResponseHeaders("Last-Modified")).ToString("dd.MM.yyyy HH:mm:ss")
             sLenght = client.ResponseHeaders("Content-Length")
 
             sSERDate = sDate
@@ -293,7 +297,7 @@ Public Class frmUpdateExe
         Dim client As New WebClient
         AddHandler client.DownloadProgressChanged, AddressOf ShowDownloadProgress
         AddHandler client.DownloadFileCompleted, AddressOf OnDownloadComplete
-        client.DownloadFileAsync(New Uri("http://updates.example/Velridor.dwn"), My.Application.Info.DirectoryPath + "\" + sname + ".exe")
+        client.DownloadFileAsync(New Uri("http://updates.example/Velridor.dwn"), My.Application.Info.DirectoryPath + "\" + sname)
     End Sub
 
     Private Sub Label5_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

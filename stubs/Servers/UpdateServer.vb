@@ -1,6 +1,5 @@
 ' Stand-in for the update server that the updater (003_AlviNo) asks: it serves the files of one
-' folder over HTTP with their real length and date. The updater reads the date from the sixth
-' response header (ResponseHeaders(5)), so Last-Modified stands sixth.
+' folder over HTTP with their real length and date (Last-Modified), which the updater reads.
 Imports System.IO
 Imports System.Net.Sockets
 Imports System.Text
@@ -28,8 +27,8 @@ Public Module UpdateServer
             head.Append("Content-Type: application/octet-stream" & vbCrLf)
             head.Append("Accept-Ranges: bytes" & vbCrLf)
             head.Append("Server: StubServers" & vbCrLf)
-            head.Append("Date: " & DateTime.UtcNow.ToString("r") & vbCrLf)
             head.Append("Last-Modified: " & File.GetLastWriteTimeUtc(path).ToString("r") & vbCrLf)
+            head.Append("Date: " & DateTime.UtcNow.ToString("r") & vbCrLf)
         Else
             head.Append("HTTP/1.1 404 Not Found" & vbCrLf & "Content-Length: 0" & vbCrLf)
         End If
