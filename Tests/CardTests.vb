@@ -30,10 +30,20 @@ Public Class CardTests
     Public Sub StatusDescribesTheCard()
         ProgramHost.Program()
         Assert.Equal("""0100""", ProgramHost.Pin("1234"))
-        Dim answer As String = ProgramHost.Request("GET /api/v3/status HTTP/1.1" & vbCrLf & vbCrLf)
+        ' mrc.txt beside the program names the device, one key#value a line.
+        Dim mrc As String = Path.Combine(ProgramHost.Folder, "mrc.txt")
+        File.WriteAllText(mrc, "make#Proizvodjac" & vbCrLf & "model#Model 2" & vbCrLf)
+        Dim answer As String
+        Try
+            answer = ProgramHost.Request("GET /api/v3/status HTTP/1.1" & vbCrLf & vbCrLf)
+        Finally
+            File.Delete(mrc)
+        End Try
         Dim status = Newtonsoft.Json.Linq.JObject.Parse(answer.Substring(answer.IndexOf("{")))
         Assert.Equal("SE7A2K9Q", status("uid").ToString())
         Assert.Equal(1000000000000D, CDec(status("limitAmount")))
+        Assert.Equal("Proizvodjac", status("make").ToString())
+        Assert.Equal("Model 2", status("model").ToString())
         ' The newest invoice recorded, whether the card or the V-SDC service signed it, or the
         ' card's with counter 0 when that has no number.
         Dim last As String = ProgramHost.Query("SE7A2K9Q.db", "SELECT ESDCNumber FROM RequestsWeb WHERE Tip = 0 ORDER BY Number DESC LIMIT 1").Trim()

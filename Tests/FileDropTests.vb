@@ -94,8 +94,11 @@ Public Class FileDropTests
         Assert.Equal("-1q", Answer(drop, "response_x.xml", "-1q"))
         program.SetRegistered(True)
         Try
-            PutFile(drop, "i.xml", "<invoices><invoiceType>Normal</invoiceType><transactionType>Sale</transactionType><cashier>Pera</cashier><payment><amount>200</amount><paymentType>Cash</paymentType></payment><items><name>Hleb</name><quantity>2</quantity><unitPrice>100</unitPrice><labels>Ђ</labels><totalAmount>200</totalAmount></items></invoices>")
-            Assert.Matches("<invoiceNumber>SE7A2K9Q-SE7A2K9Q-\d+</invoiceNumber>", Answer(drop, "response_i.xml", "invoiceNumber"))
+            ' The file's RequestId goes with its invoice, as a point of sale's header does.
+            PutFile(drop, "i.xml", "<invoices><PAC>ABC123</PAC><RequestId>x8</RequestId><invoiceType>Normal</invoiceType><transactionType>Sale</transactionType><cashier>Pera</cashier><payment><amount>200</amount><paymentType>Cash</paymentType></payment><items><name>Hleb</name><quantity>2</quantity><unitPrice>100</unitPrice><labels>Ђ</labels><totalAmount>200</totalAmount></items></invoices>")
+            Dim number As String = Text.RegularExpressions.Regex.Match(Answer(drop, "response_i.xml", "invoiceNumber"), "<invoiceNumber>(SE7A2K9Q-SE7A2K9Q-\d+)</invoiceNumber>").Groups(1).Value
+            Assert.NotEqual("", number)
+            Assert.True(ProgramHost.WaitFor(Function() ProgramHost.Request("GET /api/v3/invoices/x HTTP/1.1" & vbCrLf & "RequestId: x8" & vbCrLf & vbCrLf).Contains(number), 10))
         Finally
             program.SetRegistered(False)
         End Try
@@ -114,11 +117,15 @@ Public Class FileDropTests
         Assert.Equal("Kafa|Е|150", ProgramHost.Query("SE7A2K9Q.db", "SELECT Naziv, Stopa, Cena FROM Artikli WHERE PLU = 902").Trim())
         program.SetRegistered(True)
         Try
-            PutFile(drop, "RAC_2.xml", "<RACUN><DATA BCR=""902"" AMN=""2"" PRC=""150""/><DATA PAY=""G"" AMN=""300""/></RACUN>")
+            PutFile(drop, "RAC_2.xml", "<RACUN><DATA BCR=""902"" AMN=""10"" PRC=""150""/><DATA PAY=""G"" AMN=""1500""/></RACUN>")
             Assert.True(ProgramHost.WaitFor(Function() File.Exists(Path.Combine(drop, "2..OK")), 20))
         Finally
             program.SetRegistered(False)
         End Try
+        ' A receipt that is refused is marked failed alone.
+        PutFile(drop, "RAC_3.xml", "<RACUN><DATA BCR=""902"" AMN=""1"" PRC=""150""/><DATA PAY=""G"" AMN=""150""/></RACUN>")
+        Assert.True(ProgramHost.WaitFor(Function() File.Exists(Path.Combine(drop, "3..ERR")), 20))
+        Assert.False(File.Exists(Path.Combine(drop, "3.xml.OK")))
     End Sub
 
     ' A missing exchange folder: the alert, and no watcher.

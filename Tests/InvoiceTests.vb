@@ -80,7 +80,7 @@ Public Class InvoiceTests
         End Try
         Assert.True(ProgramHost.WaitFor(Function() Not ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf).Contains(number), 20))
         ProgramHost.Query("SE7A2K9Q.db", "INSERT INTO Neposlato(FileName) VALUES('" & number & ".json')")
-        Assert.Contains("{""" & number & ".json""}", ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf))
+        Assert.Contains(number & ".json", JObject.Parse(ProgramHost.Body(ProgramHost.Request("GET /api/v3/sign HTTP/1.1" & vbCrLf & vbCrLf)))("files").Values(Of String)())
 
         Dim arp As String = Path.Combine("/tmp/LPFR/SE7A2K9Q", "SE7A2K9Q.arp")
         File.Delete(arp)
@@ -95,10 +95,12 @@ Public Class InvoiceTests
         Dim state As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Request("GET /api/v3/app_info HTTP/1.1" & vbCrLf & vbCrLf)))
         Assert.False(CBool(state("isPinRequired")))
         Assert.False(CBool(state("isRegistered")))
-        ' The week's recap: the program's query keeps a group of equal items by the date of one of
-        ' its rows, so the day's alone would miss the items also sold on an earlier day.
-        Dim recap As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Post("/api/v3/recap", "{""fromDate"":""" & Now.AddDays(-6).ToString("yyyyMMdd") & """,""toDate"":""" & Now.ToString("yyyyMMdd") & """}")))
-        Assert.Contains(recap("recap")(0)("Items"), Function(i) i("name").ToString() = "Mleko")
+        ' The day's recap counts the day's items alone, also those sold on an earlier day.
+        Dim today As String = Now.ToString("yyyyMMdd")
+        ProgramHost.Query("SE7A2K9Q.db", "INSERT OR REPLACE INTO Rekapitulacija(Number, BrojFI, Naziv, Kolicina, Iznos, Tip, Datum, invoiceCounterExtension) SELECT 999, 'earlier', Naziv, 5, Iznos, Tip, '" & Now.AddDays(-1).ToString("yyyyMMdd") & "', invoiceCounterExtension FROM Rekapitulacija WHERE Naziv = 'Mleko' AND Datum = '" & today & "' LIMIT 1")
+        Dim sold As Decimal = CDec(ProgramHost.Query("SE7A2K9Q.db", "SELECT SUM(Kolicina) FROM Rekapitulacija WHERE Naziv = 'Mleko' AND Datum = '" & today & "'").Trim())
+        Dim recap As JObject = JObject.Parse(ProgramHost.Body(ProgramHost.Post("/api/v3/recap", "{""fromDate"":""" & today & """,""toDate"":""" & today & """}")))
+        Assert.Equal(sold, recap("recap").SelectMany(Function(r) r("Items")).Where(Function(i) i("name").ToString() = "Mleko").Sum(Function(i) CDec(i("Quantity"))))
         Assert.NotEmpty(recap("journal").ToString())
     End Sub
 End Class

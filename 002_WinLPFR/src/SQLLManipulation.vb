@@ -305,7 +305,7 @@ Public Class SQLLManipulation
                 .CommandType = CommandType.Text
                 .CommandText = "select ifnull(max(requestID),0)+1 as max from EvidencijaRacuna where Godina=" & Now.Year
             End With
-            command.ExecuteScalar()
+            GetMaxEvidencijaRacuna = command.ExecuteScalar()
             command.Dispose()
             m_dbConnection.Close()
         End If
@@ -525,7 +525,7 @@ Public Class SQLLManipulation
             With command
                 .Connection = m_dbConnection
                 .CommandType = CommandType.Text
-                .CommandText = "SELECT invoiceCounterExtension, Tip, Naziv, Iznos, ROUND(Sum(Kolicina),4) AS SumOfKolicina FROM Rekapitulacija GROUP BY invoiceCounterExtension, Tip, Naziv, Iznos HAVING Datum between @Date1 and @Date2 order by Tip,Naziv"
+                .CommandText = "SELECT invoiceCounterExtension, Tip, Naziv, Iznos, ROUND(Sum(Kolicina),4) AS SumOfKolicina FROM Rekapitulacija WHERE Datum between @Date1 and @Date2 GROUP BY invoiceCounterExtension, Tip, Naziv, Iznos order by Tip,Naziv"
                 .Parameters.AddWithValue("@Date1", sdate1)
                 .Parameters.AddWithValue("@Date2", sDate2)
             End With
@@ -1321,7 +1321,7 @@ Public Class SQLLManipulation
             sReturn = JsonConvert.SerializeXmlNode(xd.ChildNodes(0))
             sReturn = sReturn.Substring(8)
             sReturn = sReturn.Substring(0, sReturn.Length - 1)
-            Return sXML
+            Return sReturn
         End If
 
 
@@ -1340,7 +1340,8 @@ Public Class SQLLManipulation
             With command
                 .Connection = m_dbConnection
                 .CommandType = CommandType.Text
-                .CommandText = "Insert into FiskalniRacun(Command,CommandB,Counter,Iznos,JSON) values (@Command,@CommandB," & iC & "," & dIznos & ",@JSON) ;SELECT changes();"
+                .CommandText = "Insert into FiskalniRacun(Command,CommandB,Counter,Iznos,JSON) values (@Command,@CommandB," & iC & ",@Iznos,@JSON) ;SELECT changes();"
+                .Parameters.AddWithValue("@Iznos", dIznos)
                 .Parameters.AddWithValue("@Command", sCommand)
                 .Parameters.AddWithValue("@CommandB", sCommandB.Replace("'", ""))
                 .Parameters.AddWithValue("@JSON", sJSON)
@@ -1549,7 +1550,8 @@ Public Class SQLLManipulation
                     With command
                         .Connection = m_dbConnection
                         .CommandType = CommandType.Text
-                        .CommandText = "Insert into Rekapitulacija(Number,BrojFI,NAziv,Kolicina,Iznos,Tip,Datum,invoiceCounterExtension) values(@Number,@BrojFI,@Naziv," & dictStavke(s) & ",@Iznos,0,@Datum,@Ext)"
+                        .CommandText = "Insert into Rekapitulacija(Number,BrojFI,NAziv,Kolicina,Iznos,Tip,Datum,invoiceCounterExtension) values(@Number,@BrojFI,@Naziv,@Kolicina,@Iznos,0,@Datum,@Ext)"
+                        .Parameters.AddWithValue("@Kolicina", dictStavke(s))
                         .Parameters.AddWithValue("@Number", iNumber.ToString)
                         .Parameters.AddWithValue("@BrojFI", sBrojFI)
                         .Parameters.AddWithValue("@Naziv", s.Split(vbTab)(0))
@@ -1576,7 +1578,8 @@ Public Class SQLLManipulation
                     .CommandType = CommandType.Text
                     ' Tax rows keep the summed tax amount in Kolicina, with Iznos 0 and Tip 1,
                     ' which is how Rekapitulacija reads them.
-                    .CommandText = "Insert into Rekapitulacija(Number,BrojFI,NAziv,Kolicina,Iznos,Tip,Datum,invoiceCounterExtension) values(@Number,@BrojFI,@Naziv," & slPorez(ss) & "," & 0 & ",1,@Datum,@Ext)"
+                    .CommandText = "Insert into Rekapitulacija(Number,BrojFI,NAziv,Kolicina,Iznos,Tip,Datum,invoiceCounterExtension) values(@Number,@BrojFI,@Naziv,@Kolicina," & 0 & ",1,@Datum,@Ext)"
+                    .Parameters.AddWithValue("@Kolicina", slPorez(ss))
                     .Parameters.AddWithValue("@Number", iNumber.ToString)
                     .Parameters.AddWithValue("@BrojFI", sBrojFI)
                     .Parameters.AddWithValue("@Naziv", ss)
@@ -1797,7 +1800,8 @@ Public Class SQLLManipulation
                 .Connection = m_dbConnection
                 .CommandType = CommandType.Text
                 ' Returns the number of rows changed, 0 when the PLU is absent.
-                .CommandText = "Update Artikli Set Cena=" & dCena & " where PLU=" & iPLU & " ;SELECT changes();"
+                .CommandText = "Update Artikli Set Cena=@Cena where PLU=" & iPLU & " ;SELECT changes();"
+                .Parameters.AddWithValue("@Cena", dCena)
             End With
             UpdateCenuArtikla = command.ExecuteScalar
             command.Dispose()

@@ -663,9 +663,9 @@ Public Class SynchronousSocketListener
                 Dim sMODEL As String = "Example Win LPFR"
                 Try
                     Dim sMRc As String = File.ReadAllText(My.Application.Info.DirectoryPath & "/mrc.txt")
-                    For i = 0 To sMRc.Split(vbCrLf).Length - 1
-                        Dim sFirstWord = sMRc.Split(vbCrLf)(i).Split("#")(0)
-                        Dim sSecondWord = sMRc.Split(vbCrLf)(i).Split("#")(1)
+                    For i = 0 To sMRc.Split({vbCrLf}, StringSplitOptions.None).Length - 1
+                        Dim sFirstWord = sMRc.Split({vbCrLf}, StringSplitOptions.None)(i).Split("#")(0)
+                        Dim sSecondWord = sMRc.Split({vbCrLf}, StringSplitOptions.None)(i).Split("#")(1)
                         Select Case sFirstWord
                             Case "softwareVersion"
                                 sVersion = IIf(sSecondWord = "", sVersion, sSecondWord)
@@ -763,7 +763,7 @@ Public Class SynchronousSocketListener
                     Dim dt = sqlSign.GetNeposlateFajlove(Nothing)
                     Dim sValueForSign = ""
                     For Each r As DataRow In dt.Rows
-                        sValueForSign &= ",{'" & r(0) & "'}"
+                        sValueForSign &= ",'" & r(0) & "'"
                     Next
                     sValueForSign = "{'unsent':" & dt.Rows.Count & ",'files':[" & Mid(sValueForSign, 2) & "]}"
                     Send(handler, sValueForSign.Replace("'", """"))
@@ -1091,16 +1091,13 @@ Public Class SynchronousSocketListener
                         sRR = New ServerResponse(CStr(sqlLLMurgent.ExecuteCommandWeb(dataFromClient, sPAC)))
                         If sRR.message = "10" Then
                             Send(handler, ObradiErrorMessage(",0220 Internet#Unavailable"), , True, True)
-                        End If
 
-                        If sRR.message = "11" Then
+                        ElseIf sRR.message = "11" Then
                             Send(handler, ObradiErrorMessage(",9220 " & oCustomErrors(9220)), , True, True)
-                        End If
-                        If sRR.message = "12" Then
+                        ElseIf sRR.message = "12" Then
                             Send(handler, ObradiErrorMessage(",9221 " & oCustomErrors(9221)), , True, True)
-                        End If
 
-                        If sRR.message = "OK" Then
+                        ElseIf sRR.message = "OK" Then
                             Logger.Log("10")
                             Dim reparseXml As New XmlDocument()
                             JsonConvert.DefaultSettings = Function()
@@ -1147,9 +1144,8 @@ Public Class SynchronousSocketListener
                             reparseXml.LoadXml(result)
                             sqlInvoice.AddToWebSaobracaj(reparseXml.OuterXml, sRR.fullXMLNResponse, sRR.invoiceNumber, 1, sRR.sdcDateTime, "", "")
                             Send(handler, sRR.fullJSONResponse, sRequestID, , True)
-                        End If
 
-                        If sRR.message = "10" Then
+                        ElseIf sRR.message = "10" Then
                             sFIRSTPASS = ", 0220 Internet#Unavailable"
                             Dim sDontMatter = Manipulation.ResponseFromPOSRequest(dataFromClient, 0)
                             If sDontMatter.TrimStart.StartsWith("{") Then
@@ -1181,11 +1177,14 @@ Public Class SynchronousSocketListener
                                     End If
                                 Else
                                     sDontMatter = ", 1999 Undefined#Warning"
+                                    Send(handler, ObradiErrorMessage(sDontMatter), , True, True)
                                 End If
                             Else
                                 Send(handler, ObradiErrorMessage(sDontMatter), , True, True)
                             End If
 
+                        Else
+                            Send(handler, ObradiErrorMessage(", 1999 Undefined#Warning"), , True, True)
                         End If
 
                 End Select
@@ -1540,8 +1539,8 @@ Public Class SynchronousSocketListener
                             End Select
 
                             Try
-                                sPAC = doc1.SelectSingleNode("PAC").InnerText
-                                sRequestId = doc1.SelectSingleNode("RequestId").InnerText
+                                sPAC = doc1.SelectSingleNode("//pac").InnerText
+                                sRequestId = doc1.SelectSingleNode("//requestid").InnerText
                             Catch ex As Exception
 
                             End Try
@@ -1629,7 +1628,7 @@ Public Class SynchronousSocketListener
                                         sStopa &= ",'" & bAction.sStopa.Split(",").ElementAt(i2) & "'"
                                     Next
                                     sStopa = sStopa.Substring(1)
-                                    sItems &= ",{'name':'" & bAction.sNaziv & "','quantity':" & nodeList(i).Attributes("AMN").Value & ",'unitPrice':" & nodeList(i).Attributes("PRC").Value & ",'labels':[" & sStopa & "],'totalAmount':" & FormatNumber(CDbl(nodeList(i).Attributes("PRC").Value) * CDbl(nodeList(i).Attributes("AMN").Value), 2) & "}"
+                                    sItems &= ",{'name':'" & bAction.sNaziv & "','quantity':" & nodeList(i).Attributes("AMN").Value & ",'unitPrice':" & nodeList(i).Attributes("PRC").Value & ",'labels':[" & sStopa & "],'totalAmount':" & FormatNumber(CDbl(nodeList(i).Attributes("PRC").Value) * CDbl(nodeList(i).Attributes("AMN").Value), 2, , , TriState.False) & "}"
                                 End If
 
 
@@ -1639,7 +1638,6 @@ Public Class SynchronousSocketListener
                                 If sPayments.Length > 1 Then
                                     sPayments = sPayments.Substring(1)
                                     sItems = sItems.Substring(1)
-                                    File.WriteAllText(Files_FilePath & "/" & e.Name.Replace("RAC_", "") & ".OK", "")
                                 Else
                                     File.WriteAllText(Files_FilePath & "/" & e.Name.Replace("RAC_", "") & ".ERR", "")
 
