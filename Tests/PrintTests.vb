@@ -30,7 +30,7 @@ Public Class PrintTests
             program.SetField("iPrintLaser", 0)
             since = Now
             Assert.StartsWith("HTTP/1.1 200 OK", ProgramHost.Post("/api/v3/invoices", InvoiceTests.Sale))
-            Assert.True(Printed(since, "GS L" & Chr(0), Chr(&H1D) & "V0"))
+            Assert.True(Printed(since, Chr(&H1D) & "L" & Chr(0) & Chr(0), Chr(&H1D) & "V0"))
             Assert.True(ProgramHost.PrintJobs(since).Count(Function(j) j.StartsWith(Chr(&H1D) & "v0")) >= 3)
         Finally
             program.SetField("iPrintLaser", 1)

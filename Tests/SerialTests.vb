@@ -77,9 +77,13 @@ Public Class SerialTests
                 Assert.Equal("0001,0000001", Ask(pos, 48, "Pera;1"))
                 Assert.Equal("P", Ask(pos, 52, "903*9"))
                 Assert.Equal("0000108000,+000000000,+000001080,+000000000", Ask(pos, 51, ""))
+                ' A part paid, the rest (580.00) stands in hundredths; then paid in full.
+                Assert.Equal("D0000058000", Ask(pos, 53, "P50000"))
                 Assert.Equal("R0000000000", Ask(pos, 53, "P"))
                 Assert.Equal("1,0000,+000000000,+000000000", Ask(pos, 76, ""))
                 Assert.Equal("0002,0000002,000", Ask(pos, 56, ""))
+                ' With the receipt closed a payment is refused.
+                Assert.Equal("", Ask(pos, 53, "P", 160))
                 Dim invoice As String = Recorded()
                 Assert.Matches("^VSDC7K2M-VSDC7K2M-\d+\|<root><requestedBy>VSDC7K2M</requestedBy>", invoice)
                 Assert.Contains("<totalAmount>1080", invoice)

@@ -35,5 +35,15 @@ Public Class TaxAuthorityTests
         ProgramHost.TaxAuthority()
         Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]", 20))
         Assert.Contains("LPFR NotifyOnlineStatus", ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")))
+
+        ' An end of audit that the card cannot take leaves the commands after it to be carried out.
+        Dim commands As String = Path.GetTempFileName()
+        File.WriteAllText(commands, "[{""commandId"":""end-1"",""type"":5,""uid"":""SE7A2K9Q"",""payload"":""!""},{""commandId"":""verification-url-2"",""type"":2,""uid"":""SE7A2K9Q"",""payload"":""http://127.0.0.1:8885/w/?vl=""}]")
+        Servers.TaxCoreServer.Load(commands)
+        program.Click("Preuzmi komande")
+        Assert.True(ProgramHost.WaitFor(Function() program.Field("UpdateVerificationURL") = "http://127.0.0.1:8885/w/?vl=", 20))
+        ProgramHost.TaxAuthority()
+        program.Click("Preuzmi komande")
+        Assert.True(ProgramHost.WaitFor(Function() ProgramHost.PendingCommands() = "[]", 20))
     End Sub
 End Class

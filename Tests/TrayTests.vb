@@ -72,12 +72,13 @@ Public Class TrayTests
     <Fact>
     Public Sub SetIpStoresTheAddressAndRestartsThroughTheUpdater()
         Dim program As ProgramHost = ProgramHost.Program()
-        ProgramHost.Query("settings.db", "UPDATE Predefinisano SET Value = 'localhost:8889' WHERE Key = 'SocketIP'")
+        ProgramHost.Query("settings.db", "UPDATE Predefinisano SET Value = 'localhost:8889', Opis = 'Adresa' WHERE Key = 'SocketIP'")
         Dim running As Process = ProgramHost.Run(ProgramHost.Folder, "StubServers.exe", "update 8095 " & Path.GetTempPath())
         Try
             ProgramHost.Request("GET / HTTP/1.1" & vbCrLf & vbCrLf, 8095)
             program.Click("Podesi IP")
             Assert.Equal("localhost:8888", program.Setting("SocketIP"))
+            Assert.Equal("Adresa", ProgramHost.Query("settings.db", "SELECT Opis FROM Predefinisano WHERE Key = 'SocketIP'").Trim())
             Assert.True(running.WaitForExit(20000))
             Assert.True(ProgramHost.WaitFor(Function() ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Secket server zahteva restart!"), 10))
         Finally

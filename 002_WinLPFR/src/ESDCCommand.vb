@@ -43,7 +43,7 @@ Public Class ESDCCommand
     Public Function GetDefaultCertificateStoredOnTheCard2() As Security.Cryptography.X509Certificates.X509Certificate2
         Dim provider As String = "Microsoft Base Smart Card Crypto Provider"
         Dim container As String = ""
-        Dim pin As String = "CARD_PIN"
+        Dim pin As String = _PIN
         Dim returnCert As Security.Cryptography.X509Certificates.X509Certificate2
         Dim spin As Security.SecureString
 
@@ -155,6 +155,7 @@ Public Class ESDCCommand
                     Dim respBytes As Byte() = response(0)
                     Dim responseHexString As String = BitConverter.ToString(respBytes)
                     responseHexString = responseHexString.Replace("-", " ").Replace(" ", "").Trim
+                    Return responseHexString
                 End If
 
             End If
@@ -177,9 +178,10 @@ Public Class ESDCCommand
 
             handler.ClientCertificateOptions = Net.Http.ClientCertificateOption.Manual
 
-            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(GetDefaultCertificateStoredOnTheCard, "CARD_PIN", System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.PersistKeySet)
+            Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(GetDefaultCertificateStoredOnTheCard, _PIN, System.Security.Cryptography.X509Certificates.X509KeyStorageFlags.PersistKeySet)
             handler.ClientCertificates.Add(cert)
             Using client = New Net.Http.HttpClient(handler)
+                client.BaseAddress = New Uri(sTaxCoreURL)
                 client.DefaultRequestHeaders.Accept.Clear()
                 client.DefaultRequestHeaders.Accept.Add(New Net.Http.Headers.MediaTypeWithQualityHeaderValue("application/json"))
                 client.DefaultRequestHeaders.Add("Accept", "application/json")

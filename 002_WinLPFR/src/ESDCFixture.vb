@@ -14,7 +14,7 @@ Imports System.Security.Cryptography.X509Certificates
 ''' Talks to the tax secure element over PC/SC and to the tax server over HTTPS. Card methods return
 ''' byte arrays: card data or {0} on success, {99} on a card or communication failure, {98} when no
 ''' reader can be used (SignInvoice also for a missing PIN), and {&amp;H63, SW2} when the card
-''' rejects a command that needed the PIN.
+''' rejects a command that needed the PIN ({&amp;H63, 0} for a status that ESDCErrors does not list).
 ''' </summary>
 Public Class ESDCFixture
     Implements IDisposable
@@ -101,7 +101,10 @@ Public Class ESDCFixture
                 End If
 
             Catch
-                reader1.Connect(readerName, SCardShareMode.Exclusive, SCardProtocol.T0 Or SCardProtocol.T1)
+                Try
+                    reader1.Connect(readerName, SCardShareMode.Exclusive, SCardProtocol.T0 Or SCardProtocol.T1)
+                Catch
+                End Try
             End Try
 
             Try
@@ -265,7 +268,10 @@ Public Class ESDCFixture
         Dim al As Boolean = False
 
         Dim reader As PCSC.Iso7816.IsoReader = GetReader(al)
+        If reader Is Nothing Then Return New Byte() {99}
         Dim response As PCSC.Iso7816.Response = reader.Transmit(GetTaxCorePublicKey(reader))
+        reader.Disconnect(SCardReaderDisposition.Leave)
+        hContext.Release()
         Return response.GetData
 
     End Function
@@ -376,7 +382,7 @@ Public Class ESDCFixture
             If response.SW1 = &H90 Then
                 Return New Byte() {0} 'Sifra prihvacena
             Else
-                Return New Byte() {&H63, ESDCErrors(response)}
+                Return New Byte() {&H63, Math.Max(ESDCErrors(response), 0)}
             End If
 
         Catch ex As Exception
@@ -478,7 +484,7 @@ Public Class ESDCFixture
         If responsePIN.SW1 = &H90 Then
         Else
             ESDCErrors(responsePIN)
-            Return New Byte() {&H63, ESDCErrors(responsePIN)}
+            Return New Byte() {&H63, Math.Max(ESDCErrors(responsePIN), 0)}
         End If
 
         IO.File.WriteAllText(My.Application.Info.DirectoryPath & "/signinv_zahtev.txt", BitConverter.ToString(sendCOMMand).Replace("-", ""))
@@ -499,7 +505,7 @@ Public Class ESDCFixture
             Logger.Log(response.SW1 & response.SW2)
             Logger.Log("b8")
             Logger.Log(response.ToString)
-            Return New Byte() {&H63, ESDCErrors(response)}
+            Return New Byte() {&H63, Math.Max(ESDCErrors(response), 0)}
         End If
 
         Return response.GetData()
@@ -1288,17 +1294,17 @@ Public Class ESDCFixture
                         End If
 
                     Catch ex As Exception
-                        IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/" & Now.ToShortDateString.Replace(".", "") & ".txt", Now.ToString("ddMMyyyy HH:mm:ss") & vbTab & ex.InnerException.Message)
+                        IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/" & Now.ToShortDateString.Replace(".", "") & ".txt", Now.ToString("ddMMyyyy HH:mm:ss") & vbTab & If(ex.InnerException, ex).Message)
 
-                        Return ex.InnerException.Message
+                        Return If(ex.InnerException, ex).Message
                     End Try
 
                 End Using
             End Using
         Catch ex As Exception
-            IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/" & Now.ToShortDateString.Replace(".", "") & ".txt", Now.ToString("ddMMyyyy HH:mm:ss") & vbTab & ex.InnerException.Message)
+            IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/" & Now.ToShortDateString.Replace(".", "") & ".txt", Now.ToString("ddMMyyyy HH:mm:ss") & vbTab & If(ex.InnerException, ex).Message)
 
-            Return ex.InnerException.Message
+            Return If(ex.InnerException, ex).Message
         End Try
 
         Return "2"

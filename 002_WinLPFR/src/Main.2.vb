@@ -482,7 +482,7 @@ Partial Module Main
                 Dim item__ As Newtonsoft.Json.Linq.JObject = JsonConvert.DeserializeObject(sReqStr, jss)
 
                 Try
-                    item__ = JsonConvert.DeserializeObject(sReqStr)
+                    item__ = JsonConvert.DeserializeObject(sReqStr, jss)
                     Dim d__searchKey As New Dictionary(Of String, Newtonsoft.Json.Linq.JToken)(item__.ToObject(Of IDictionary(Of String, Newtonsoft.Json.Linq.JToken))(), StringComparer.CurrentCultureIgnoreCase)
                     ' Key lookup ignores case, so "InvoiceType" or "INVOICETYPE" is also found.
                     ' The old property is removed and re-added as lowercase "invoicetype" with

@@ -92,6 +92,7 @@ Partial Module Main
 
                 oAlerts.Enqueue(New AlertBase("LPFR FolderPath", frmAlert.enmType.eError, "Ne postoji" & vbCrLf & spath, Color.OrangeRed, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
 
+                mESDCF.Dispose()
                 Exit Sub
 
 
@@ -119,6 +120,7 @@ Partial Module Main
 
                     oAlerts.Enqueue(New AlertBase("LPFR FolderPath", frmAlert.enmType.eError, "Ne postoje neposlati paketi", Color.OrangeRed, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
 
+                    mESDCF.Dispose()
                     Exit Sub
 
                 End If
@@ -139,6 +141,7 @@ Partial Module Main
 
                     oAlerts.Enqueue(New AlertBase("LPFR FolderPath", frmAlert.enmType.eError, "Ne postoje paketi" & vbCrLf & spath, Color.OrangeRed, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
 
+                    mESDCF.Dispose()
                     Exit Sub
 
                 End If
@@ -154,6 +157,7 @@ Partial Module Main
 
                     oAlerts.Enqueue(New AlertBase("LPFR ProofOfAuditReq", frmAlert.enmType.eError, "Start audita failed", Color.Red, "", frmAlert.enmTipSlike.eExplain, frmAlert.enmActionAfther.eMedium))
 
+                    mESDCF.Dispose()
                     Exit Sub
 
                 End If
@@ -168,6 +172,7 @@ Partial Module Main
 
                     oAlerts.Enqueue(New AlertBase("LPFR CardError 3", frmAlert.enmType.eError, "Error obtaining amounts.", Color.Red, "", frmAlert.enmTipSlike.eExplain, frmAlert.enmActionAfther.eMedium))
 
+                    mESDCF.Dispose()
                     Exit Sub
 
                 End If
@@ -325,6 +330,7 @@ Partial Module Main
                     Next
 
                 End If
+                mESDCF.Dispose()
 
             End If
 

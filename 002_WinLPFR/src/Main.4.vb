@@ -81,10 +81,10 @@ Partial Module Main
                     sSerial = ""
                     Try
                         If Not xeca_se.EndsWith("-") Then
-                            ' Cuts the state string into 8-character chunks. A state of length 16
-                            ' splits at 8 and at 16, which leaves an empty last element that is
-                            ' skipped below.
-                            Dim strArray As List(Of String) = New List(Of String)(Regex.Split(xeca_se, "(?<=\G.{8})", RegexOptions.Singleline))
+                            ' Cuts the card's version, after the "#", into 8-character chunks. A
+                            ' version of length 16 splits at 8 and at 16, which leaves an empty last
+                            ' element that is skipped below.
+                            Dim strArray As List(Of String) = New List(Of String)(Regex.Split(xeca_se.Split("#")(1), "(?<=\G.{8})", RegexOptions.Singleline))
                             For i As Integer = 0 To strArray.Count - 1
 
                                 If strArray(i) <> "" Then
@@ -114,9 +114,9 @@ Partial Module Main
                 Dim Path = _ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\"
 
                 IsVardInserted = True
-                ' Any online state shows the OK icon. The card-removed handling below is reached
-                ' only for offline states.
-                If xeca_se.StartsWith("Tr") Then
+                ' An online state with a card shows the OK icon. The card-removed handling below is
+                ' reached online and offline.
+                If xeca_se.StartsWith("Tr") And Not xeca_se.EndsWith("-") Then
                     SetTrayIcon(My.Resources.ringOK)
                 Else
                     If xeca_se.EndsWith("-") Then

@@ -56,7 +56,7 @@ Partial Module Main
                 If OpenReaders() > 0 Then
                 End If
 
-                PKI11 = New X509Certificate2
+                PKI11 = Nothing
                 Dim oCerts As List(Of X509Certificate2) = CSP.NativeMethods.GetCertificates()
                 If oCerts.Count > 0 Then
                     PKI11 = oCerts(0)

@@ -199,7 +199,9 @@ Partial Module Main
 
         Dim sql As New SQLLManipulation
 
-        Dim aChecksumCalc As Byte()
+        ' A command that no case below answers, such as a payment with no receipt open, gets the
+        ' error status.
+        Dim aChecksumCalc As Byte() = MergeTwoArrays(RegisterAnswer(""), StatusBytesError)
         Dim bArrayPos As Byte()
         Dim lTotal As Long
         Select Case iCommand
@@ -255,7 +257,7 @@ Partial Module Main
 
                     Dim sPreostalo As String = "0000000000"
                     Dim dRazlika As Decimal = Math.Abs(dKolicina - iNova)
-                    Dim sRazlika As String = sPreostalo & dRazlika.ToString().Replace(".", "").Replace(",", "")
+                    Dim sRazlika As String = sPreostalo & dRazlika.ToString("0.00").Replace(".", "").Replace(",", "")
                     sRazlika = StrReverse(StrReverse(sRazlika).Substring(0, 10))
                     Dim sDR As String = ""
                     If iNova < dKolicina Then

@@ -75,13 +75,13 @@ Partial Module Main
         Select Case sVal.Substring(0, 1)
             Case "P"
                 ' The part after the type letter is in hundredths, so "P1250" gives
-                ' {"amount":12.5,"paymentType":"Cash"}. Commas are removed from the formatted
-                ' number.
-                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString.Replace(",", "") & ",""paymentType"":""Cash""}"
+                ' {"amount":12.5,"paymentType":"Cash"}, the number written with a decimal point
+                ' whatever the culture.
+                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture).Replace(",", "") & ",""paymentType"":""Cash""}"
             Case "C"
-                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString.Replace(",", "") & ",""paymentType"":""Check""}"
+                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture).Replace(",", "") & ",""paymentType"":""Check""}"
             Case "D"
-                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString.Replace(",", "") & ",""paymentType"":""Card""}"
+                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture).Replace(",", "") & ",""paymentType"":""Card""}"
         End Select
         Return sRes
     End Function
@@ -106,7 +106,7 @@ Partial Module Main
         Using memoryStream As New System.IO.MemoryStream(byteBuffer)
 
             'And load the image from the stream data
-            newImage = Image.FromStream(memoryStream)
+            newImage = New Bitmap(Image.FromStream(memoryStream))
 
         End Using
 
@@ -199,6 +199,7 @@ Partial Module Main
         Dim message(4095) As Byte
         Dim bytesRead As Integer
         While True
+            bytesRead = clientStream.Read(message, 0, 4096)
             If (bytesRead = 0) Then
                 Exit While
             End If
@@ -406,7 +407,6 @@ Partial Module Main
             Dim ilNLX As Integer = 20
             Dim [oF] As Font = cFont(bB, bI, bU)
             Dim iBGX As Integer = 0
-            Application.SetCompatibleTextRenderingDefault(False)
             G.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAlias
 
 
@@ -452,9 +452,10 @@ Partial Module Main
                                             iStartY = iStartY / 2
                                         Else
                                             ' Leaving double height restores unscaled
-                                            ' coordinates and adds 15 units of extra spacing.
+                                            ' coordinates, doubling iStartY back, and adds 15
+                                            ' units of extra spacing.
                                             G.ResetTransform()
-                                            iStartY = iStartY + 15
+                                            iStartY = iStartY * 2 + 15
                                         End If
                                         bXls = Not (bXls)
                                         j += 2

@@ -91,10 +91,10 @@ Partial Module Main
             Return result
         End Function
         Private Shared Function Split2(ByVal str As String, ByVal chunkSize As Integer) As IEnumerable(Of String)
-            ' Length / chunkSize is a Double converted back to Integer with banker's rounding, so
-            ' length 10 with chunkSize 4 gives 2.5, rounded to 2 chunks.
-            Return Enumerable.Range(0, str.Length / chunkSize) _
-                .Select(Function(i) str.Substring(i * chunkSize, chunkSize))
+            ' Length / chunkSize rounded up, so length 10 with chunkSize 4 gives 3 chunks, the last
+            ' one of 2.
+            Return Enumerable.Range(0, CInt(Math.Ceiling(str.Length / chunkSize))) _
+                .Select(Function(i) str.Substring(i * chunkSize, Math.Min(chunkSize, str.Length - i * chunkSize)))
         End Function
         Private Shared Function Split(ByVal input As String, ByVal chunkSize As Integer) As List(Of String)
             Dim s As New List(Of String)
@@ -106,13 +106,11 @@ Partial Module Main
                     s.Add(sp)
                     sp = String.Empty
                     pom = chunkSize
-                Else
-                    sp = sp & input(i)
-                    pom -= 1
                 End If
+                sp = sp & input(i)
+                pom -= 1
 
-                If (input.Length - 1) = i AndAlso pom <> 0 Then
-                    sp = sp & input(i)
+                If (input.Length - 1) = i Then
                     s.Add(sp)
                 End If
             Next
@@ -341,7 +339,8 @@ Partial Module Main
 
             End If
 
-            Dim bm As New Bitmap(visinabitmape, (sDeo1.Split(vbCrLf).Length - 1) * visina + 100)
+            ' Doubled, as the rows are drawn under a 1.7 Y scale.
+            Dim bm As New Bitmap(visinabitmape, ((sDeo1.Split(vbCrLf).Length - 1) * visina + 100) * 2)
             Dim g As Graphics = Graphics.FromImage(bm)
             Dim brojacstr As Integer = 0
 
@@ -366,14 +365,14 @@ Partial Module Main
                 brojacstr = brojacstr + ScaleImage(qrCodeSlika, SZ2).Height + 20
             End If
             If sDeo2 <> "" Then
-                Dim bm2 As New Bitmap(visinabitmape, (sDeo2.Split(vbCrLf).Length) * visina)
+                Dim bm2 As New Bitmap(visinabitmape, (sDeo2.Split(vbCrLf).Length) * visina * 2)
                 g = Graphics.FromImage(bm2)
 
                 g.Clear(Color.White)
                 g.Transform = newMatrix1
                 For lBrojac As Integer = 0 To CInt(sDeo2.Split(vbCrLf).Length) - 1
 
-                    g.DrawString(sDeo2.Split(vbCrLf)(lBrojac), prinFont, Brushes.Black, marg1, 0)
+                    g.DrawString(sDeo2.Split(vbCrLf)(lBrojac), prinFont, Brushes.Black, marg1, lBrojac * visina)
 
                 Next
 
@@ -453,7 +452,7 @@ Partial Module Main
 
             Next
 
-            EscPOS.PrintBytes(System.Text.Encoding.ASCII.GetBytes("GS L" & vbNullChar))
+            EscPOS.PrintBytes(System.Text.Encoding.ASCII.GetBytes(Chr(29) & "L" & vbNullChar & vbNullChar))
             EscPOS.PrintImage(CType(ScaleImage(bm, SZ1), Bitmap))
             If Not qrCodeSlika Is Nothing Then
 
@@ -463,14 +462,14 @@ Partial Module Main
 
             End If
             If sDeo2 <> "" Then
-                Dim bm2 As New Bitmap(visinabitmape, (sDeo2.Split(vbCrLf).Length) * visina)
+                Dim bm2 As New Bitmap(visinabitmape, (sDeo2.Split(vbCrLf).Length) * visina * 2)
                 g = Graphics.FromImage(bm2)
 
                 g.Clear(Color.White)
                 g.Transform = newMatrix
                 For lBrojac As Integer = 0 To CInt(sDeo2.Split(vbCrLf).Length) - 1
 
-                    g.DrawString(sDeo2.Split(vbCrLf)(lBrojac), prinFont, Brushes.Black, marg1, 0)
+                    g.DrawString(sDeo2.Split(vbCrLf)(lBrojac), prinFont, Brushes.Black, marg1, lBrojac * visina)
 
 
                 Next

@@ -455,7 +455,7 @@ Module Manipulation
                         If oOptBool(0).InnerText > 1 Or oOptBool(0).InnerText < 0 Then
                             sVrati &= ",2804 invoice.options.omitTextualRepresentation"
                         Else
-                            iomitQRCodeGen = oOptBool(0).InnerText
+                            iomitTextualRepresentation = oOptBool(0).InnerText
                         End If
                     Else
                         sVrati &= ",2805 invoice.options.omitTextualRepresentation"
@@ -1525,7 +1525,7 @@ Module Manipulation
         Dim expectedPublicKey = yubiRSA.ToXmlString(False)
 
         yubiParams = New CspParameters(&H1, "Microsoft Enhanced RSA and AES Cryptographic Provider")
-        yubiParams.KeyPassword = GetSecurePin("0000")
+        yubiParams.KeyPassword = GetSecurePin(_PIN)
         yubiParams.Flags = CspProviderFlags.NoPrompt
         yubiParams.CryptoKeySecurity = New CryptoKeySecurity
 
@@ -1727,7 +1727,7 @@ Module Manipulation
                 Case ESDCServerCommandsType.EndProofOfAudit
                     RUNESDC = True
                     Dim oESDC As New ESDCFixture(1)
-                    Dim retu As Byte()
+                    Dim retu As Byte() = New Byte() {99}
                     Try
                         retu = oESDC.EndAudit(commands.GetElementsByTagName("payload")(i).InnerText)
                         oESDC.Dispose()
@@ -2141,7 +2141,7 @@ Module Manipulation
             Try
                 store.Open(OpenFlags.[ReadOnly])
                 Dim certs = store.Certificates
-                Return certs(2)
+                Return New X509Certificate2(tempPath)
             Finally
                 store.Close()
             End Try

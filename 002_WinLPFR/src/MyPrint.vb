@@ -695,7 +695,7 @@ Partial Module Main
                             If sDeo1.Split(vbCr)(i).Trim() = _sCRLF.Trim() And (p2 = 1 Or p2 = 2 Or p2 = 3) Then graphicsObj.ResetTransform() : iTricky = iTricky + 20
                             iTricky += iPomY
                         Next
-                        EscPOS.PrintBytes(System.Text.ASCIIEncoding.ASCII.GetBytes("GS L" + Chr(0)))
+                        EscPOS.PrintBytes(System.Text.ASCIIEncoding.ASCII.GetBytes(Chr(29) + "L" + Chr(0) + Chr(0)))
 
                         ' Print order is receipt body, then QR image, then footer, then the cut.
                         If sTrasform <> 0 Then
@@ -721,7 +721,7 @@ Partial Module Main
                         graphicsObj.Clear(Color.White)
 
                         For i = 0 To sDeo2.Split(vbCr).Length - 2
-                            graphicsObj.DrawString(sDeo2.Split(vbCr)(i), New Drawing.Font(NewFontFamily, iFontSizeDeo1), Brushes.Black, iPom, 10)
+                            graphicsObj.DrawString(sDeo2.Split(vbCr)(i), New Drawing.Font(NewFontFamily, iFontSizeDeo1), Brushes.Black, iPom, 10 + i * iPomY)
 
                         Next
 
@@ -762,86 +762,89 @@ Partial Module Main
                         End Try
 
                         If spFP600Printer.IsOpen Then
+                            Try
 
-                            For i = 0 To sDeo1.Split(vbCr).Length - 1
+                                For i = 0 To sDeo1.Split(vbCr).Length - 1
 
-                                ' The sequence number is advanced before every command and wraps
-                                ' from 120 back to 32. Example: 119, 120, 32.
-                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                                ' Lines are split on CR, so each piece after the first starts with
-                                ' LF. That LF is stripped before sending.
-                                UserCommandCustom(62, generateCommandFull("42;" & IIf(sDeo1.Split(vbCr)(i).StartsWith(Chr(10)), sDeo1.Split(vbCr)(i).Substring(1), sDeo1.Split(vbCr)(i))))
-                            Next
-
-                            Threading.Thread.Sleep(50)
-                            m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                            UserCommandCustom(62, generateCommandFull("84;@"))
-
-                            ' The verification URL pieces are sent one command each between the
-                            ' "84;@" and "84;Q*4" commands.
-                            For Each item In spliter
-                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                                Console.WriteLine(item)
-                                UserCommandCustom(62, generateCommandFull("84;" & "#" + item))
-                            Next
-
-
-                            Threading.Thread.Sleep(50)
-                            m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                            UserCommandCustom(62, generateCommandFull("84;" & "Q*4"))
-                            Console.WriteLine("ende")
-                            Threading.Thread.Sleep(2000)
-
-
-                            For i = 0 To sDeo2.Split(vbCr).Length - 1
-
-                                ' Blank footer lines, and pieces holding only an LF, are not sent.
-                                If sDeo2.Split(vbCr)(i).Trim().Length > 1 Then
+                                    ' The sequence number is advanced before every command and wraps
+                                    ' from 120 back to 32. Example: 119, 120, 32.
                                     m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                                    UserCommandCustom(62, generateCommandFull("42;" & IIf(sDeo2.Split(vbCr)(i).StartsWith(Chr(10)), sDeo2.Split(vbCr)(i).Substring(1), sDeo2.Split(vbCr)(i))))
+                                    ' Lines are split on CR, so each piece after the first starts with
+                                    ' LF. That LF is stripped before sending.
+                                    UserCommandCustom(62, generateCommandFull("42;" & IIf(sDeo1.Split(vbCr)(i).StartsWith(Chr(10)), sDeo1.Split(vbCr)(i).Substring(1), sDeo1.Split(vbCr)(i))))
+                                Next
 
-                                    Threading.Thread.Sleep(50)
-                                End If
-                            Next
-                            Dim sQrCodeText = ""
-                            If xmlDoc.GetElementsByTagName("qrcodeText".ToLower).Count = 1 Then
-                                sQrCodeText = xmlDoc.GetElementsByTagName("qrcodeText".ToLower)(0).InnerText
-                            End If
-                            Dim sQrCodeValaue As String = ""
-                            If xmlDoc.GetElementsByTagName("qrcode".ToLower).Count = 1 Then
-                                sQrCodeValaue = xmlDoc.GetElementsByTagName("qrcode".ToLower)(0).InnerText
-                                ' An empty qrcode value falls back to the response invoice number.
-                                ' When there is no qrcode element, no second code is printed.
-                                If sQrCodeValaue.Trim() = "" Then sQrCodeValaue = xmlDoc1.GetElementsByTagName("invoiceNumber".ToLower)(0).InnerText
-                            Else
-                                sQrCodeValaue = ""
-                            End If
-
-                            If sQrCodeText <> "" Then
-                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                                UserCommandCustom(62, generateCommandFull("42;" & MyPadCeneter(sQrCodeText, iLen)))
                                 Threading.Thread.Sleep(50)
-                            End If
-                            If sQrCodeValaue <> "" Then
-                                Threading.Thread.Sleep(2000)
                                 m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
                                 UserCommandCustom(62, generateCommandFull("84;@"))
-                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                                UserCommandCustom(62, generateCommandFull("84;" & "#" + sQrCodeValaue))
-                                Threading.Thread.Sleep(1000)
+
+                                ' The verification URL pieces are sent one command each between the
+                                ' "84;@" and "84;Q*4" commands.
+                                For Each item In spliter
+                                    m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                    Console.WriteLine(item)
+                                    UserCommandCustom(62, generateCommandFull("84;" & "#" + item))
+                                Next
+
+
+                                Threading.Thread.Sleep(50)
                                 m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
                                 UserCommandCustom(62, generateCommandFull("84;" & "Q*4"))
-                                Threading.Thread.Sleep(1500)
-                            End If
-                            m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                            UserCommandCustom(62, generateCommandFull("44;3"))
-                            Threading.Thread.Sleep(150)
+                                Console.WriteLine("ende")
+                                Threading.Thread.Sleep(2000)
 
-                            m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                            UserCommandCustom(62, generateCommandFull("45;"))
-                            Threading.Thread.Sleep(150)
 
-                            spFP600Printer.Close()
+                                For i = 0 To sDeo2.Split(vbCr).Length - 1
+
+                                    ' Blank footer lines, and pieces holding only an LF, are not sent.
+                                    If sDeo2.Split(vbCr)(i).Trim().Length > 1 Then
+                                        m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                        UserCommandCustom(62, generateCommandFull("42;" & IIf(sDeo2.Split(vbCr)(i).StartsWith(Chr(10)), sDeo2.Split(vbCr)(i).Substring(1), sDeo2.Split(vbCr)(i))))
+
+                                        Threading.Thread.Sleep(50)
+                                    End If
+                                Next
+                                Dim sQrCodeText = ""
+                                If xmlDoc.GetElementsByTagName("qrcodeText".ToLower).Count = 1 Then
+                                    sQrCodeText = xmlDoc.GetElementsByTagName("qrcodeText".ToLower)(0).InnerText
+                                End If
+                                Dim sQrCodeValaue As String = ""
+                                If xmlDoc.GetElementsByTagName("qrcode".ToLower).Count = 1 Then
+                                    sQrCodeValaue = xmlDoc.GetElementsByTagName("qrcode".ToLower)(0).InnerText
+                                    ' An empty qrcode value falls back to the response invoice number.
+                                    ' When there is no qrcode element, no second code is printed.
+                                    If sQrCodeValaue.Trim() = "" Then sQrCodeValaue = xmlDoc1.GetElementsByTagName("invoiceNumber".ToLower)(0).InnerText
+                                Else
+                                    sQrCodeValaue = ""
+                                End If
+
+                                If sQrCodeText <> "" Then
+                                    m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                    UserCommandCustom(62, generateCommandFull("42;" & MyPadCeneter(sQrCodeText, iLen)))
+                                    Threading.Thread.Sleep(50)
+                                End If
+                                If sQrCodeValaue <> "" Then
+                                    Threading.Thread.Sleep(2000)
+                                    m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                    UserCommandCustom(62, generateCommandFull("84;@"))
+                                    m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                    UserCommandCustom(62, generateCommandFull("84;" & "#" + sQrCodeValaue))
+                                    Threading.Thread.Sleep(1000)
+                                    m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                    UserCommandCustom(62, generateCommandFull("84;" & "Q*4"))
+                                    Threading.Thread.Sleep(1500)
+                                End If
+                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                UserCommandCustom(62, generateCommandFull("44;3"))
+                                Threading.Thread.Sleep(150)
+
+                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                UserCommandCustom(62, generateCommandFull("45;"))
+                                Threading.Thread.Sleep(150)
+
+                            Finally
+                                spFP600Printer.Close()
+                            End Try
 
                         End If
 

@@ -27,16 +27,21 @@ Public Class NISTVreme
         Buffer.BlockCopy(nonce, 0, ntpData, 40, 8)
         Dim addresses As IPAddress() = Dns.GetHostEntry(url).AddressList
         Dim ipEndPoint As New IPEndPoint(addresses(0), 123)
-        Dim socketTemp = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+        Dim socketTemp = New Socket(ipEndPoint.AddressFamily, SocketType.Dgram, ProtocolType.Udp)
 
         Dim received As Integer
-        Using s = socketTemp
-            s.Connect(ipEndPoint)
-            s.ReceiveTimeout = 3000
-            s.Send(ntpData)
-            received = s.Receive(ntpData)
-            s.Close()
-        End Using
+        Try
+            Using s = socketTemp
+                s.Connect(ipEndPoint)
+                s.ReceiveTimeout = 3000
+                s.Send(ntpData)
+                received = s.Receive(ntpData)
+                s.Close()
+            End Using
+        Catch ex As SocketException
+            ' No answer in time or no network: the reply check below raises the alert.
+            received = 0
+        End Try
 
         If Not IsValidReply(ntpData, received, nonce) Then
             Main.oAlerts.Enqueue(New AlertBase("Time Synch", frmAlert.enmType.eError, "Lokalno vreme nije sinhronizovano!", Color.OrangeRed, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))

@@ -12,6 +12,8 @@ Partial Module Main
         Shared Sub Main()
             AddHandler Application.ThreadException, AddressOf Form1_UIThreadException
             Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
+            ' Allowed only before the first window; FreeText draws with it.
+            Application.SetCompatibleTextRenderingDefault(False)
             AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
             IO.Directory.CreateDirectory(My.Application.Info.DirectoryPath & "/LOG")
             ' The JSON the program writes takes its numbers from the culture: "." as the separator.

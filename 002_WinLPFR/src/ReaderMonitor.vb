@@ -14,10 +14,10 @@ Public Class ReaderMonitor
 
         Dim factory As IDeviceMonitorFactory = DeviceMonitorFactory.Instance
 
-        Using monitor As IDeviceMonitor = factory.Create(SCardScope.System)
-            monitor.Start()
-            AddHandler monitor.StatusChanged, AddressOf OnStatusChanged
-        End Using
+        ' Kept running for the program's life, so its events keep arriving.
+        Dim monitor As IDeviceMonitor = factory.Create(SCardScope.System)
+        AddHandler monitor.StatusChanged, AddressOf OnStatusChanged
+        monitor.Start()
 
         ' The shared card monitor is dropped when the last state shows no card.
         If sLastStateREADER = "Ignore" Or sLastStateREADER = "Empty" Then
@@ -28,7 +28,7 @@ Public Class ReaderMonitor
     End Sub
 
     Private Shared Sub OnMonitorException(sender As Object, args As DeviceMonitorExceptionEventArgs)
-        Console.WriteLine("Exception: {args.Exception}")
+        Console.WriteLine($"Exception: {args.Exception}")
     End Sub
 
     Private Shared Sub OnStatusChanged(sender As Object, e As DeviceChangeEventArgs)

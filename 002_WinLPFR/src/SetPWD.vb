@@ -18,19 +18,17 @@ Public Class SetPWD
     ''' <param name="certificate">The certificate.</param>
     ''' <param name="pin">The password.</param>
     Public Sub SetPinForPrivateKey(certificate As X509Certificate2, pin As String)
-        ' Every failure, including a null certificate, ends in the empty Catch, so the caller
-        ' cannot tell whether the PIN was set.
+        ' Every failure, including a null certificate, is thrown on to the caller.
         Try
             If certificate Is Nothing Then Throw New ArgumentNullException("certificate")
 
-            ' DirectCast requires an RSACryptoServiceProvider key. Any other key type throws
-            ' and ends in the Catch.
+            ' DirectCast requires an RSACryptoServiceProvider key. Any other key type throws.
             Dim privateKey As RSACryptoServiceProvider = DirectCast(certificate.PrivateKey, RSACryptoServiceProvider)
             Dim provHandle As IntPtr = IntPtr.Zero
 
             ' Encoding.ASCII turns characters outside ASCII into '?', so such a PIN is stored
             ' differently from how it was typed.
-            Dim passwordBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(pin)
+            Dim passwordBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(pin & vbNullChar)
 
             ' Acquire the CSP handle.
             SafeNativeMethods.Execute(Function() SafeNativeMethods.CryptAcquireContext(
@@ -61,6 +59,7 @@ Public Class SetPWD
             provHandle = IntPtr.Zero
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 

@@ -15,8 +15,9 @@ Friend Module X509Certificate2Extension
         Dim rsaCsp As System.Security.Cryptography.RSACryptoServiceProvider = CType(certificate.PrivateKey, System.Security.Cryptography.RSACryptoServiceProvider)
         ClearPINCache2(rsaCsp)
         Dim providerHandle As IntPtr = IntPtr.Zero
-        ' ASCII turns any non-ASCII character into '?', so such PINs arrive altered.
-        Dim pinArray As Byte() = System.Text.Encoding.ASCII.GetBytes(pin)
+        ' ASCII turns any non-ASCII character into '?', so such PINs arrive altered. The provider
+        ' reads the PIN up to its terminating zero.
+        Dim pinArray As Byte() = System.Text.Encoding.ASCII.GetBytes(pin & vbNullChar)
 
         SafeNativeMethods.Execute(
             Function()
@@ -57,10 +58,10 @@ Friend Module X509Certificate2Extension
     Public Sub SetContext(cert As Security.Cryptography.X509Certificates.X509Certificate2)
         Dim hCryptProv As IntPtr = IntPtr.Zero
 
-        Dim bRet As Boolean = SafeNativeMethods.CryptAcquireContext(hCryptProv, "keyContainer", "Siemens Card API CSP", 1, SafeNativeMethods.CryptContextFlags.None)
+        SafeNativeMethods.Execute(Function() SafeNativeMethods.CryptAcquireContext(hCryptProv, "keyContainer", "Siemens Card API CSP", 1, SafeNativeMethods.CryptContextFlags.None))
         Dim bytesPIN As Byte() = (New System.Text.ASCIIEncoding()).GetBytes("0000")
-        bRet = SafeNativeMethods.CryptSetProvParam(hCryptProv, SafeNativeMethods.CryptParameter.KeyExchangePin, bytesPIN, 0)
-        bRet = SafeNativeMethods.CertSetCertificateContextProperty(cert.Handle, SafeNativeMethods.CertificateProperty.CryptoProviderHandle, 0, hCryptProv)
+        SafeNativeMethods.Execute(Function() SafeNativeMethods.CryptSetProvParam(hCryptProv, SafeNativeMethods.CryptParameter.KeyExchangePin, bytesPIN, 0))
+        SafeNativeMethods.Execute(Function() SafeNativeMethods.CertSetCertificateContextProperty(cert.Handle, SafeNativeMethods.CertificateProperty.CryptoProviderHandle, 0, hCryptProv))
     End Sub
 
     Public Function ClearPINCache2(key As System.Security.Cryptography.RSACryptoServiceProvider) As Boolean
@@ -68,8 +69,10 @@ Friend Module X509Certificate2Extension
         Dim providerHandle As IntPtr = IntPtr.Zero
         Dim keyHandle As IntPtr = IntPtr.Zero
 
-        ' AndAlso runs the second call only after the first succeeds; True means both did.
-        If SafeNativeMethods.CryptSetProvParam(providerHandle, 32UI, IntPtr.Zero, 0) AndAlso
+        ' The key's own provider handle; AndAlso runs each call only after the one before
+        ' succeeds, and True means all did.
+        If SafeNativeMethods.CryptAcquireContext(providerHandle, key.CspKeyContainerInfo.KeyContainerName, key.CspKeyContainerInfo.ProviderName, 1, SafeNativeMethods.CryptContextFlags.None) AndAlso
+            SafeNativeMethods.CryptSetProvParam(providerHandle, 32UI, IntPtr.Zero, 0) AndAlso
             SafeNativeMethods.CryptSetProvParam(providerHandle, 33UI, IntPtr.Zero, 0) Then
             cleared = True
         End If

@@ -82,7 +82,10 @@ Partial Module Main
             IO.File.AppendAllText(myFile, Now.ToString("dd.MM.yyyy HH:mm:ss.") & vbTab & t.Exception.ToString & vbNewLine)
 
         Catch ex As Exception
-            IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/owner_" & Now.ToString("yyyyMMdd") & ".txt", Now.ToString("dd.MM.yyyy HH:mm:ss.") & vbTab & t.Exception.ToString & vbNewLine)
+            Try
+                IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/owner_" & Now.ToString("yyyyMMdd") & ".txt", Now.ToString("dd.MM.yyyy HH:mm:ss.") & vbTab & t.Exception.ToString & vbNewLine)
+            Catch
+            End Try
         End Try
     End Sub
 

@@ -24,10 +24,12 @@ Public Class settingsSQLLManipulation
                 SQLConn.Close()
             End If
         Catch ex As Exception
+            Throw
         End Try
 
         ' Opis = '1' marks the Files_FilePath row as already migrated, so the reset runs at most
-        ' once. This line expects the select to have returned that row.
+        ' once. A failed open or select is thrown on above. This line expects the select to have
+        ' returned that row.
         If dt.Tables(0).Rows(0).Item(0).ToString() = "1" Then
             Exit Function
         End If
@@ -100,9 +102,9 @@ Public Class settingsSQLLManipulation
                 SQLConn.Close()
             End If
         Catch ex As Exception
+            Throw
         End Try
-        ' Expects the fill to have succeeded. There is no Tables(0) if the open or the query
-        ' failed.
+        ' A failed open or query is thrown on above, so Tables(0) is there.
         Return dt.Tables(0)
 
     End Function
@@ -122,12 +124,13 @@ Public Class settingsSQLLManipulation
                 With sqlcmd
                     .Connection = SQLConn
                     .CommandType = CommandType.Text
-                    ' If Key is unique, REPLACE deletes the old row and inserts a new one. Opis is
-                    ' not written here, so the existing Opis, including the migration flag, is not
-                    ' carried over. changes() returns 1 after either the insert or the replace.
-                    .CommandText = "INSERT OR REPLACE into Predefinisano(Key,Value) values(@key,@value);SELECT changes();"
+                    ' If Key is unique, REPLACE deletes the old row and inserts a new one. An empty
+                    ' sOpis keeps the existing Opis, including the migration flag. changes() returns
+                    ' 1 after either the insert or the replace.
+                    .CommandText = "INSERT OR REPLACE into Predefinisano(Key,Value,Opis) values(@key,@value,COALESCE(NULLIF(@opis,''),(SELECT Opis FROM Predefinisano WHERE Key=@key)));SELECT changes();"
                     .Parameters.AddWithValue("@key", sCommand)
                     .Parameters.AddWithValue("@value", sVal)
+                    .Parameters.AddWithValue("@opis", sOpis)
                 End With
                 iRet = CInt(sqlcmd.ExecuteScalar)
                 sqlcmd.Dispose()

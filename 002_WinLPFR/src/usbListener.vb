@@ -32,7 +32,7 @@ Public Class usbListener
     End Sub
 
     Public Sub Attach()
-        Me.AssignHandle(Nothing)
+        Me.CreateHandle(New CreateParams())
     End Sub
 
     <System.Security.Permissions.SecurityPermission(System.Security.Permissions.SecurityAction.LinkDemand, Flags:=System.Security.Permissions.SecurityPermissionFlag.UnmanagedCode)> _
@@ -42,8 +42,8 @@ Public Class usbListener
             Dim _structure As DEV_BROADCAST_VOLUME = CType(Marshal.PtrToStructure(m.LParam, GetType(DEV_BROADCAST_VOLUME)), DEV_BROADCAST_VOLUME)
             If m.WParam.ToInt32() = DBT_DEVICEARRIVAL Then
                 If _structure.dbcv_devicetype = DBT_DEVTYPVOLUME Then
-                    oAlerts.Enqueue(New AlertBase("LPFR folder", frmAlert.enmType.eProvera, "Eksterna memorija AUDIT paketa nije pronadjena!" + vbNewLine +
-                                       "LPFR servis nije funkcionalan.", Drawing.Color.OrangeRed, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
+                    oAlerts.Enqueue(New AlertBase("LPFR folder", frmAlert.enmType.eProvera, "Eksterna memorija AUDIT paketa je priključena!",
+                                       Drawing.Color.Olive, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
 
 
                 End If
