@@ -420,7 +420,7 @@ Partial Module Main
     Private Sub OnDownloadComplete(sender As Object, e As System.ComponentModel.AsyncCompletedEventArgs)
         Dim rngEnc = New HillSimpleEncrypter(sDateFormat)
         System.IO.File.WriteAllText((My.Application.Info.DirectoryPath & "\qwad.txt"), rngEnc.EncryptData(_PIN))
-        If System.IO.File.Exists(My.Application.Info.DirectoryPath & "\DWN.exe") Then
+        If e.Error Is Nothing AndAlso Not e.Cancelled AndAlso System.IO.File.Exists(My.Application.Info.DirectoryPath & "\DWN.exe") Then
 
             System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath & "\DWN.exe", "dist0910")
             Main.ExitApplication()
