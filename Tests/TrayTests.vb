@@ -83,11 +83,14 @@ Public Class TrayTests
             Assert.True(ProgramHost.WaitFor(Function() ProgramHost.ReadShared(Path.Combine(ProgramHost.Folder, "notif.txt")).Contains("Secket server zahteva restart!"), 10))
         Finally
             If Not running.HasExited Then running.Kill()
-            ' The program the updater started, beside the one the tests run.
+            ' The program the updater started, beside the one the tests run. Gone before the next
+            ' test: its listener shares port 8888 (Mono's ReuseAddress), and a request it took
+            ' would be reset.
             For i As Integer = 1 To 50
                 Dim started As Process = Process.GetProcesses().FirstOrDefault(Function(p) File.Exists("/proc/" & p.Id & "/cmdline") AndAlso File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("RALVIDEXGear.exe"))
                 If started IsNot Nothing Then
                     started.Kill()
+                    started.WaitForExit()
                     Exit For
                 End If
                 Threading.Thread.Sleep(200)
