@@ -40,6 +40,7 @@ Public Class TaxAuthorityTests
         Dim commands As String = Path.GetTempFileName()
         File.WriteAllText(commands, "[{""commandId"":""end-1"",""type"":5,""uid"":""SE7A2K9Q"",""payload"":""!""},{""commandId"":""verification-url-2"",""type"":2,""uid"":""SE7A2K9Q"",""payload"":""http://127.0.0.1:8885/w/?vl=""}]")
         Servers.TaxCoreServer.Load(commands)
+        File.Delete(commands)
         program.Click("Preuzmi komande")
         Assert.True(ProgramHost.WaitFor(Function() program.Field("UpdateVerificationURL") = "http://127.0.0.1:8885/w/?vl=", 20))
         ProgramHost.TaxAuthority()

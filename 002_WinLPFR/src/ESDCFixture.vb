@@ -304,9 +304,9 @@ Public Class ESDCFixture
     End Function
 
     ''' <summary>
-    ''' Returns SW2 when the status pair is one of those listed, else -1. strError starts as
-    ''' Nothing, which VB compares equal to "", so an unlisted status gives -1. Example: 63 02
-    ''' returns 2; 6A 80 returns 128.
+    ''' Returns SW2 when the status pair is one of those listed, else 0, so that it fits the byte
+    ''' that the callers return. strError starts as Nothing, which VB compares equal to "". Example:
+    ''' 63 02 returns 2; 6A 80 returns 128.
     ''' </summary>
     Public Function ESDCErrors(responseSCard As PCSC.Iso7816.Response) As Integer
 
@@ -328,7 +328,7 @@ Public Class ESDCFixture
             Return responseSCard.SW2
         End If
 
-        Return -1
+        Return 0
     End Function
 
     ''' <summary>
@@ -382,7 +382,7 @@ Public Class ESDCFixture
             If response.SW1 = &H90 Then
                 Return New Byte() {0} 'Sifra prihvacena
             Else
-                Return New Byte() {&H63, Math.Max(ESDCErrors(response), 0)}
+                Return New Byte() {&H63, ESDCErrors(response)}
             End If
 
         Catch ex As Exception
@@ -484,7 +484,7 @@ Public Class ESDCFixture
         If responsePIN.SW1 = &H90 Then
         Else
             ESDCErrors(responsePIN)
-            Return New Byte() {&H63, Math.Max(ESDCErrors(responsePIN), 0)}
+            Return New Byte() {&H63, ESDCErrors(responsePIN)}
         End If
 
         IO.File.WriteAllText(My.Application.Info.DirectoryPath & "/signinv_zahtev.txt", BitConverter.ToString(sendCOMMand).Replace("-", ""))
@@ -505,7 +505,7 @@ Public Class ESDCFixture
             Logger.Log(response.SW1 & response.SW2)
             Logger.Log("b8")
             Logger.Log(response.ToString)
-            Return New Byte() {&H63, Math.Max(ESDCErrors(response), 0)}
+            Return New Byte() {&H63, ESDCErrors(response)}
         End If
 
         Return response.GetData()

@@ -567,18 +567,20 @@ Partial Module Main
 
                         End Try
 
-                        For i = 0 To sDeo1.Split(vbCrLf).Length - 1
-                            Dim ssx As String = sDeo1.Split(vbCrLf)(i).Trim
-                            ' Sequence numbers run from 32 to 120 and wrap, so 120 is followed
-                            ' by 32.
-                            m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
-                            ' Each line of sDeo1 goes out as its own command 42, with 50 ms
-                            ' between commands.
-                            UserCommandCustom(CStr(62), generateCommandFull("42;" & If(ssx.StartsWith(vbLf), ssx.Substring(1), ssx)))
-                            Thread.Sleep(50)
-                        Next
-
-                        spFP600Printer.Close()
+                        Try
+                            For i = 0 To sDeo1.Split(vbCrLf).Length - 1
+                                Dim ssx As String = sDeo1.Split(vbCrLf)(i).Trim
+                                ' Sequence numbers run from 32 to 120 and wrap, so 120 is followed
+                                ' by 32.
+                                m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
+                                ' Each line of sDeo1 goes out as its own command 42, with 50 ms
+                                ' between commands.
+                                UserCommandCustom(CStr(62), generateCommandFull("42;" & If(ssx.StartsWith(vbLf), ssx.Substring(1), ssx)))
+                                Thread.Sleep(50)
+                            Next
+                        Finally
+                            spFP600Printer.Close()
+                        End Try
                     End If
 
                 End If
