@@ -25,7 +25,7 @@ Public Class AlertBase
     ''' </summary>
     Public Overloads Function ToString() As String
         Try
-            Return (sNaslov.ToString + vbTab + eType.ToString.ToString + vbTab + sLabel.ToString + vbTab + sExplain.ToString).Replace(vbNewLine, " ") + vbNewLine
+            Return (sNaslov.ToString + vbTab + eType.ToString + vbTab + sLabel.ToString + vbTab + sExplain.ToString).Replace(vbNewLine, " ") + vbNewLine
         Catch ex As Exception
         End Try
         Return "error alert base" + vbNewLine

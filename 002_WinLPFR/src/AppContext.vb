@@ -52,7 +52,7 @@ Public Class AppContext
         Main.ShowDialog()
     End Sub
 
-    Private Sub mnuDisplayForm_Click2(ByVal sender As Object, ByVal e As EventArgs) Handles mnuKomande.Click
+    Private Sub mnuKomande_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuKomande.Click
         Dim es As New ESDCFixture(1)
         If _INTERNET = "X" Then
             ' Init commands are fetched only when _INTERNET is "X". A result of "2" queues an
@@ -66,7 +66,7 @@ Public Class AppContext
         Main.ExitApplication()
     End Sub
 
-    Private Sub wmnuExit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuNotify.Click
+    Private Sub mnuNotify_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuNotify.Click
         bStopAllAlerts = Not bStopAllAlerts
         Dim s As New settingsSQLLManipulation()
 

@@ -76,7 +76,7 @@ Public Class ESDCFixture
     ''' suits background polling. It returns Nothing when no card answers. A matching reader comes
     ''' back connected with hContext established.
     ''' </summary>
-    Private Function GetReaderOnTimer(ByRef iSSecureElement As Boolean) As PCSC.Iso7816.IsoReader
+    Private Function GetReaderOnTimer(ByRef isSecureElement As Boolean) As PCSC.Iso7816.IsoReader
         hContext.Establish(SCardScope.System)
 
         ' Retrieve all available readers
@@ -95,7 +95,7 @@ Public Class ESDCFixture
                 ' 144 is 0x90: the card accepted the SELECT of the application.
                 If response.SW1 = 144 Then
                     bSelectcardOK = True 'Success: Leave the reader
-                    iSSecureElement = True
+                    isSecureElement = True
                     Main.cbxReader = reader1.ReaderName
                     Return reader1
                 End If
@@ -399,63 +399,63 @@ Public Class ESDCFixture
     ''' transaction type, 50-56 total in 7 bytes, 57 tax count. Then come 8 bytes per tax: 1 label
     ''' byte and a 7-byte amount. Two taxes give 58 + 2 × 8 = 74 bytes.
     ''' </summary>
-    Public Function SignInvoice(ByVal dDate As Int64, dAmount As Decimal, dTAx As Decimal, sbuyerId As String, iinvoicetype As Integer, itransactiontype As Integer, oTaxes As SortedList(Of Integer, Decimal)) As Byte()
+    Public Function SignInvoice(ByVal dDate As Int64, dAmount As Decimal, dTax As Decimal, sbuyerId As String, iinvoicetype As Integer, itransactiontype As Integer, oTaxes As SortedList(Of Integer, Decimal)) As Byte()
 
-        Dim sendCoMMaNDuid As Byte() = ConvertUInt64To8ByteBigEndianArray(dDate) ' Send as uint64 big-endian 
+        Dim sendCommandDate As Byte() = ConvertUInt64To8ByteBigEndianArray(dDate) ' Send as uint64 big-endian 
         Logger.Log("b1")
-        Dim iTotalCount As Object = (20 - IIf(Main.ESDC_PIB.Length > 20, 20, Main.ESDC_PIB.Length))
-        Dim sendCoMMaNDpib As Byte() = New Byte(19) {}
+        Dim iTotalCount As Integer = 20 - IIf(Main.ESDC_PIB.Length > 20, 20, Main.ESDC_PIB.Length)
+        Dim sendCommandPib As Byte() = New Byte(19) {}
         ' Keeps the last 20 characters; the loop below then turns the leading pad into 0x00 bytes.
         ' Example: a 9-character PIB gives 11 zero bytes followed by its 9 ASCII bytes. A PIB
         ' longer than 20 keeps only its last 20 characters, and no bytes are zeroed.
         Dim sAdd As String = "00000000000000000000000" & Main.ESDC_PIB : sAdd = StrReverse(StrReverse(sAdd).Substring(0, 20))
-        sendCoMMaNDpib = System.Text.Encoding.ASCII.GetBytes(sAdd)
-        For i As Object = 0 To iTotalCount - 1 Step 1 : sendCoMMaNDpib(i) = 0 : Next i
+        sendCommandPib = System.Text.Encoding.ASCII.GetBytes(sAdd)
+        For i As Integer = 0 To iTotalCount - 1 Step 1 : sendCommandPib(i) = 0 : Next i
         Logger.Log("b2")
-        Dim iiTotalCount As Integer = 0
-        iiTotalCount = 20 - IIf(sbuyerId.Length > 20, 20, sbuyerId.Length)
+        Dim iBuyerIdPadCount As Integer = 0
+        iBuyerIdPadCount = 20 - IIf(sbuyerId.Length > 20, 20, sbuyerId.Length)
 
         ' Same rule as the PIB: 20 bytes, right-aligned, with the leading pad as 0x00. An empty
         ' buyer ID gives 20 zero bytes.
         sbuyerId = "0000000000000000000000000000000000000000" & sbuyerId : sbuyerId = StrReverse(StrReverse(sbuyerId).Substring(0, 20))
-        Dim sendCoMMaNDiNVuINVAu As Byte() = New Byte(19) {}
-        sendCoMMaNDiNVuINVAu = System.Text.Encoding.ASCII.GetBytes(sbuyerId)
-        For z2 As Integer = 0 To iiTotalCount - 1 Step 1 : sendCoMMaNDiNVuINVAu(z2) = 0 : Next z2
+        Dim sendCommandBuyerId As Byte() = New Byte(19) {}
+        sendCommandBuyerId = System.Text.Encoding.ASCII.GetBytes(sbuyerId)
+        For z2 As Integer = 0 To iBuyerIdPadCount - 1 Step 1 : sendCommandBuyerId(z2) = 0 : Next z2
 
         Logger.Log("b3")
         ' Hex yields a string that is converted back to a Byte, so a value from 0 to 9 arrives as
         ' the same number, e.g. 3 becomes 0x03.
-        Dim sendCoMMaNDiNVO As Byte() = New Byte() {Hex(iinvoicetype)} : Dim sendCoMMaNDtRA As Byte() = New Byte() {Hex(itransactiontype)}
-        Dim sendCoMMaNDamount As Byte() = ConvertAmountToUInt64_7ByteBigEndianArray(dAmount)
+        Dim sendCommandInvoiceType As Byte() = New Byte() {Hex(iinvoicetype)} : Dim sendCommandTransactionType As Byte() = New Byte() {Hex(itransactiontype)}
+        Dim sendCommandAmount As Byte() = ConvertAmountToUInt64_7ByteBigEndianArray(dAmount)
         Logger.Log("b4")
-        Dim sendCoMMaNDtLen As Byte() = New Byte() {Hex(oTaxes.Count)}
+        Dim sendCommandTaxCount As Byte() = New Byte() {Hex(oTaxes.Count)}
         ' Scratch buffer of 1001 bytes. The n-th tax entry ends at offset 57 + 8n, so at most 117
         ' entries fit. It is trimmed to the used length after the loop.
-        Dim sendCOMMand As Byte() = New Byte(1000) {}
+        Dim sendCommand As Byte() = New Byte(1000) {}
 
-        sendCoMMaNDuid.CopyTo(sendCOMMand, 0)
-        sendCoMMaNDpib.CopyTo(sendCOMMand, 8)
-        sendCoMMaNDiNVuINVAu.CopyTo(sendCOMMand, 28)
-        sendCoMMaNDiNVO.CopyTo(sendCOMMand, 48)
-        sendCoMMaNDtRA.CopyTo(sendCOMMand, 49)
-        sendCoMMaNDamount.CopyTo(sendCOMMand, 50)
-        sendCoMMaNDtLen.CopyTo(sendCOMMand, 57)
+        sendCommandDate.CopyTo(sendCommand, 0)
+        sendCommandPib.CopyTo(sendCommand, 8)
+        sendCommandBuyerId.CopyTo(sendCommand, 28)
+        sendCommandInvoiceType.CopyTo(sendCommand, 48)
+        sendCommandTransactionType.CopyTo(sendCommand, 49)
+        sendCommandAmount.CopyTo(sendCommand, 50)
+        sendCommandTaxCount.CopyTo(sendCommand, 57)
         Logger.Log("b5")
         Dim iTotOldLen As Integer = 58
         ' SortedList enumerates keys in ascending order, so tax entries always go out sorted by
         ' label. Each key is stored in a single byte and must be 0 to 255.
         For Each ix As Integer In oTaxes.Keys
-            Dim sendCoMMaNDix As Byte() = New Byte() {ix}
+            Dim sendCommandTaxLabel As Byte() = New Byte() {ix}
 
-            Dim sendCoMMaNDAnix As Byte() = ConvertAmountToUInt64_7ByteBigEndianArray(oTaxes(ix))
-            sendCoMMaNDix.CopyTo(sendCOMMand, iTotOldLen)
-            sendCoMMaNDAnix.CopyTo(sendCOMMand, iTotOldLen + 1) 'Move in Command
+            Dim sendCommandTaxAmount As Byte() = ConvertAmountToUInt64_7ByteBigEndianArray(oTaxes(ix))
+            sendCommandTaxLabel.CopyTo(sendCommand, iTotOldLen)
+            sendCommandTaxAmount.CopyTo(sendCommand, iTotOldLen + 1) 'Move in Command
 
             iTotOldLen += 8
         Next
         Logger.Log("b6")
         ' Trims to 58 + 8 × the number of taxes.
-        sendCOMMand = SubArray(Of Byte)(sendCOMMand, 0, iTotOldLen)
+        sendCommand = SubArray(Of Byte)(sendCommand, 0, iTotOldLen)
         Dim al As Boolean = False
         Dim reader As PCSC.Iso7816.IsoReader
         Try
@@ -487,8 +487,8 @@ Public Class ESDCFixture
             Return New Byte() {&H63, ESDCErrors(responsePIN)}
         End If
 
-        IO.File.WriteAllText(My.Application.Info.DirectoryPath & "/signinv_zahtev.txt", BitConverter.ToString(sendCOMMand).Replace("-", ""))
-        Dim response As PCSC.Iso7816.Response = reader.Transmit(Me.SignInvoiceCommand(reader, sendCOMMand))
+        IO.File.WriteAllText(My.Application.Info.DirectoryPath & "/signinv_zahtev.txt", BitConverter.ToString(sendCommand).Replace("-", ""))
+        Dim response As PCSC.Iso7816.Response = reader.Transmit(Me.SignInvoiceCommand(reader, sendCommand))
 
         Dim Signiran As String = ""
         IO.File.WriteAllText(My.Application.Info.DirectoryPath & "/signinv.txt", response.SW1 & response.SW2)
@@ -515,10 +515,10 @@ Public Class ESDCFixture
     ''' Connects to the first reader whose card answers the SELECT with 0x90. It returns that reader
     ''' still connected, with hContext still established, because Exit For skips the Release at the
     ''' end of the pass. Callers own both and must call Disconnect and hContext.Release. When no
-    ''' reader matches, an alert is queued and Nothing is returned. iSSecureElement is set only on
+    ''' reader matches, an alert is queued and Nothing is returned. isSecureElement is set only on
     ''' success and is never reset to False.
     ''' </summary>
-    Private Function GetReader(ByRef iSSecureElement As Boolean) As PCSC.Iso7816.IsoReader
+    Private Function GetReader(ByRef isSecureElement As Boolean) As PCSC.Iso7816.IsoReader
 
         hContext.Establish(SCardScope.System)
 
@@ -541,7 +541,7 @@ Public Class ESDCFixture
                 Dim response As Response = reader1.Transmit(selectCommand)
                 If response.SW1 = 144 Then
                     Main.cbxReader = reader1.ReaderName
-                    iSSecureElement = True
+                    isSecureElement = True
                     bSelectcardOK = True 'Success: Leave the reader
 
                     Exit For

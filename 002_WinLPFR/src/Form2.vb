@@ -6,10 +6,10 @@ Public Class Form2
     ''' </summary>
     Public sPrinter As String = ""
     Private Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        ddd()
+        LoadPrinters()
     End Sub
 
-    Sub ddd()
+    Sub LoadPrinters()
 
         Dim query As New ManagementObjectSearcher("SELECT * from Win32_Printer")
         Dim dtX As New DataTable

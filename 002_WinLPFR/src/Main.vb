@@ -76,7 +76,7 @@ Partial Module Main
     End Function
 
 
-    Private Sub Form1_UIThreadException(sender As Object, t As Threading.ThreadExceptionEventArgs)
+    Private Sub Application_ThreadException(sender As Object, t As Threading.ThreadExceptionEventArgs)
         Try
             Dim myFile As String = My.Application.Info.DirectoryPath & "/LOG/owner_" & Now.ToString("yyyyMMdd") & ".txt"
             IO.File.AppendAllText(myFile, Now.ToString("dd.MM.yyyy HH:mm:ss.") & vbTab & t.Exception.ToString & vbNewLine)

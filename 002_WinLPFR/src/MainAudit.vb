@@ -20,7 +20,7 @@ Partial Module Main
     Public APPNAME As String
     Public xAppContext As AppContext
 
-    Public Sub BWW1(_cPOA As cPOA, Optional oListOfFiles As List(Of String) = Nothing)
+    Public Sub RunAudit(_cPOA As cPOA, Optional oListOfFiles As List(Of String) = Nothing)
 
         Dim bLast As Boolean = _cPOA._bLast
 

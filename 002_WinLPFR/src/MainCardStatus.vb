@@ -73,18 +73,18 @@ Partial Module Main
 
             Else
 
-                Dim xeca_se = CheckForInternetConnection.ToString & "#" & New ESDCFixture(100).SecureElemntVersionOnTimer
+                Dim sCurrentState = CheckForInternetConnection.ToString & "#" & New ESDCFixture(100).SecureElemntVersionOnTimer
                 Dim sSerial As String
-                If bPreviousState <> xeca_se Then
+                If bPreviousState <> sCurrentState Then
 
 
                     sSerial = ""
                     Try
-                        If Not xeca_se.EndsWith("-") Then
+                        If Not sCurrentState.EndsWith("-") Then
                             ' Cuts the card's version, after the "#", into 8-character chunks. A
                             ' version of length 16 splits at 8 and at 16, which leaves an empty last
                             ' element that is skipped below.
-                            Dim strArray As List(Of String) = New List(Of String)(Regex.Split(xeca_se.Split("#")(1), "(?<=\G.{8})", RegexOptions.Singleline))
+                            Dim strArray As List(Of String) = New List(Of String)(Regex.Split(sCurrentState.Split("#")(1), "(?<=\G.{8})", RegexOptions.Singleline))
                             For i As Integer = 0 To strArray.Count - 1
 
                                 If strArray(i) <> "" Then
@@ -100,7 +100,7 @@ Partial Module Main
 
                     End Try
 
-                    oAlerts.Enqueue(New AlertBase(IIf(AlwaysToShow, "Status aplikacije", "Promena statusa"), frmAlert.enmType.eConnection, CType(IIf(xeca_se.ToString.Split("#")(0) = "True", "Connected to internet.", "Internet not connected!") & vbCrLf & CType(IIf(xeca_se.ToString.Split("#")(1) <> "-", "Card inserted." & vbCrLf & sSerial, "Card removed!"), String), String), CType(IIf(xeca_se <> "False#-", System.Drawing.Color.Green, System.Drawing.Color.Red), System.Drawing.Color), "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
+                    oAlerts.Enqueue(New AlertBase(IIf(AlwaysToShow, "Status aplikacije", "Promena statusa"), frmAlert.enmType.eConnection, CType(IIf(sCurrentState.ToString.Split("#")(0) = "True", "Connected to internet.", "Internet not connected!") & vbCrLf & CType(IIf(sCurrentState.ToString.Split("#")(1) <> "-", "Card inserted." & vbCrLf & sSerial, "Card removed!"), String), String), CType(IIf(sCurrentState <> "False#-", System.Drawing.Color.Green, System.Drawing.Color.Red), System.Drawing.Color), "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
                     Try
                         ' Runs on its own thread so the status check does not wait for it. A
                         ' failure to start is ignored.
@@ -116,10 +116,10 @@ Partial Module Main
                 IsVardInserted = True
                 ' An online state with a card shows the OK icon. The card-removed handling below is
                 ' reached online and offline.
-                If xeca_se.StartsWith("Tr") And Not xeca_se.EndsWith("-") Then
+                If sCurrentState.StartsWith("Tr") And Not sCurrentState.EndsWith("-") Then
                     SetTrayIcon(My.Resources.ringOK)
                 Else
-                    If xeca_se.EndsWith("-") Then
+                    If sCurrentState.EndsWith("-") Then
                         _PIN = ""
 
                         setMainParamsToNothing()
@@ -141,7 +141,7 @@ Partial Module Main
 
 
                 ' Only on the inserted-to-removed transition.
-                If xeca_se.EndsWith("-") And Not bPreviousState.ToString.EndsWith("-") Then
+                If sCurrentState.EndsWith("-") And Not bPreviousState.ToString.EndsWith("-") Then
                     If Application.OpenForms.OfType(Of frmCertPWD).Any Then
                         Application.OpenForms("frmCertPWD").Close()
                     Else
@@ -154,8 +154,8 @@ Partial Module Main
 
                 ' On the removed-to-inserted transition the PIN check is requested through the
                 ' flag, not called here.
-                If Not xeca_se.EndsWith("-") And bPreviousState.ToString.EndsWith("-") Then
-                    bPreviousState = xeca_se
+                If Not sCurrentState.EndsWith("-") And bPreviousState.ToString.EndsWith("-") Then
+                    bPreviousState = sCurrentState
                     Try
                         bCheckPINMain = True
 
@@ -165,7 +165,7 @@ Partial Module Main
 
                 End If
 
-                bPreviousState = xeca_se
+                bPreviousState = sCurrentState
 
 
 
@@ -186,10 +186,10 @@ Partial Module Main
 
             Else
 
-                Dim xeca_se = CheckForInternetConnection.ToString
+                Dim sCurrentState = CheckForInternetConnection.ToString
 
-                If bPreviousState <> xeca_se Then
-                    oAlerts.Enqueue(New AlertBase(IIf(AlwaysToShow, "Status aplikacije", "Promena statusa"), frmAlert.enmType.eConnection, CType(IIf(xeca_se = "True", "Connected to internet.", "Internet not connected!"), String), CType(IIf(xeca_se = "True", System.Drawing.Color.Green, System.Drawing.Color.Red), System.Drawing.Color), "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
+                If bPreviousState <> sCurrentState Then
+                    oAlerts.Enqueue(New AlertBase(IIf(AlwaysToShow, "Status aplikacije", "Promena statusa"), frmAlert.enmType.eConnection, CType(IIf(sCurrentState = "True", "Connected to internet.", "Internet not connected!"), String), CType(IIf(sCurrentState = "True", System.Drawing.Color.Green, System.Drawing.Color.Red), System.Drawing.Color), "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
                     Try
                         Dim objThread As Thread = New Thread(AddressOf IPAdressChanged)
                         objThread.Start()
@@ -198,7 +198,7 @@ Partial Module Main
                     End Try
                 End If
 
-                bPreviousState = xeca_se
+                bPreviousState = sCurrentState
 
             End If
 
@@ -248,10 +248,10 @@ Partial Module Main
 
             Else
 
-                Dim xeca_se As String = (se_version & Internet() & IIf(oTaxRatesPortal.Count > 1, "1", "0") & IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", "1", "0"))
+                Dim sCurrentState As String = (se_version & Internet() & IIf(oTaxRatesPortal.Count > 1, "1", "0") & IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", "1", "0"))
 
                 IsVardInserted = True
-                If xeca_se.StartsWith("-") Then
+                If sCurrentState.StartsWith("-") Then
                     _PIN = ""
                     PKI11 = Nothing
                     IsVardInserted = False
@@ -283,29 +283,29 @@ Partial Module Main
                 End If
 
 
-                If bPreviousState <> xeca_se Then
+                If bPreviousState <> sCurrentState Then
 
-                    Dim xeca_str_internet = ""
+                    Dim sInternetText = ""
                     If _INTERNET = "X" Then
-                        xeca_str_internet = " Internet OK"
+                        sInternetText = " Internet OK"
                     Else
-                        xeca_str_internet = " No internet "
+                        sInternetText = " No internet "
                     End If
                     Dim Boja As Drawing.Color
-                    If Not xeca_se.ToString.StartsWith("-") And xeca_se.Contains("X") And xeca_se.EndsWith("11") Then
+                    If Not sCurrentState.ToString.StartsWith("-") And sCurrentState.Contains("X") And sCurrentState.EndsWith("11") Then
                         Boja = System.Drawing.Color.Green
                     Else
                         Boja = System.Drawing.Color.Red
                     End If
 
-                    Dim str_ As String = CType(IIf(Not xeca_se.StartsWith("-"), "Card Inserted", "Card removed!"), String) & xeca_str_internet & vbCrLf & CType(IIf(oTaxRatesPortal.Count > 0, " Taxrates OK", " No Taxrates "), String) & CType(IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", " Audit folder OK", " No Audit folder"), String)
+                    Dim str_ As String = CType(IIf(Not sCurrentState.StartsWith("-"), "Card Inserted", "Card removed!"), String) & sInternetText & vbCrLf & CType(IIf(oTaxRatesPortal.Count > 0, " Taxrates OK", " No Taxrates "), String) & CType(IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", " Audit folder OK", " No Audit folder"), String)
 
                     oAlerts.Enqueue(New AlertBase(IIf(AlwaysToShow, "Status aplikacije", "Promena statusa"), frmAlert.enmType.eConnection, str_, Boja, "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
                 End If
 
                 ' On removal, closes the password and main forms so neither stays open for a card
                 ' that is gone.
-                If xeca_se.StartsWith("-") And Not bPreviousState.ToString.StartsWith("-") Then
+                If sCurrentState.StartsWith("-") And Not bPreviousState.ToString.StartsWith("-") Then
                     frmAlert.UiThread.Send(Sub(state)
                                                If Application.OpenForms.OfType(Of frmCertPWD).Any Then
                                                    Application.OpenForms("frmCertPWD").Close()
@@ -321,8 +321,8 @@ Partial Module Main
                 End If
 
 
-                If Not xeca_se.StartsWith("-") And bPreviousState.StartsWith("-") Then
-                    bPreviousState = xeca_se
+                If Not sCurrentState.StartsWith("-") And bPreviousState.StartsWith("-") Then
+                    bPreviousState = sCurrentState
                     Try
                         If _PIN = "" Then bCheckPINMain = True
 
@@ -334,18 +334,18 @@ Partial Module Main
 
                 ' Stored last because the transition checks above compare against the previous
                 ' value.
-                bPreviousState = xeca_se
+                bPreviousState = sCurrentState
 
             End If
             If AlwaysToShow Then
 
-                Dim xeca_str_internet = ""
+                Dim sInternetText = ""
                 If _INTERNET = "X" Then
-                    xeca_str_internet = " Internet OK"
+                    sInternetText = " Internet OK"
                 Else
-                    xeca_str_internet = " No internet "
+                    sInternetText = " No internet "
                 End If
-                Dim txtPorukaJeste As String = CType(IIf(Not bPreviousState.ToString.StartsWith("-"), "Card Inserted", "Card removed!"), String) & xeca_str_internet & vbCrLf & CType(IIf(oTaxRatesPortal.Count > 0, " Taxrates OK", " No Taxrates "), String) & CType(IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", " Audit folder OK", " No Audit folder"), String)
+                Dim txtPorukaJeste As String = CType(IIf(Not bPreviousState.ToString.StartsWith("-"), "Card Inserted", "Card removed!"), String) & sInternetText & vbCrLf & CType(IIf(oTaxRatesPortal.Count > 0, " Taxrates OK", " No Taxrates "), String) & CType(IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", " Audit folder OK", " No Audit folder"), String)
 
                 oAlerts.Enqueue(New AlertBase(IIf(AlwaysToShow, "Status aplikacije", "Promena statusa"), frmAlert.enmType.eConnection, txtPorukaJeste, CType(IIf(Not bPreviousState.ToString.StartsWith("-"), System.Drawing.Color.Green, System.Drawing.Color.Red), System.Drawing.Color), "", frmAlert.enmTipSlike.eNone, frmAlert.enmActionAfther.eMedium))
             Else

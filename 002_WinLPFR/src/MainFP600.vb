@@ -16,7 +16,7 @@ Partial Module Main
 
     Public pvSendCommand As String
 
-    Private Sub sp600x_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles spFP600Status.DataReceived
+    Private Sub spFP600Status_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles spFP600Status.DataReceived
 
         Thread.Sleep(50)
 
@@ -48,7 +48,7 @@ Partial Module Main
             If _MODE = 0 Then
                 Debug.Print("pvSendCommand " & pvSendCommand)
                 Select Case iCommand
-                    Case 56
+                    Case FPCommandsEnum.ucsFpcFiscalClose
                         If _ISRECEIPTOPEN Then
                             Dim line As String = sql.CreateReceipt()
 
@@ -67,7 +67,7 @@ Partial Module Main
                             sql.DeleteFromFiskalni()
                         End If
 
-                    Case 53
+                    Case FPCommandsEnum.ucsFpcFiscalPayment
 
                         If _ISRECEIPTOPEN Then
                             If sParamsFull = "P" Then
@@ -81,7 +81,7 @@ Partial Module Main
                             End If
                         End If
 
-                    Case 52
+                    Case FPCommandsEnum.ucsFpcFiscalArticle
 
                         If _ISRECEIPTOPEN Then
                             Dim m As Integer = 1
@@ -102,12 +102,12 @@ Partial Module Main
                             sql.AddToFiskalniRacun(52, Encoding.GetEncoding(1251).GetString(bytes), iCounter, kolicina * art.dCena, ArtToJSON(art, "", kolicina))
                         End If
 
-                    Case 48
+                    Case FPCommandsEnum.ucsFpcFiscalOpen
                         sql.AddToFiskalniRacun("48", "", iCounter, 0, sParamsFull.Split(";")(0))
 
                         _ISRECEIPTOPEN = True
                         m_lSequence = IIf(iCounter + 10 >= 120, 32, iCounter + 10)
-                    Case 107
+                    Case FPCommandsEnum.ucsFpcInitItem
                         If sParamsFull.ToLower.StartsWith("p") Then 'za artikle 
                             If pvSendCommand = "P" Then
                                 If sql.AddArticle(sParamsFull) <> 5 Then
@@ -160,8 +160,8 @@ Partial Module Main
     Public Sub WatchSerialPorts()
         Do
             Try
-                If spFP600Status IsNot Nothing AndAlso spFP600Status.IsOpen AndAlso spFP600Status.BytesToRead > 0 Then sp600x_DataReceived(spFP600Status, Nothing)
-                If spFP600Printer IsNot Nothing AndAlso spFP600Printer.IsOpen AndAlso spFP600Printer.BytesToRead > 0 Then sp600_DataReceived(spFP600Printer, Nothing)
+                If spFP600Status IsNot Nothing AndAlso spFP600Status.IsOpen AndAlso spFP600Status.BytesToRead > 0 Then spFP600Status_DataReceived(spFP600Status, Nothing)
+                If spFP600Printer IsNot Nothing AndAlso spFP600Printer.IsOpen AndAlso spFP600Printer.BytesToRead > 0 Then spFP600Printer_DataReceived(spFP600Printer, Nothing)
             Catch ex As Exception
             End Try
             Thread.Sleep(20)
@@ -205,12 +205,12 @@ Partial Module Main
         Dim bArrayPos As Byte()
         Dim lTotal As Long
         Select Case iCommand
-            Case 48
+            Case FPCommandsEnum.ucsFpcFiscalOpen
                 sql.AddToFiskalniRacun("48", "", iCounter, 0, sresponseData.Split(";")(0))
                 Dim brrredovi() As Byte = System.Text.Encoding.GetEncoding(1251).GetBytes("0001,0000001")
                 aChecksumCalc = MergeTwoArrays(brrredovi, StatusBytes)
                 _ISRECEIPTOPEN = True
-            Case 52 'prodaja artikla
+            Case FPCommandsEnum.ucsFpcFiscalArticle 'prodaja artikla
                 If _ISRECEIPTOPEN Then
                     Dim m As Integer = 1
                     If sresponseData.Substring(1, 1) = "-" Then
@@ -239,7 +239,7 @@ Partial Module Main
 
                 End If
 
-            Case 53
+            Case FPCommandsEnum.ucsFpcFiscalPayment
                 If _ISRECEIPTOPEN Then
 
                     Dim dKolicina As Decimal = Math.Round(CDbl(sql.GetPreostalo()), 2)
@@ -271,7 +271,7 @@ Partial Module Main
 
                 End If
 
-            Case 56
+            Case FPCommandsEnum.ucsFpcFiscalClose
                 'stampati 
 
                 If _ISRECEIPTOPEN Then
@@ -315,17 +315,17 @@ Partial Module Main
                 Dim ARR() As Byte = sql.Medjuzbir()
                 aChecksumCalc = MergeTwoArrays(ARR, StatusBytes)
 
-            Case 76
+            Case FPCommandsEnum.ucsFpcInfoTransaction
 
                 Dim ARR() As Byte = sql.StatusFiskalneTransakcije()
                 aChecksumCalc = MergeTwoArrays(ARR, StatusBytes)
 
-            Case 107 'prodaja artikla
+            Case FPCommandsEnum.ucsFpcInitItem 'prodaja artikla
                 Debug.Print("")
-                If iCommand = 107 And sresponseData.ToUpper.StartsWith("R") Then
+                If iCommand = FPCommandsEnum.ucsFpcInitItem And sresponseData.ToUpper.StartsWith("R") Then
                     aChecksumCalc = sql.GetSingleArtikleLikeRegister(sresponseData.Replace("R", ""))
                 End If
-                If iCommand = 107 And sresponseData.ToUpper.StartsWith("P") Then
+                If iCommand = FPCommandsEnum.ucsFpcInitItem And sresponseData.ToUpper.StartsWith("P") Then
                     If sql.AddArticle(sresponseData) = 1 Then
                         aChecksumCalc = MergeTwoArrays(RegisterAnswer("P"), StatusBytes)
                     Else
@@ -333,7 +333,7 @@ Partial Module Main
 
                     End If
                 End If
-                If iCommand = 107 And sresponseData.ToUpper.StartsWith("D") Then
+                If iCommand = FPCommandsEnum.ucsFpcInitItem And sresponseData.ToUpper.StartsWith("D") Then
                     aChecksumCalc = MergeTwoArrays(RegisterAnswer("P"), StatusBytes)
                 End If
             Case Else
@@ -406,7 +406,7 @@ Partial Module Main
 
     End Sub
 
-    Private Sub sp600_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles spFP600Printer.DataReceived
+    Private Sub spFP600Printer_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles spFP600Printer.DataReceived
         Dim iPosStart As Integer
         Dim iPosStop As Integer
 

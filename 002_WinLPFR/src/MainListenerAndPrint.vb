@@ -121,7 +121,7 @@ Partial Module Main
             client.Connect("127.0.0.1", CInt(sPort))
             Dim stream As Net.Sockets.NetworkStream = client.GetStream()
 
-            Dim s As String = "POST /api/v3/attention HTTP/1.1" & vbCrLf & "Content-Type: application/json" & vbCrLf & vbCrLf & "Content-Length: " & CStr(0) & vbCrLf & "Expect: 100-continue" & vbCrLf & "Connection: Keep-Alive" & vbCrLf & vbCrLf
+            Dim s As String = "POST /api/v3/attention HTTP/1.1" & vbCrLf & "Content-Type: application/json" & vbCrLf & vbCrLf & "Content-Length: 0" & vbCrLf & "Expect: 100-continue" & vbCrLf & "Connection: Keep-Alive" & vbCrLf & vbCrLf
             Dim aB() As Byte = Encoding.GetEncoding(1251).GetBytes(s)
             stream.Write(aB, 0, aB.Length)
             stream.Flush()
@@ -220,7 +220,7 @@ Partial Module Main
         ' RUNESDC is also cleared in BW_RunWorkerCompleted, so after this early exit for an
         ' empty PIN it is still false once the worker finishes.
         If _PIN = "" Then Exit Sub
-        If Main.Internet = "X" Then Main.BWW1(e.Argument, Nothing)
+        If Main.Internet = "X" Then Main.RunAudit(e.Argument, Nothing)
         RUNESDC = False
     End Sub
 
@@ -368,7 +368,7 @@ Partial Module Main
         End Function
 
         Public Sub PrintESCPOS()
-            EscPOS.PrintBytes(Encoding.ASCII.GetBytes(CStr(15)))
+            EscPOS.PrintBytes(Encoding.ASCII.GetBytes("15"))
             EscPOS.PrintBytes(Encoding.ASCII.GetBytes("0123456789012345678901234567890123456789"))
 
         End Sub
@@ -575,7 +575,7 @@ Partial Module Main
                                 m_lSequence = IIf(m_lSequence >= 120, 32, m_lSequence + 1)
                                 ' Each line of sDeo1 goes out as its own command 42, with 50 ms
                                 ' between commands.
-                                UserCommandCustom(CStr(62), generateCommandFull("42;" & If(ssx.StartsWith(vbLf), ssx.Substring(1), ssx)))
+                                UserCommandCustom("62", generateCommandFull("42;" & If(ssx.StartsWith(vbLf), ssx.Substring(1), ssx)))
                                 Thread.Sleep(50)
                             Next
                         Finally

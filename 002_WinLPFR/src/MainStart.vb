@@ -479,23 +479,23 @@ Partial Module Main
                 Dim jss As New JsonSerializerSettings()
                 jss.FloatParseHandling = FloatParseHandling.Decimal
 
-                Dim item__ As Newtonsoft.Json.Linq.JObject = JsonConvert.DeserializeObject(sReqStr, jss)
+                Dim oRequestJson As Newtonsoft.Json.Linq.JObject = JsonConvert.DeserializeObject(sReqStr, jss)
 
                 Try
-                    item__ = JsonConvert.DeserializeObject(sReqStr, jss)
-                    Dim d__searchKey As New Dictionary(Of String, Newtonsoft.Json.Linq.JToken)(item__.ToObject(Of IDictionary(Of String, Newtonsoft.Json.Linq.JToken))(), StringComparer.CurrentCultureIgnoreCase)
+                    oRequestJson = JsonConvert.DeserializeObject(sReqStr, jss)
+                    Dim dictRequestKeys As New Dictionary(Of String, Newtonsoft.Json.Linq.JToken)(oRequestJson.ToObject(Of IDictionary(Of String, Newtonsoft.Json.Linq.JToken))(), StringComparer.CurrentCultureIgnoreCase)
                     ' Key lookup ignores case, so "InvoiceType" or "INVOICETYPE" is also found.
                     ' The old property is removed and re-added as lowercase "invoicetype" with
                     ' value "training", which is the key oInvoiceTypeR maps to 3. If the request
                     ' has no invoice type, none is added.
-                    For Each k As String In d__searchKey.Keys
+                    For Each k As String In dictRequestKeys.Keys
                         If k.ToLower = "invoicetype".ToLower Then
-                            item__.SelectToken(k).Parent.Remove()
-                            item__.Add("invoicetype", "training")
+                            oRequestJson.SelectToken(k).Parent.Remove()
+                            oRequestJson.Add("invoicetype", "training")
                             Exit For
                         End If
                     Next
-                    Return item__.ToString
+                    Return oRequestJson.ToString
 
                 Catch ex As Exception
 

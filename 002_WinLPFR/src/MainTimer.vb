@@ -29,7 +29,7 @@ Partial Module Main
 
     Public Sub SetCert(iPin As Integer)
 
-        ' RUNTIMER = False makes Timer1_Tick return at once while the certificate is being
+        ' RUNTIMER = False makes ptTimer_Tick return at once while the certificate is being
         ' swapped. The outer Catch swallows any error, so RUNTIMER is always set back to True.
         RUNTIMER = False
 
@@ -209,7 +209,7 @@ Partial Module Main
 
     End Sub
 
-    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles ptTimer.Tick
+    Private Sub ptTimer_Tick(sender As Object, e As EventArgs) Handles ptTimer.Tick
 
         If Not RUNTIMER Then Return
         If bTakePKI11 Then bTakePKI11 = False

@@ -638,9 +638,9 @@ Module Manipulation
             Dim ooTaxItems As New SortedList(Of String, Decimal)
             Dim sTotalTaxItems As String = ""
             Dim dTotalTax As Decimal = 0
-            Dim sOneTAxItems As String = ""
+            Dim sOneTaxItems As String = ""
 
-            Dim oTtoalTax As New SortedList(Of Integer, Decimal)
+            Dim oTotalTax As New SortedList(Of Integer, Decimal)
 
             Dim iTransactionType As Integer = 0
             Dim iInvoiceType As Integer = 0
@@ -782,20 +782,20 @@ Module Manipulation
             Dim s_final As String = ""
 
             Logger.Log("a7")
-            For Each bNAme In ooTaxItems.Keys
-                s_final = s_final & "{'label':'" & bNAme & "','amount':" & CType(Math.Round(CType(ooTaxItems(bNAme), Decimal), 4, MidpointRounding.AwayFromZero), String) & ",'rate':" & FormatNumber(oTaxRatesPortal(bNAme), 2) & ",'categoryType':" & oTaxRatesPortalElse(bNAme).Split("#")(1) & ",'categoryName':'" & oTaxRatesPortalElse(bNAme).Split("#")(0) & "'},"
-                dTotalTax = dTotalTax + Math.Round(CType(ooTaxItems(bNAme), Decimal), 4, MidpointRounding.AwayFromZero)
-                If oTtoalTax.ContainsKey(oTaxCategoryCategoryId(bNAme)) = False Then
-                    oTtoalTax.Add(oTaxCategoryCategoryId(bNAme), Math.Round(CType(ooTaxItems(bNAme), Decimal), 4, MidpointRounding.AwayFromZero))
+            For Each sTaxLabel In ooTaxItems.Keys
+                s_final = s_final & "{'label':'" & sTaxLabel & "','amount':" & CType(Math.Round(CType(ooTaxItems(sTaxLabel), Decimal), 4, MidpointRounding.AwayFromZero), String) & ",'rate':" & FormatNumber(oTaxRatesPortal(sTaxLabel), 2) & ",'categoryType':" & oTaxRatesPortalElse(sTaxLabel).Split("#")(1) & ",'categoryName':'" & oTaxRatesPortalElse(sTaxLabel).Split("#")(0) & "'},"
+                dTotalTax = dTotalTax + Math.Round(CType(ooTaxItems(sTaxLabel), Decimal), 4, MidpointRounding.AwayFromZero)
+                If oTotalTax.ContainsKey(oTaxCategoryCategoryId(sTaxLabel)) = False Then
+                    oTotalTax.Add(oTaxCategoryCategoryId(sTaxLabel), Math.Round(CType(ooTaxItems(sTaxLabel), Decimal), 4, MidpointRounding.AwayFromZero))
                 Else
 
-                    oTtoalTax(oTaxCategoryCategoryId(bNAme)) = oTtoalTax(oTaxCategoryCategoryId(bNAme)) + Math.Round(CType(ooTaxItems(bNAme), Decimal), 4, MidpointRounding.AwayFromZero)
+                    oTotalTax(oTaxCategoryCategoryId(sTaxLabel)) = oTotalTax(oTaxCategoryCategoryId(sTaxLabel)) + Math.Round(CType(ooTaxItems(sTaxLabel), Decimal), 4, MidpointRounding.AwayFromZero)
 
 
                 End If
                 Dim sPro As String = "%"
-                If oTaxRatesPortalElse(bNAme).Split("#")(1) = 2 Then sPro = ""
-                sOneTAxItems = sOneTAxItems & bNAme & MyPadLeft(oTaxRatesPortalElse(bNAme).Split("#")(0), 16 - bNAme.Length) & MyPadLeft(SetNumebrFormatSR(CDec(FormatNumber(oTaxRatesPortal(bNAme), -1))) & sPro, 11) & MyPadLeft(SetNumebrFormatSR(CDec(FormatNumber(ooTaxItems(bNAme), -1))), 13) & vbCrLf
+                If oTaxRatesPortalElse(sTaxLabel).Split("#")(1) = 2 Then sPro = ""
+                sOneTaxItems = sOneTaxItems & sTaxLabel & MyPadLeft(oTaxRatesPortalElse(sTaxLabel).Split("#")(0), 16 - sTaxLabel.Length) & MyPadLeft(SetNumebrFormatSR(CDec(FormatNumber(oTaxRatesPortal(sTaxLabel), -1))) & sPro, 11) & MyPadLeft(SetNumebrFormatSR(CDec(FormatNumber(ooTaxItems(sTaxLabel), -1))), 13) & vbCrLf
             Next
             Logger.Log("a8")
             s_final = "'taxItems':[" & s_final.Substring(0, s_final.Length - 1) & "],".Replace("'", """")
@@ -828,7 +828,7 @@ Module Manipulation
             Logger.Log(myUnixtime)
             Logger.Log(dInvoiceTotalAmount)
             Logger.Log(dTotalTax)
-            Dim bb = oESDC.SignInvoice(myUnixtime, dInvoiceTotalAmount, dTotalTax, sKupacID, iInvoiceType, iTransactionType, oTtoalTax)
+            Dim bb = oESDC.SignInvoice(myUnixtime, dInvoiceTotalAmount, dTotalTax, sKupacID, iInvoiceType, iTransactionType, oTotalTax)
             Logger.Log("a12")
             System.IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/w.txt", "wwwwwwwwwwwwww" & "2")
 
@@ -1132,12 +1132,12 @@ Module Manipulation
                     sSlobodno &= "========================================" & vbCrLf
 
                     sSlobodno &= "Ознака       Име      Стопа        Порез" & vbCrLf
-                    sSlobodno &= sOneTAxItems
+                    sSlobodno &= sOneTaxItems
                     sSlobodno &= "----------------------------------------" & vbCrLf
                     sSlobodno &= "Укупан износ пореза:" & FormatNumber(dTotalTax, -1).ToString.PadLeft(20) & vbCrLf
                     sSlobodno &= "========================================" & vbCrLf
                     sSlobodno &= ("ПФР време:") & CType(verifikacija, Date).ToString("dd.MM.yyyy HH:mm:ss").PadLeft(30) & vbCrLf
-                    sSlobodno &= ("ПФР број рачуна:") & (ESDC_UID & "-" & ESDC_UID & "-" & CType(iCounter, String)).PadLeft(24) & vbCrLf
+                    sSlobodno &= ("ПФР број рачуна:") & (ESDC_UID & "-" & ESDC_UID & "-" & iCounter).PadLeft(24) & vbCrLf
                     sSlobodno &= ("Бројач рачуна:") & (iTotalCounter & "/" & iCounter & TransactionCounter).PadLeft(26) & vbCrLf
                     sSlobodno &= "========================================" & vbCrLf
                     sSlobodno &= sPocetak & vbCrLf
@@ -1255,10 +1255,10 @@ Module Manipulation
                 For Each key As String In dict.Keys
                     If key.ToLower = "payment".ToLower Then
                         Dim delListAVANS As New List(Of JObject)
-                        Dim jaa = CType(jObj1.SelectToken(key), JArray)
+                        Dim oPaymentArray = CType(jObj1.SelectToken(key), JArray)
 
 
-                        For i = 0 To jaa.Count - 1
+                        For i = 0 To oPaymentArray.Count - 1
 
                             If jObj1.SelectToken(key)(i).ToString.ToLower.Contains("deposit") Then
                                 delListAVANS.Add(CType(jObj1.SelectToken(key)(i), JObject))
@@ -1323,9 +1323,9 @@ Module Manipulation
 
             Dim sSAFRA = ("{'key': '" & s1 & "' , 'iv': '" & s2t & "' , 'payload': '" & sPayload & "'}").Replace("'", """")
 
-            System.IO.File.WriteAllText(_ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\" & ESDC_UID & "-" & ESDC_UID & "-" & CType(iCounter, String) & ".json", sSAFRA, System.Text.Encoding.ASCII)
+            System.IO.File.WriteAllText(_ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\" & ESDC_UID & "-" & ESDC_UID & "-" & iCounter & ".json", sSAFRA, System.Text.Encoding.ASCII)
             System.IO.File.AppendAllText(My.Application.Info.DirectoryPath & "/LOG/w.txt", "wwwwwwwwwwwwww" & "6")
-            masterLast.AddNeposlat(_ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\" & ESDC_UID & "-" & ESDC_UID & "-" & CType(iCounter, String) & ".json")
+            masterLast.AddNeposlat(_ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\" & ESDC_UID & "-" & ESDC_UID & "-" & iCounter & ".json")
 
             JsonConvert.DefaultSettings = Function() New JsonSerializerSettings With {
                     .Formatting = Newtonsoft.Json.Formatting.None
@@ -1873,8 +1873,8 @@ Module Manipulation
                             If oNode.SelectSingleNode("groupId").InnerText = "q1" Then Continue For
 
                             If Not oNode.SelectSingleNode("taxCategories") Is Nothing Then
-                                For Each oNodeCAt As XmlNode In oNode.SelectNodes("taxCategories")
-                                    For k = 0 To oNodeCAt.SelectNodes("taxRates").Count - 1
+                                For Each oNodeCategory As XmlNode In oNode.SelectNodes("taxCategories")
+                                    For k = 0 To oNodeCategory.SelectNodes("taxRates").Count - 1
 
 
                                         If Now > CType(oNode.SelectSingleNode("validFrom").InnerText, Date) Then
@@ -1883,12 +1883,12 @@ Module Manipulation
                                             oNewRow = oDatell.NewRow
 
                                             Dim iType As Integer = 1
-                                            oNewRow(0) = oNodeCAt.SelectNodes("taxRates")(k).SelectSingleNode("label").InnerText
-                                            oNewRow(1) = oNodeCAt.SelectNodes("taxRates")(k).SelectSingleNode("rate").InnerText
-                                            oNewRow(2) = oNodeCAt.SelectSingleNode("name").InnerText
-                                            oNewRow(3) = oNodeCAt.SelectSingleNode("categoryType").InnerText
+                                            oNewRow(0) = oNodeCategory.SelectNodes("taxRates")(k).SelectSingleNode("label").InnerText
+                                            oNewRow(1) = oNodeCategory.SelectNodes("taxRates")(k).SelectSingleNode("rate").InnerText
+                                            oNewRow(2) = oNodeCategory.SelectSingleNode("name").InnerText
+                                            oNewRow(3) = oNodeCategory.SelectSingleNode("categoryType").InnerText
                                             oNewRow(4) = iType
-                                            oNewRow(5) = oNodeCAt.SelectSingleNode("orderId").InnerText
+                                            oNewRow(5) = oNodeCategory.SelectSingleNode("orderId").InnerText
                                             oNewRow(6) = CType(oNode.SelectSingleNode("validFrom").InnerText, Date)
                                             oNewRow(7) = oNode.SelectSingleNode("groupId").InnerText
                                             oDatell.Rows.Add(oNewRow)
@@ -1980,15 +1980,15 @@ Module Manipulation
                         Try
                             Dim srtJSON As Newtonsoft.Json.Linq.JObject = CType(JsonConvert.DeserializeObject("{'root': {'person':" & sECDCJSON & "}}"), Newtonsoft.Json.Linq.JObject)
 
-                            Dim qqqq = srtJSON.SelectToken("root.person").ToList
+                            Dim oTaxGroups = srtJSON.SelectToken("root.person").ToList
 
-                            For i1 = 0 To qqqq.Count - 1
+                            For i1 = 0 To oTaxGroups.Count - 1
 
                                 If CType(srtJSON.SelectToken("root.person").ToList.Item(i1).SelectToken("groupId").ToString, Double) = iizames Then
-                                    sCurentTaxRates &= CType(srtJSON.SelectToken("root.person").ToList.Item(i1).ToString, String)
-                                    sTekucaGrupa = CType(srtJSON.SelectToken("root.person").ToList.Item(i1).ToString, String)
+                                    sCurentTaxRates &= srtJSON.SelectToken("root.person").ToList.Item(i1).ToString
+                                    sTekucaGrupa = srtJSON.SelectToken("root.person").ToList.Item(i1).ToString
                                 Else
-                                    sALLTaxRates &= "," & CType(srtJSON.SelectToken("root.person").ToList.Item(i1).ToString, String)
+                                    sALLTaxRates &= "," & srtJSON.SelectToken("root.person").ToList.Item(i1).ToString
                                 End If
                             Next
 
@@ -2024,7 +2024,7 @@ Module Manipulation
 
                                     .Parameters.AddWithValue("@Key", "ESDC_TAX_RATES_JSON")
                                     .Parameters.AddWithValue("@Value", sToappendJson.Replace("'", """"))
-                                    .Parameters.AddWithValue("@Opis", CType(Now.ToString, String))
+                                    .Parameters.AddWithValue("@Opis", Now.ToString)
 
                                     .ExecuteScalar()
                                     .Dispose()

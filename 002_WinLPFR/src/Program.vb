@@ -10,7 +10,7 @@ Partial Module Main
 
         <STAThread()>
         Shared Sub Main()
-            AddHandler Application.ThreadException, AddressOf Form1_UIThreadException
+            AddHandler Application.ThreadException, AddressOf Application_ThreadException
             Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException)
             ' Allowed only before the first window; FreeText draws with it.
             Application.SetCompatibleTextRenderingDefault(False)

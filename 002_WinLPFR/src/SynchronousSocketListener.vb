@@ -95,7 +95,7 @@ Public Class SynchronousSocketListener
                 Console.WriteLine("Waiting for a connection...")
                 Dim handler As Socket = listener.Accept()
                 data = Nothing
-                Dim httpanal As HTTPHeader
+                Dim oHttpHeader As HTTPHeader
                 While (True)
 
                     Try
@@ -104,9 +104,9 @@ Public Class SynchronousSocketListener
                         data &= Encoding.UTF8.GetString(bytes, 0, bytesRec)
                         Console.WriteLine(listener.ProtocolType)
                         'We have full message
-                        httpanal = New HTTPHeader(data)
+                        oHttpHeader = New HTTPHeader(data)
 
-                        If httpanal.Method = "0" Or httpanal.Method = "1" Or httpanal.Method.Length > 3 Then Exit While
+                        If oHttpHeader.Method = "0" Or oHttpHeader.Method = "1" Or oHttpHeader.Method.Length > 3 Then Exit While
                     Catch ex As Exception
                         Exit While
                     End Try 'read big data
@@ -115,9 +115,9 @@ Public Class SynchronousSocketListener
                 'First parse the header
 
                 Try
-                    If ObradiZahtev(httpanal.Method) Then
+                    If ObradiZahtev(oHttpHeader.Method) Then
 
-                        If httpanal.Method.Contains("/pin ") Or httpanal.Method.Contains("/invoices ") Or httpanal.Method.Contains("/status ") Then
+                        If oHttpHeader.Method.Contains("/pin ") Or oHttpHeader.Method.Contains("/invoices ") Or oHttpHeader.Method.Contains("/status ") Then
                             Dim timer As DateTime = Now
                             While RUNESDC = True And DateDiff(DateInterval.Second, timer, Now) < 3
 
@@ -126,14 +126,14 @@ Public Class SynchronousSocketListener
                             If RUNESDC = True Then
                                 Send(handler, ObradiErrorMessage(",9930 CardBusy"), , True)
                             Else
-                                RequstType(handler, httpanal.Method, httpanal.StringData, httpanal.HTTPField.Item(52).ToString, httpanal.HTTPField.Item(53).ToString)
+                                RequstType(handler, oHttpHeader.Method, oHttpHeader.StringData, oHttpHeader.HTTPField.Item(52).ToString, oHttpHeader.HTTPField.Item(53).ToString)
                             End If
                         Else
-                            If httpanal.Method = "1" Or httpanal.Method = "-1" Then
+                            If oHttpHeader.Method = "1" Or oHttpHeader.Method = "-1" Then
 
                                 Send(handler, "-1q")
                             Else
-                                RequstType(handler, httpanal.Method, httpanal.StringData, httpanal.HTTPField.Item(52).ToString, httpanal.HTTPField.Item(53).ToString)
+                                RequstType(handler, oHttpHeader.Method, oHttpHeader.StringData, oHttpHeader.HTTPField.Item(52).ToString, oHttpHeader.HTTPField.Item(53).ToString)
                             End If
                         End If
                     Else
@@ -562,7 +562,7 @@ Public Class SynchronousSocketListener
                                             docResponse.LoadXml(JsonConvert.DeserializeXmlNode("{ 'root': " & sResponse & "}").OuterXml)
                                             Dim oPrint = New MyPrint
                                             oPrint.iLen = iPrintLineLength
-                                            oPrint.MainPrint(CStr(0), docRequest.OuterXml, docResponse.OuterXml)
+                                            oPrint.MainPrint("0", docRequest.OuterXml, docResponse.OuterXml)
                                         End If
                                     End If
                                 Catch ex As Exception
@@ -662,10 +662,10 @@ Public Class SynchronousSocketListener
                 Dim sMAKE As String = "EXAMPLE MAKER"
                 Dim sMODEL As String = "Example Win LPFR"
                 Try
-                    Dim sMRc As String = File.ReadAllText(My.Application.Info.DirectoryPath & "/mrc.txt")
-                    For i = 0 To sMRc.Split({vbCrLf}, StringSplitOptions.None).Length - 1
-                        Dim sFirstWord = sMRc.Split({vbCrLf}, StringSplitOptions.None)(i).Split("#")(0)
-                        Dim sSecondWord = sMRc.Split({vbCrLf}, StringSplitOptions.None)(i).Split("#")(1)
+                    Dim sMrc As String = File.ReadAllText(My.Application.Info.DirectoryPath & "/mrc.txt")
+                    For i = 0 To sMrc.Split({vbCrLf}, StringSplitOptions.None).Length - 1
+                        Dim sFirstWord = sMrc.Split({vbCrLf}, StringSplitOptions.None)(i).Split("#")(0)
+                        Dim sSecondWord = sMrc.Split({vbCrLf}, StringSplitOptions.None)(i).Split("#")(1)
                         Select Case sFirstWord
                             Case "softwareVersion"
                                 sVersion = IIf(sSecondWord = "", sVersion, sSecondWord)
@@ -711,19 +711,19 @@ Public Class SynchronousSocketListener
                     Dim baAMS = ESDCFixturex1.AmountStatus
                     Dim sSumX = ""
 
-                    Dim dsd11 As Decimal = 0
-                    Dim dsd33 As Decimal = 0
+                    Dim dSaleRefund As Decimal = 0
+                    Dim dLimitAmount As Decimal = 0
 
                     For i As Integer = 0 To baAMS.Length - 1
                         Dim sA1 = Hex(baAMS(i))
                         sSumX &= IIf(sA1.Length = 1, "0" & sA1, sA1)
                         If i = 6 Then
-                            dsd11 = Convert.ToInt64(sSumX, 16)
+                            dSaleRefund = Convert.ToInt64(sSumX, 16)
                             sSumX = ""
                         End If
                     Next
-                    dsd33 = Convert.ToInt64(sSumX, 16)
-                    sLimitAmount = ",'SaleRefund':" & dsd11 & ", 'limitAmount':" & dsd33
+                    dLimitAmount = Convert.ToInt64(sSumX, 16)
+                    sLimitAmount = ",'SaleRefund':" & dSaleRefund & ", 'limitAmount':" & dLimitAmount
 
                 Catch ex As Exception
 
@@ -864,7 +864,7 @@ Public Class SynchronousSocketListener
                 dataFromClient = dataFromClient.Replace(vbCrLf, "")
                 doc2.LoadXml(JsonConvert.DeserializeXmlNode("{ 'root': " & dataFromClient & "}").OuterXml)
                 SetTrayIcon(My.Resources.Resources.s_ok1)
-                Dim mmt = New MyPrint(CStr(0), "", iPrintLineLength, -1, doc2.InnerText)
+                Dim mmt = New MyPrint("0", "", iPrintLineLength, -1, doc2.InnerText)
             End If
 
             If sRequest.Contains("/api/v3/freetext") Then
@@ -927,8 +927,8 @@ Public Class SynchronousSocketListener
                     Exit Function
                 End If
 
-                Dim sValueFOrSingn = sqlLLM.GetLastSignedInvoice(sRequestID)
-                Send(handler, sValueFOrSingn, CStr(1), IIf(sValueFOrSingn = "", True, False))
+                Dim sLastSignedInvoice = sqlLLM.GetLastSignedInvoice(sRequestID)
+                Send(handler, sLastSignedInvoice, "1", sLastSignedInvoice = "")
                 Exit Function
             End If
 
@@ -1358,7 +1358,7 @@ Public Class SynchronousSocketListener
                                     File.WriteAllText(Files_FilePath & "/out.txt", "FAIL")
                                     Exit Sub
                                 End If
-                                sValueForSign = sValueForSign.Replace("%", CStr(0)).Replace("@", sItems).Replace("!", sPayments)
+                                sValueForSign = sValueForSign.Replace("%", "0").Replace("@", sItems).Replace("!", sPayments)
 
                                 RequstType(e.Name, "/api/v3/invoices", sValueForSign, "", "", True)
                             Catch ex As Exception
@@ -1643,7 +1643,7 @@ Public Class SynchronousSocketListener
 
                                     Exit Sub
                                 End If
-                                sValueForSign = sValueForSign.Replace("%", CStr(0)).Replace("@", sItems).Replace("!", sPayments)
+                                sValueForSign = sValueForSign.Replace("%", "0").Replace("@", sItems).Replace("!", sPayments)
 
                                 RequstType(e.Name, "/api/v3/invoices", sValueForSign, "", "", True)
                             Catch ex As Exception

@@ -84,11 +84,3 @@ Friend Module X509Certificate2Extension
         Return cleared
     End Function
 End Module
-
-Public Class CSharpImpl
-    <Obsolete("Please refactor calling code to use normal Visual Basic assignment")>
-    Shared Function __Assign(Of T)(ByRef target As T, value As T) As T
-        target = value
-        Return value
-    End Function
-End Class
