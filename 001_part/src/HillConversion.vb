@@ -14,8 +14,7 @@ Public Class HillConversion
     'Current codepage
     Private m_CodePageFrom As CharType
     ''' <summary>
-    ''' Convert's Case 0, 3, 4 and the aTabela loop rely on these members keeping the values 0 to 4
-    ''' in this order.
+    ''' The aTabela loop relies on these members keeping the values 0 to 4 in this order.
     ''' </summary>
     Enum CharType As Long
         'Yugoslavian ASCII
@@ -178,7 +177,7 @@ Public Class HillConversion
                 ' system's ANSI code page. The Unicode sets take the code point as is through
                 ' ChrW.
                 Select Case m_CodePageTo
-                    Case 0, 3, 4
+                    Case CharType.ctpYUASCI, CharType.ctpMSDOS852, CharType.ctpMSDOS855
                         m_sConverted += Chr(aChars(HT(m_sText(i).ToString())).GetCode(m_CodePageTo))
                     Case Else
                         m_sConverted += ChrW(aChars(HT(m_sText(i).ToString())).GetCode(m_CodePageTo))
