@@ -13,7 +13,7 @@ Public Class UpdaterTests
         Return port
     End Function
 
-    ' U1: the server's date of the file stands in Label4 and PingPumps says there is a new version;
+    ' U1: the server's date of the file stands in Label4 and PingUpdateServer says there is a new version;
     ' an unreachable URL leaves the error in Label4.
     <Fact>
     Public Sub CheckReadsTheServersDateOrShowsTheError()
@@ -30,12 +30,12 @@ Public Class UpdaterTests
         Dim f As New AlviNo.frmUpdateExe()
         f.EXEdate = Now.ToString()
         f.sWEBLocation = "Test#http://127.0.0.1:" & port & "/RALVIDEXGear.exe"
-        Assert.True(f.PingPumps())
+        Assert.True(f.PingUpdateServer())
         Assert.StartsWith("Datum nove verzije(Test): 04.03.2026", f.Label4.Text)
         Assert.Equal(11, f.ProgressBar1.Maximum)
 
         f.sWEBLocation = "Test#http://127.0.0.1:" & FreePort() & "/RALVIDEXGear.exe"
-        Assert.False(f.PingPumps())
+        Assert.False(f.PingUpdateServer())
         Assert.NotEqual("", f.Label4.Text)
         Assert.DoesNotContain("Datum nove verzije", f.Label4.Text)
     End Sub

@@ -60,7 +60,6 @@ Public Class frmUpdateExe
 
         Dim MyConnection As New SqlClient.SqlConnection(My.Settings.CNNWEB.Replace("xxxx", "<password>"))
         MyConnection.Open()
-        Dim DS As New DataSet
 
         If MyConnection.State = ConnectionState.Open Then
             Dim MyCommand As New SqlClient.SqlCommand
@@ -80,7 +79,6 @@ Public Class frmUpdateExe
 
         Dim MyConnection As New SqlClient.SqlConnection(My.Settings.CNN)
         MyConnection.Open()
-        Dim DS As New DataSet
 
         If MyConnection.State = ConnectionState.Open Then
             Dim MyCommand As New SqlClient.SqlCommand
@@ -88,7 +86,7 @@ Public Class frmUpdateExe
                 .Connection = MyConnection
                 .CommandType = CommandType.Text
                 .CommandText = "Update Settings Set Value=@D where Setting='EXEdate'"
-                Dim sDate As String = sname.ToString.Replace("_", ".").Replace("-", ":").Replace("x", " ")
+                Dim sDate As String = sname.Replace("_", ".").Replace("-", ":").Replace("x", " ")
                 .Parameters.AddWithValue("@D", sDate)
                 .ExecuteNonQuery()
             End With
@@ -132,7 +130,7 @@ Public Class frmUpdateExe
     End Function
     Private Sub PushButton1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         Try
-            If PingPumps() Then
+            If PingUpdateServer() Then
                 Label2.Text = "Postoji nova verzija aplikacije."
                 Button1.Visible = True
             Else
@@ -149,10 +147,8 @@ Public Class frmUpdateExe
         client.OpenRead("http://updates.example/Velridor.dwn")
         sDate = CDate(client.ResponseHeaders("Last-Modified")).ToString("dd.MM.yyyy HH:mm:ss")
         sLenght = client.ResponseHeaders("Content-Length")
-        Dim sSERDate As String = sDate
-        sname = sSERDate.ToString.Replace(".", "").Replace(":", "").Replace(" ", "_")
-        Dim sSerLenght As String = sLenght
-        ProgressBar1.Maximum = sSerLenght
+        sname = sDate.Replace(".", "").Replace(":", "").Replace(" ", "_")
+        ProgressBar1.Maximum = sLenght
         client.Dispose()
         client = Nothing
 
@@ -183,11 +179,11 @@ Public Class frmUpdateExe
 
     Private Sub ShowDownloadProgress(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
 
-        Dim downloaded As Double = Double.Parse(e.BytesReceived.ToString)
-        Dim total As Double = Double.Parse(e.TotalBytesToReceive.ToString)
+        Dim downloaded As Double = e.BytesReceived
+        Dim total As Double = e.TotalBytesToReceive
         Dim percentage As Double = downloaded / total * 100
 
-        ProgressBar1.Value = Integer.Parse(Math.Truncate(percentage).ToString)
+        ProgressBar1.Value = CInt(Math.Truncate(percentage))
         Label3.Text = "Progres " & FormatNumber(percentage) & "%  " & downloaded & " od " & total & ""
     End Sub
     Private Sub OnDownloadComplete(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs)
@@ -226,7 +222,7 @@ Public Class frmUpdateExe
         Label3.Text = "Kontaktiram server..."
         Panel2.Refresh()
         Dim sLocation As String = sLenght + "#" + sDate
-        sname = sLocation.Split("#")(1).ToString.Replace(".", "_").Replace(":", "-").Replace(" ", "x")
+        sname = sLocation.Split("#")(1).Replace(".", "_").Replace(":", "-").Replace(" ", "x")
         Dim sSerLenght As String = sLocation.Split("#")(0)
         ProgressBar1.Maximum = sSerLenght
 
@@ -237,17 +233,13 @@ Public Class frmUpdateExe
         client.DownloadFileAsync(New Uri("http://updates.example/Velridor.exe"), My.Application.Info.DirectoryPath + "\" + sname)
 
     End Sub
-    Function PingPumps() As Boolean
+    Function PingUpdateServer() As Boolean
 
 
         If CDate(EXEdate).Year = 1972 Then
-            PingPumps = False
+            PingUpdateServer = False
             Exit Function
         End If
-
-        Dim sSerLenght As String
-
-        Dim sSERDate As String
 
         Try
 
@@ -265,23 +257,20 @@ Public Class frmUpdateExe
             client.OpenRead(sWEBLocation.Split("#")(1))
             Label5.Text = "root.exe"
             Label5.Refresh()
-            Dim check = CDate(client.ResponseHeaders("Last-Modified"))
             sDate = CDate(client.ResponseHeaders("Last-Modified")).ToString("dd.MM.yyyy HH:mm:ss")
             sLenght = client.ResponseHeaders("Content-Length")
 
-            sSERDate = sDate
-            sname = sSERDate.ToString.Replace(".", "").Replace(":", "").Replace(" ", "_")
-            sSerLenght = sLenght
+            sname = sDate.Replace(".", "").Replace(":", "").Replace(" ", "_")
 
 
-            ProgressBar1.Maximum = sSerLenght
+            ProgressBar1.Maximum = sLenght
             Label4.Text = "Datum nove verzije(" + sWEBLocation.Split("#")(0) + "): " + sDate
             client.Dispose()
-            PingPumps = True
+            PingUpdateServer = True
 
         Catch ex As Exception
             Label4.Text = ex.Message
-            PingPumps = False
+            PingUpdateServer = False
 
         End Try
 
