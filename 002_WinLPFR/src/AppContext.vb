@@ -126,12 +126,12 @@ Public Class AppContext
 
         mnuPin.Enabled = True
 
-        ' PIN entry stays enabled only when V_E_SDC is not 1, IsVardInserted is true and _PIN is
+        ' PIN entry stays enabled only when V_E_SDC is not 1, IsCardInserted is true and _PIN is
         ' still empty.
         If V_E_SDC = 1 Then
             mnuPin.Enabled = False
         Else
-            If IsVardInserted Then
+            If IsCardInserted Then
                 If _PIN = "" Then
                 Else
                     mnuPin.Enabled = False

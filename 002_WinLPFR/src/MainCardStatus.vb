@@ -37,7 +37,7 @@ Partial Module Main
     Public _INTERNET As String
     Public bCheckPINMain As Boolean
 
-    Public IsVardInserted As Boolean
+    Public IsCardInserted As Boolean
     Public E_SDC_TaxCoreAuthenticationToken As String
 
     Public E_SDC_TaxCoreURL As String
@@ -113,7 +113,7 @@ Partial Module Main
 
                 Dim Path = _ESDC_putanja_do_fajlova & "\" & ESDC_UID & "\"
 
-                IsVardInserted = True
+                IsCardInserted = True
                 ' An online state with a card shows the OK icon. The card-removed handling below is
                 ' reached online and offline.
                 If sCurrentState.StartsWith("Tr") And Not sCurrentState.EndsWith("-") Then
@@ -124,7 +124,7 @@ Partial Module Main
 
                         setMainParamsToNothing()
 
-                        IsVardInserted = False
+                        IsCardInserted = False
                         SetTrayIcon(My.Resources.ringBad)
 
 
@@ -250,11 +250,11 @@ Partial Module Main
 
                 Dim sCurrentState As String = (se_version & Internet() & IIf(oTaxRatesPortal.Count > 1, "1", "0") & IIf(System.IO.Directory.Exists(Path) And ESDC_UID <> "", "1", "0"))
 
-                IsVardInserted = True
+                IsCardInserted = True
                 If sCurrentState.StartsWith("-") Then
                     _PIN = ""
                     PKI11 = Nothing
-                    IsVardInserted = False
+                    IsCardInserted = False
                     ESDC_UID = ""
                     SetTrayIcon(My.Resources.ringBad)
 

@@ -350,7 +350,7 @@ Partial Module Main
         ''' Counts non-overlapping matches, so "aaaa" holds "aa" twice. Only Input is
         ''' lowercased, so phrase must be lowercase to match case-insensitively.
         ''' </summary>
-        Public Function NumberOFOccurences(ByVal Input As String, ByVal phrase As String)
+        Public Function NumberOfOccurences(ByVal Input As String, ByVal phrase As String)
 
             Dim occurences As Integer = 0
             Dim ptr As Integer = 0

@@ -115,9 +115,9 @@ Partial Module Main
                 .CommandText = "Select * from Predefinisano"
             End With
 
-            Dim A3SRDBA As New SQLiteDataAdapter(DefSet)
-            A3SRDBA.Fill(ds, "StrucneSpreme")
-            A3SRDBA.Dispose()
+            Dim DefSetAdapter As New SQLiteDataAdapter(DefSet)
+            DefSetAdapter.Fill(ds, "StrucneSpreme")
+            DefSetAdapter.Dispose()
             DefSet.Dispose()
             SettingsCNN.Close()
         End If
@@ -413,12 +413,12 @@ Partial Module Main
 
                     dLastTime_ExecuteCommandNotifyOnlineStatus = Now
 
-                    Dim A3SRDBA As New SQLLManipulation
-                    Dim sResp As String = A3SRDBA.GetLastTime(ESDC_UID)
+                    Dim sql As New SQLLManipulation
+                    Dim sResp As String = sql.GetLastTime(ESDC_UID)
                     ' LAST_AUTOMATIC_AUDIT is seeded only when no last time is stored for this
                     ' ESDC_UID; an existing stored time is left as is.
                     If sResp = "" Then
-                        A3SRDBA.SetLastTime(ESDC_UID, Now.ToString)
+                        sql.SetLastTime(ESDC_UID, Now.ToString)
                         LAST_AUTOMATIC_AUDIT = Now
                     End If
 

@@ -114,8 +114,8 @@ Module Manipulation
             Return ", 2806 " & CType(ex, Newtonsoft.Json.JsonReaderException).Path.Replace("root.", "")
         End Try
 
-        Dim sSAdrzajem As String = xmlDOC.InnerXml
-        Dim output As String = System.Text.RegularExpressions.Regex.Replace(sSAdrzajem, "<(.|\n)*?>", Function(m As System.Text.RegularExpressions.Match) m.Value.ToLower)
+        Dim sSadrzajem As String = xmlDOC.InnerXml
+        Dim output As String = System.Text.RegularExpressions.Regex.Replace(sSadrzajem, "<(.|\n)*?>", Function(m As System.Text.RegularExpressions.Match) m.Value.ToLower)
 
         xmlDOC = New XmlDocument
         xmlDOC.LoadXml(output)
@@ -624,8 +624,8 @@ Module Manipulation
             Else
             End If
 
-            Dim sSAdrzajem As String = oDocPRINTAJ.InnerXml
-            Dim output As String = System.Text.RegularExpressions.Regex.Replace(sSAdrzajem, "<(.|\n)*?>", Function(m As System.Text.RegularExpressions.Match) m.Value.ToLower)
+            Dim sSadrzajem As String = oDocPRINTAJ.InnerXml
+            Dim output As String = System.Text.RegularExpressions.Regex.Replace(sSadrzajem, "<(.|\n)*?>", Function(m As System.Text.RegularExpressions.Match) m.Value.ToLower)
 
             oDocPRINTAJ = New XmlDocument
             oDocPRINTAJ.LoadXml(output)
@@ -692,8 +692,8 @@ Module Manipulation
                 dInvoiceTotalAmount = dInvoiceTotalAmount + CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double)
                 Dim dDecimalStopedCeo As Decimal = CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double)
                 Dim iLabelClas As New List(Of Integer)
-                Dim bStopaOTvorena As New SortedList(Of String, Decimal)
-                Dim bStopaOTvorenaPRiznata As New SortedList(Of String, Decimal)
+                Dim oStopaOtvorena As New SortedList(Of String, Decimal)
+                Dim oStopaOtvorenaPriznata As New SortedList(Of String, Decimal)
 
 
                 Dim sPrintStopaNames As String = ""
@@ -702,8 +702,8 @@ Module Manipulation
                     Dim sTaStopa As String = oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectNodes("labels")(j).InnerText.ToUpper
                     sPrintStopaNames &= ", " & sTaStopa
                     iLabelClas.Add(CType((oTaxRatesPortalElse(sTaStopa).Split("#")(1)), Integer))
-                    bStopaOTvorena.Add(sTaStopa, 0)
-                    bStopaOTvorenaPRiznata.Add(sTaStopa, 0)
+                    oStopaOtvorena.Add(sTaStopa, 0)
+                    oStopaOtvorenaPriznata.Add(sTaStopa, 0)
                 Next
 
 
@@ -734,23 +734,23 @@ Module Manipulation
 
 
                 If iLabelClas.Contains(2) Then
-                    For Each strStopa In bStopaOTvorena.Keys
+                    For Each strStopa In oStopaOtvorena.Keys
                         If oTaxRatesPortalElse(strStopa).Split("#")(1) = 2 Then
-                            bStopaOTvorenaPRiznata(strStopa) = bStopaOTvorenaPRiznata(strStopa) + oTaxRatesPortal(strStopa) * CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("quantity".ToLower).InnerText, Double)
+                            oStopaOtvorenaPriznata(strStopa) = oStopaOtvorenaPriznata(strStopa) + oTaxRatesPortal(strStopa) * CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("quantity".ToLower).InnerText, Double)
                             oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText = CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) - oTaxRatesPortal(strStopa) * CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("quantity".ToLower).InnerText, Double)
                         End If
                     Next
                 End If
                 Logger.Log("a4")
                 If iLabelClas.Contains(1) Then
-                    For Each strStopa In bStopaOTvorena.Keys
+                    For Each strStopa In oStopaOtvorena.Keys
 
 
                         If oTaxRatesPortalElse(strStopa).Split("#")(1) = 1 Then
-                            bStopaOTvorenaPRiznata(strStopa) = bStopaOTvorenaPRiznata(strStopa) + (CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) / (1 + (SumOnTaxes(bStopaOTvorena, 1) / 100)) * (oTaxRatesPortal(strStopa) / 100))
+                            oStopaOtvorenaPriznata(strStopa) = oStopaOtvorenaPriznata(strStopa) + (CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) / (1 + (SumOnTaxes(oStopaOtvorena, 1) / 100)) * (oTaxRatesPortal(strStopa) / 100))
                         Else
                             If oTaxRatesPortalElse(strStopa).Split("#")(1) = 0 Then
-                                bStopaOTvorenaPRiznata(strStopa) = bStopaOTvorenaPRiznata(strStopa) + (CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) / (1 + (SumOnTaxes(bStopaOTvorena, 1) / 100)) * (oTaxRatesPortal(strStopa) / (100 + SumOnTaxes(bStopaOTvorena, 0))))
+                                oStopaOtvorenaPriznata(strStopa) = oStopaOtvorenaPriznata(strStopa) + (CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) / (1 + (SumOnTaxes(oStopaOtvorena, 1) / 100)) * (oTaxRatesPortal(strStopa) / (100 + SumOnTaxes(oStopaOtvorena, 0))))
                             End If
 
                         End If
@@ -758,10 +758,10 @@ Module Manipulation
                 Else
                     Logger.Log("a5")
                     If iLabelClas.Contains(0) Then
-                        For Each strStopa In bStopaOTvorena.Keys
+                        For Each strStopa In oStopaOtvorena.Keys
 
                             If Not oTaxRatesPortalElse(strStopa).Split("#")(1) = 2 Then
-                                bStopaOTvorenaPRiznata(strStopa) = bStopaOTvorenaPRiznata(strStopa) + (CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) * oTaxRatesPortal(strStopa) / (100 + SumOnTaxes(bStopaOTvorena, 0)))
+                                oStopaOtvorenaPriznata(strStopa) = oStopaOtvorenaPriznata(strStopa) + (CType(oDocPRINTAJ.GetElementsByTagName("items".ToLower)(i).SelectSingleNode("totalAmount".ToLower).InnerText, Double) * oTaxRatesPortal(strStopa) / (100 + SumOnTaxes(oStopaOtvorena, 0)))
                             End If
 
                         Next
@@ -769,11 +769,11 @@ Module Manipulation
 
                 End If
                 Logger.Log("a6")
-                For Each strSadaju In bStopaOTvorenaPRiznata.Keys
+                For Each strSadaju In oStopaOtvorenaPriznata.Keys
                     If ooTaxItems.ContainsKey(strSadaju) Then
-                        ooTaxItems(strSadaju) = ooTaxItems(strSadaju) + bStopaOTvorenaPRiznata(strSadaju)
+                        ooTaxItems(strSadaju) = ooTaxItems(strSadaju) + oStopaOtvorenaPriznata(strSadaju)
                     Else
-                        ooTaxItems.Add(strSadaju, bStopaOTvorenaPRiznata(strSadaju))
+                        ooTaxItems.Add(strSadaju, oStopaOtvorenaPriznata(strSadaju))
                     End If
                 Next
             Next
@@ -1357,8 +1357,8 @@ Module Manipulation
         Dim oDOC As New XmlDocument
 
         oDOC.LoadXml(JsonConvert.DeserializeXmlNode("{ 'root': " & sResp & "}").OuterXml)
-        Dim sSAdrzajem As String = oDOC.InnerXml
-        Dim output As String = System.Text.RegularExpressions.Regex.Replace(sSAdrzajem, "<(.|\n)*?>", Function(m As System.Text.RegularExpressions.Match) m.Value.ToLower)
+        Dim sSadrzajem As String = oDOC.InnerXml
+        Dim output As String = System.Text.RegularExpressions.Regex.Replace(sSadrzajem, "<(.|\n)*?>", Function(m As System.Text.RegularExpressions.Match) m.Value.ToLower)
 
         oDOC = New XmlDocument
         oDOC.LoadXml(output)
@@ -2055,10 +2055,10 @@ Module Manipulation
         Dim sdd As String = ""
         Dim iSuccees As Integer = 0
         Dim omainEndeProofOfAudit As New ESDCFixture(4)
-        For Each sKJKee0 In dCommandIdSuccess.Keys
+        For Each sCommandId In dCommandIdSuccess.Keys
 
-            sdd = sdd & sKJKee0 & vbTab & CType(dCommandIdName(sKJKee0), String) & vbTab & dCommandIdSuccess(sKJKee0) & vbTab & omainEndeProofOfAudit.NotifyCommandProcessed(sKJKee0, dCommandIdSuccess(sKJKee0)) & vbTab & Now.ToString()
-            If dCommandIdSuccess(sKJKee0) = True Then iSuccees += 1
+            sdd = sdd & sCommandId & vbTab & CType(dCommandIdName(sCommandId), String) & vbTab & dCommandIdSuccess(sCommandId) & vbTab & omainEndeProofOfAudit.NotifyCommandProcessed(sCommandId, dCommandIdSuccess(sCommandId)) & vbTab & Now.ToString()
+            If dCommandIdSuccess(sCommandId) = True Then iSuccees += 1
         Next
 
         omainEndeProofOfAudit.Dispose()

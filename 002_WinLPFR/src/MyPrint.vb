@@ -635,9 +635,9 @@ Partial Module Main
                         ' The height gives one line slot per CR-split line and two slots for the
                         ' double-height banner when p2 is 1 to 3. Example: 40 pieces, iPomY 30,
                         ' PomY2 1 gives 39*30 + 60 - 10 = 1220 pixels.
-                        Dim ModelViewData1 As New Bitmap(iSirina, (((sDeo1.Split(vbCr).Length - PomY2) * iPomY) + (PomY2 * iPomY * 2) - 10))
+                        Dim bmpReceipt As New Bitmap(iSirina, (((sDeo1.Split(vbCr).Length - PomY2) * iPomY) + (PomY2 * iPomY * 2) - 10))
 
-                        Dim graphicsObj = Graphics.FromImage(ModelViewData1)
+                        Dim graphicsObj = Graphics.FromImage(bmpReceipt)
                         Dim iTricky = 0
 
                         graphicsObj.Clear(Color.White)
@@ -700,10 +700,10 @@ Partial Module Main
                         ' Print order is receipt body, then QR image, then footer, then the cut.
                         If sTrasform <> 0 Then
 
-                            EscPOS.PrintImage(CType(ScaleImage(ModelViewData1, sTrasform), Bitmap))
+                            EscPOS.PrintImage(CType(ScaleImage(bmpReceipt, sTrasform), Bitmap))
 
                         Else
-                            EscPOS.PrintImage(ModelViewData1)
+                            EscPOS.PrintImage(bmpReceipt)
                         End If
 
                         If sTrasform2 <> 0 Then
@@ -715,8 +715,8 @@ Partial Module Main
                         End If
 
                         ' The footer canvas is taller for code 21 to fit the signature line.
-                        Dim ModelViewData2 As New Bitmap(iSirina, CInt(IIf(p2.ToString() + p1.ToString = "21", 260, 180)))
-                        graphicsObj = Graphics.FromImage(ModelViewData2)
+                        Dim bmpFooter As New Bitmap(iSirina, CInt(IIf(p2.ToString() + p1.ToString = "21", 260, 180)))
+                        graphicsObj = Graphics.FromImage(bmpFooter)
                         iTricky = 0
                         graphicsObj.Clear(Color.White)
 
@@ -728,10 +728,10 @@ Partial Module Main
 
                         If sTrasform <> 0 Then
 
-                            EscPOS.PrintImage(CType(ScaleImage(ModelViewData2, sTrasform), Bitmap))
+                            EscPOS.PrintImage(CType(ScaleImage(bmpFooter, sTrasform), Bitmap))
 
                         Else
-                            EscPOS.PrintImage(ModelViewData2)
+                            EscPOS.PrintImage(bmpFooter)
                         End If
 
                         ' GS V 0 is the ESC/POS paper cut command.
