@@ -22,7 +22,7 @@ Public Class SynchronousSocketListener
     Dim localIP As String
     Dim sPort As String
 
-    Public isStarted As IPHostEntry
+    Public hostEntry As IPHostEntry
     Private localEndPoint As IPEndPoint
     Private listener As Socket
     'SortedList Of string with date, string with guid
@@ -52,7 +52,7 @@ Public Class SynchronousSocketListener
             If index = -1 Then
                 oAlerts.Enqueue(New AlertBase("Socket", frmAlert.enmType.eError, "IP address not in range", Color.Red, "", frmAlert.enmTipSlike.eExplain, frmAlert.enmActionAfther.eMedium))
             Else
-                isStarted = ipHostInfo
+                hostEntry = ipHostInfo
                 If index = 999 Then
                     Dim ipAddress As IPAddress = IPAddress.Parse("127.0.0.1")
                     localEndPoint = New IPEndPoint(ipAddress, sPort)
