@@ -77,11 +77,11 @@ Partial Module Main
                 ' The part after the type letter is in hundredths, so "P1250" gives
                 ' {"amount":12.5,"paymentType":"Cash"}, the number written with a decimal point
                 ' whatever the culture.
-                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture).Replace(",", "") & ",""paymentType"":""Cash""}"
+                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ",""paymentType"":""Cash""}"
             Case "C"
-                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture).Replace(",", "") & ",""paymentType"":""Check""}"
+                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ",""paymentType"":""Check""}"
             Case "D"
-                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture).Replace(",", "") & ",""paymentType"":""Card""}"
+                sRes = "{""amount"":" & (CDbl(sVal.Substring(1)) / 100).ToString(Globalization.CultureInfo.InvariantCulture) & ",""paymentType"":""Card""}"
         End Select
         Return sRes
     End Function
